@@ -1,6 +1,6 @@
 ' AnimNames: the string table the mod reads (one constant per literal occurrence).
 ' Names that hide their meaning hold an opaque token (their own name, or the name of the one they must equal).
-Public Module AnimNames
+Public NotInheritable Class AnimNames
     Public Const IniExtension As String = ".ini"
     Public Const UserPackFolder As String = "scripts/"
     Public Const FallbackIniPath As String = "scripts/default.ini"
@@ -1681,4 +1681,4 @@ Public Module AnimNames
     Public Const ឧᙇ As String = "ឧᙇ"
     Public Const ឩᙇ As String = "ឩᙇ"
     Public Const ឫᙇ As String = "ឫᙇ"
-End Module
+End Class

@@ -408,7 +408,7 @@ Partial Public Class AnimationScript
                 LastStateChange = Now
                 If JumpState = 1 Then
                     JumpState = 2
-                    Native.Function.Call(CType(-8513495709283970319L, Hash), Ped, 1)
+                    Native.Function.Call(CType(9933248364425581297UL, Hash), Ped, 1)
                     LastJumpStart = Now
                 ElseIf JumpState = 2 Then
                     ' The stage ends only once more than 1.2 s have passed and the ped has nearly

@@ -597,15 +597,15 @@ Partial Public Class AnimationScript
         ''' </summary>
         Private Sub CreateRope(propPosition As Vector3, prop As Entity, targetPosition As Vector3, target As Entity, Optional propOffset As Vector3 = Nothing, Optional targetOffset As Vector3 = Nothing, Optional propBone As String = Nothing, Optional targetBone As String = Nothing)
 
-            ' AddRope takes the target end first. AttachEntitiesToRope keeps the same
+            ' CreateRopeBetween takes the target end first. AttachRope keeps the same
             ' target-then-prop order for entities, offsets and bones, so targetBone lands on the
             ' target entity, which is the Ped in the grab helpers.
-            Dim newRope As Rope = GetChaseState().AddRope(targetPosition, propPosition, 1.25, 0, False, 4)
+            Dim newRope As Rope = GetChaseState().CreateRopeBetween(targetPosition, propPosition, 1.25, 0, False, 4)
             ' Every rope made here is tracked so ClearRopes can delete it. A rope created outside
             ' this method is not removed by the cleanup paths.
             ActiveRopes.Add(newRope)
 
-            GetChaseState().AttachEntitiesToRope(newRope, target, prop, 1, 0, targetOffset, propOffset, targetBone, propBone)
+            GetChaseState().AttachRope(newRope, target, prop, 1, 0, targetOffset, propOffset, targetBone, propBone)
 
         End Sub
 

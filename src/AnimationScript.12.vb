@@ -312,7 +312,7 @@ Partial Public Class AnimationScript
         ''' <summary>
         ''' IdlePose picks the victim bone tethered to DecoyVehicleB. Any value above 2 takes the
         ''' last branch. Only pose 0 ragdolls the victim for 1000 ms, and only the other poses call
-        ''' LinkBones before detaching.
+        ''' TryAddBoneDraw before detaching.
         ''' </summary>
         Private Sub AttachVictim(victim As Ped)
             Dim nc As CaptureRecord = GetOrCreateRecord(victim)
@@ -324,17 +324,17 @@ Partial Public Class AnimationScript
                 Wait(10)
                 attachEntToEntPhysically(victim, DecoyVehicleB, getPedBoneIndex(victim, 24818), 0, New Vector3(0.2, 0, 0), Vector3.Zero, Vector3.Zero, True, 0, False, False, False, 0)
             ElseIf nc.IdlePose = 1 Then
-                _menuConfig.LinkBones(victim.Handle, 39317, 20178)
+                _menuConfig.TryAddBoneDraw(victim.Handle, 39317, 20178)
                 victim.Detach()
                 Wait(10)
                 attachEntToEntPhysically(victim, DecoyVehicleB, getPedBoneIndex(victim, 23553), 0, New Vector3(0.1, -0.1, 0.1), Vector3.Zero, Vector3.Zero, True, 0, False, False, False, 0)
             ElseIf nc.IdlePose = 2 Then
-                _menuConfig.LinkBones(victim.Handle, 24816, 20178)
+                _menuConfig.TryAddBoneDraw(victim.Handle, 24816, 20178)
                 victim.Detach()
                 Wait(10)
                 attachEntToEntPhysically(victim, DecoyVehicleB, getPedBoneIndex(victim, 11816), 0, New Vector3(0.15, 0.1, 0.1), Vector3.Zero, Vector3.Zero, True, 0, False, False, False, 0)
             Else
-                _menuConfig.LinkBones(victim.Handle, 36864, 20178)
+                _menuConfig.TryAddBoneDraw(victim.Handle, 36864, 20178)
                 victim.Detach()
                 Wait(10)
                 attachEntToEntPhysically(victim, DecoyVehicleB, getPedBoneIndex(victim, 51826), 0, New Vector3(0, 0, 0), Vector3.Zero, Vector3.Zero, True, 0, False, False, False, 0)

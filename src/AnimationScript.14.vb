@@ -49,7 +49,7 @@ Partial Public Class AnimationScript
 
                     StopIdleAnim()
 
-                    If CurrentSprint <> TSprintLevel.none Then
+                    If CurrentSprint <> TSprintLevel.walk Then
                         ' AndAlso binds tighter than OrElse, so this ends the sprint when all four
                         ' Can flags are False, or when a reset or recovery is needed.
                         If CanRecover = False AndAlso CanJump = False AndAlso CanSprint = False AndAlso CanAttack = False OrElse NeedsReset OrElse CheckRecoveryNeeded() Then

@@ -270,7 +270,7 @@ Partial Public Class AnimationScript
                     Cooldown = TargetSpeed * 0.99
                 End If
 
-                Cooldown = Math.Min(50, Math.Max(10, Cooldown))
+                Cooldown = System.Math.Min(50, System.Math.Max(10, Cooldown))
 
                 Controller.ForwardSpeed = Cooldown
 
@@ -337,7 +337,7 @@ Partial Public Class AnimationScript
                 ' The camera point sits halfway along the route, raised by the route length
                 ' clamped to 15..50. A 30 unit route puts it 15 along and 30 up; an 8 unit route
                 ' puts it 4 along and 15 up.
-                Controller.LastCameraPoint = getGroundPos(Controller.Ped.Position) + direction * CSng(routeLength * 0.5) + Vector3.WorldUp * CSng(Math.Max(15, Math.Min(50, routeLength)))
+                Controller.LastCameraPoint = getGroundPos(Controller.Ped.Position) + direction * CSng(routeLength * 0.5) + Vector3.WorldUp * CSng(System.Math.Max(15, System.Math.Min(50, routeLength)))
 
                 Controller.UpdateState(True)
             End If

@@ -24,7 +24,7 @@ Partial Public Class AnimationScript
         ''' loadedMods, sprinting uses modsToRemove, and any other state uses both.
         ''' </summary>
         Private Function IsOtherPursuerOn(ByVal subject As Entity) As Boolean
-            TraceLog.DebugTrace.CurrentPhase = Phase.Idle
+            TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             Dim controllers As New List(Of PedController)
 
             If Controller.IsStunned Then
@@ -56,7 +56,7 @@ Partial Public Class AnimationScript
         ''' set, since AddRange rejects Nothing.
         ''' </summary>
         Private Function IsAnyPedWithin(ByVal position As Vector3, ByVal radius As Double) As Boolean
-            TraceLog.DebugTrace.CurrentPhase = Phase.Idle
+            TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             Dim peds As New List(Of Ped)
 
             If Exists(FirstTargetPed) Then peds.Add(FirstTargetPed)
@@ -75,7 +75,7 @@ Partial Public Class AnimationScript
         End Function
 
         Private Sub RefreshTarget()
-            TraceLog.DebugTrace.CurrentPhase = Phase.Idle
+            TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             ' Runs the whole refresh at most once per second.
             If Now.Subtract(LastAttackStart).TotalMilliseconds >= 1000 Then
                 LastAttackStart = Now
@@ -146,7 +146,7 @@ Partial Public Class AnimationScript
         ''' wanted player, then a target others already pursue.
         ''' </summary>
         Private Function FindTargetFor(ByVal victim As Ped) As Ped
-            TraceLog.DebugTrace.CurrentPhase = Phase.Idle
+            TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
 
             For Each ai In tabMenus
                 If Not ai Is Controller AndAlso entityIs(ai.Target, victim) Then
@@ -230,7 +230,7 @@ Partial Public Class AnimationScript
         ''' the subject.
         ''' </summary>
         Private Function FindPursuerFor(ByVal subject As Entity) As PedController
-            TraceLog.DebugTrace.CurrentPhase = Phase.Idle
+            TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             Dim controllers As New List(Of PedController)
             controllers.AddRange(modsToRemove)
             controllers.AddRange(loadedMods)

@@ -50,7 +50,7 @@ Partial Public Class AnimationScript
                 End If
             End If
 
-            Dim ratio As Double = Math.Max(0.0, Math.Min(1.0, jumpHeight / meterMax))
+            Dim ratio As Double = System.Math.Max(0.0, System.Math.Min(1.0, jumpHeight / meterMax))
 
             Static meterPos As Vector2 = New Vector2(0.1935F, 0.983F)
             Static meterSize As Vector2 = New Vector2(0.088F, 0.011F)
@@ -118,7 +118,7 @@ Partial Public Class AnimationScript
     Private Sub DrawStaminaBar()
         ' There is no null check here; it runs only from ProcessFrame, after currentTab is
         ' checked. A FallDamageScale of 1.0 shows a half-filled bar.
-        Dim ratio As Double = Math.Max(0.0, Math.Min(1.0, currentTab.FallDamageScale / 2))
+        Dim ratio As Double = System.Math.Max(0.0, System.Math.Min(1.0, currentTab.FallDamageScale / 2))
 
         Static barPos As Vector2 = New Vector2(0.1935F, 0.961F)
         Static barSize As Vector2 = New Vector2(0.088F, 0.011F)
@@ -299,14 +299,14 @@ Partial Public Class AnimationScript
                 If THelper.Exists(currentTab.Blocker) Then ignoredHandles.Add(currentTab.Blocker.Handle)
                 If THelper.Exists(currentTab.CandidatePed) Then ignoredHandles.Add(currentTab.CandidatePed.Handle)
 
-                If Not currentTab.Controller.IsEmpty() Then
-                    ignoredHandles.Add(currentTab.Controller.HeldEntity.Handle)
+                If THelper.Exists(currentTab.Controller.TargetEntity) Then
+                    ignoredHandles.Add(currentTab.Controller.TargetEntity.Handle)
 
-                    If THelper.isPed(currentTab.Controller.HeldEntity) Then
-                        Dim pedVehicle As Vehicle = DirectCast(currentTab.Controller.HeldEntity, Ped).CurrentVehicle
+                    If THelper.isPed(currentTab.Controller.TargetEntity) Then
+                        Dim pedVehicle As Vehicle = DirectCast(currentTab.Controller.TargetEntity, Ped).CurrentVehicle
                         If THelper.Exists(pedVehicle) Then ignoredHandles.Add(pedVehicle.Handle)
-                    ElseIf THelper.isVehicle(currentTab.Controller.HeldEntity) Then
-                        For Each passenger As Ped In THelper.getVehPassengers(DirectCast(currentTab.Controller.HeldEntity, Vehicle))
+                    ElseIf THelper.isVehicle(currentTab.Controller.TargetEntity) Then
+                        For Each passenger As Ped In THelper.getVehPassengers(DirectCast(currentTab.Controller.TargetEntity, Vehicle))
                             ignoredHandles.Add(passenger.Handle)
                         Next
                     End If

@@ -499,7 +499,7 @@ Partial Public Class AnimationScript
             UpdateLaunch()
             UpdateFall()
             UpdateImpactSequence()
-            UpdateState()
+            UpdateCaptureState()
             Tick()
             UpdateThrow()
             UpdateTasks()

@@ -336,7 +336,7 @@ HandleDamage:   Ped.ClearBloodDamage()
 
             ' "sudden" covers airborne, falling, or vertical speed above 1. "funnyStateDown" is a
             ' drop faster than 2.
-            Dim sudden As Boolean = (Ped.IsInAir OrElse Ped.IsFalling OrElse Math.Abs(Ped.Velocity.Z) > 1)
+            Dim sudden As Boolean = (Ped.IsInAir OrElse Ped.IsFalling OrElse System.Math.Abs(Ped.Velocity.Z) > 1)
             Dim funnyStateDown As Boolean = Ped.Velocity.Z < -2
             Dim slideRad As Integer = 4
             ' Ground within slideRad below the ped is treated as a slope, not a fall. Above

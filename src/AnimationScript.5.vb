@@ -113,7 +113,7 @@ Partial Public Class AnimationScript
                 CoverState = 1
                 ' A FallSpeed of -30 gives weight 0.5 and a 125 ms impact window; -60 or faster
                 ' caps at 1 and 250 ms.
-                AnimWeight = Math.Min(1, FallSpeed / -60.0)
+                AnimWeight = System.Math.Min(1, FallSpeed / -60.0)
 
                 AnimIndex = CShort(250 * AnimWeight)
                 LastCoverTime = Microsoft.VisualBasic.DateAndTime.Now
@@ -399,14 +399,14 @@ Partial Public Class AnimationScript
             Dim calcveloc As Vector3 = PreviousVelocity * dirdur + Vector3.WorldUp * (FallThreshold) * 0.1 + (invdirr * StumbleThreshold) * 0.1
             ' Passed at least 200. This is called again below because blending in GroundNormal
             ' changes the length.
-            Native.Function.Call(CType(&HE46A3FCBDE2A1B1L, Hash), Ped, Math.Max(200, calcveloc.Length))
+            Native.Function.Call(CType(&HE46A3FCBDE2A1B1L, Hash), Ped, System.Math.Max(200, calcveloc.Length))
             If GroundNormal <> Vector3.Zero Then
                 ' Pulls velocity 15% toward GroundNormal, which then fades by 5% per call and is
                 ' dropped below 0.01.
                 calcveloc += (GroundNormal - Ped.Velocity) * 0.15
                 GroundNormal *= 0.95
                 If GroundNormal.Length < 0.01 Then GroundNormal = Vector3.Zero
-                Native.Function.Call(CType(&HE46A3FCBDE2A1B1L, Hash), Ped, Math.Max(200, calcveloc.Length))
+                Native.Function.Call(CType(&HE46A3FCBDE2A1B1L, Hash), Ped, System.Math.Max(200, calcveloc.Length))
             End If
 
             ' IsOnSlope skips the velocity write for a single call.
@@ -434,12 +434,12 @@ Partial Public Class AnimationScript
 
             Dim rs As Vector3 = directionToRotation(PreviousVelocity, 0)
             Dim curhead As Double = directionToHeading(PreviousVelocity)
-            Dim fwd As Double = Math.Min(1, Speed / 50)
+            Dim fwd As Double = System.Math.Min(1, Speed / 50)
             If IgnoreStuckCheck AndAlso getLookingBehind(200) Then fwd = 0
             ' The bank target is four times the heading change since the previous call, clamped to
             ' ±45 and scaled by speed up to 50. A 5° turn at Speed 50 gives 20°, and a negative
             ' Speed inverts the bank.
-            Dim g As Double = Math.Max(-45, Math.Min(45, (Gravity - curhead) * 4)) * fwd
+            Dim g As Double = System.Math.Max(-45, System.Math.Min(45, (Gravity - curhead) * 4)) * fwd
             ' Eases the bank 10% per call toward the target so the roll does not snap.
             FallSpeed2 += (g - FallSpeed2) * 0.1
             rs.Y = FallSpeed2
@@ -635,7 +635,7 @@ Partial Public Class AnimationScript
                     If Not anim_isPlayingPedAnim(Ped, ExplosionName, ExplosionDict, 1) Then
                         Dim flagss As animFlags = CType(9, animFlags)
                         ' Max keeps the start phase from going negative.
-                        anim_playPedAnim(Ped, ExplosionName, ExplosionDict, ExplosionDelay, flagss, True, 1, Math.Max(0, ExplosionRadius), True)
+                        anim_playPedAnim(Ped, ExplosionName, ExplosionDict, ExplosionDelay, flagss, True, 1, System.Math.Max(0, ExplosionRadius), True)
                     Else
                         Const neat As Double = 0.01
 

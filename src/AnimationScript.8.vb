@@ -9,7 +9,7 @@ Partial Public Class AnimationScript
     Partial Private Class PedController
 
         Private Sub ResumeAnimation()
-            TraceLog.DebugTrace.CurrentPhase = Phase.Idle
+            TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             ' An empty AnimName means there is nothing to resume.
             If AnimName <> "" Then
                 If Not THelper.anim_isPlayingPedAnim(Ped, AnimDict, AnimName, 1) Then
@@ -23,7 +23,7 @@ Partial Public Class AnimationScript
         End Sub
 
         Private Sub StopAnimation()
-            TraceLog.DebugTrace.CurrentPhase = Phase.Idle
+            TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             ' ActiveAnimCount works as a flag. Clearing it first means repeat calls do nothing
             ' until it is set again.
             If ActiveAnimCount > 0 Then
@@ -34,14 +34,14 @@ Partial Public Class AnimationScript
         End Sub
 
         Private Function IsNearTarget(target As GTA.Entity, Optional distance As Double = 1.5) As Boolean
-            TraceLog.DebugTrace.CurrentPhase = Phase.Idle
+            TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             ' Touching in either direction counts as near even beyond the distance. The default
             ' reach is 1.5.
             Return (Ped.Position.DistanceTo(target.Position) < distance OrElse Ped.IsTouching(target) OrElse target.IsTouching(Ped))
         End Function
 
         Private Sub UpdateLungeAttack()
-            TraceLog.DebugTrace.CurrentPhase = Phase.Idle
+            TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
 
             Dim direction As Vector3 = (Vector3.Normalize(Target2.Position - Ped.Position))
             If ActiveLayerCount < 103 Then 'Horizontal stage
@@ -163,7 +163,7 @@ Partial Public Class AnimationScript
         End Sub
 
         Private Sub UpdateRamAttack()
-            TraceLog.DebugTrace.CurrentPhase = Phase.Idle
+            TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             ' Aiming 1 m below the target makes the 35 m/s charge drive downward into it.
             Dim direction As Vector3 = (Vector3.Normalize(Target2.Position + Vector3.WorldDown * 1.0 - Ped.Position))
             If ActiveLayerCount < 103 Then 'Horizontal stage
@@ -265,7 +265,7 @@ Partial Public Class AnimationScript
         End Sub
 
         Private Sub UpdateSwipeAttack()
-            TraceLog.DebugTrace.CurrentPhase = Phase.Idle
+            TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             Dim direction As Vector3 = (Vector3.Normalize(Target2.Position + Vector3.WorldDown * 1.0 - Ped.Position))
             If ActiveLayerCount < 103 Then 'Horizontal stage
                 If Not IsNearTarget(Target2, 1.5) Then 'not touching

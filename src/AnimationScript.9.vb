@@ -76,10 +76,10 @@ Partial Public Class AnimationScript
                     If IsRestartPending Then multField = 0.2
                     If isPed(Target2) Then
                         setPedToRagdoll(Target2, 1000, 1000, 0, True, True, False)
-                        playPainSound(Target2, TPainType.pain_long)
+                        THelper.playPainSound(Target2, TPainType.pain_long)
                         ApplyDamage(Target2, 200)
                         ptfx_triggerOnPedBone(Target2, 39317, AnimNames.នᙉ, AnimNames.ផᙉ, New Vector3(0, 0, 0), New Vector3(0, 90, 0), 1.5, 1)
-                        Dim mTKeepSpeed As New TKeepSpeed(Target2, LastDirection * 25 * multField * Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
+                        Dim mTKeepSpeed As New TKeepSpeed(Target2, LastDirection * 25 * multField * System.Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
                     Else
                         damageVehicleVisual(Target2, Ped.Position, 200, 200, 0, 1, 0.2)
                         If Target2.Model.IsHelicopter Then
@@ -94,7 +94,7 @@ Partial Public Class AnimationScript
                         ' For a level ped this gives 7 m/s forward and 2 m/s up, scaled by
                         ' FallDamageScale when above 1; Z is dropped without renormalising, so a
                         ' pitched ped pushes less horizontally.
-                        Target2.Velocity = (Vector3.WorldUp * 2 + unitHor * 7 * Math.Max(1, FallDamageScale)) * multField
+                        Target2.Velocity = (Vector3.WorldUp * 2 + unitHor * 7 * System.Math.Max(1, FallDamageScale)) * multField
                         Target2.ApplyForce(Vector3.WorldUp * 2 * multField)
                         ptfx_triggerOnEntity(Ped, AnimNames.ភᙉ, AnimNames.ឳᙉ, Ped.GetOffsetFromWorldCoords(Ped.GetBoneCoord(Bone.SKEL_R_Hand)), New Vector3(0, 0, 0), 2, 1)
                         playSoundFromEntity(-1, AnimNames.លᙉ, Target2, "")
@@ -179,10 +179,10 @@ Partial Public Class AnimationScript
                     If IsRestartPending Then multField = 0.2
                     If isPed(Target2) Then
                         setPedToRagdoll(Target2, 1000, 1000, 0, True, True, False)
-                        playPainSound(Target2, TPainType.pain_long)
+                        THelper.playPainSound(Target2, TPainType.pain_long)
                         ApplyDamage(Target2, 200)
                         ptfx_triggerOnPedBone(Target2, 39317, AnimNames.ayb, AnimNames.ayd, New Vector3(0, 0, 0), New Vector3(0, 90, 0), 1.5, 1)
-                        Dim mTKeepSpeed As New TKeepSpeed(Target2, LastDirection * 25 * multField * Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
+                        Dim mTKeepSpeed As New TKeepSpeed(Target2, LastDirection * 25 * multField * System.Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
                     Else
                         damageVehicleVisual(Target2, Ped.Position, 200, 200, 0, 1, 0.2)
                         If Target2.Model.IsHelicopter Then
@@ -192,7 +192,7 @@ Partial Public Class AnimationScript
                         End If
                         Dim unitHor As Vector3 = RotationToDirection(Ped.Rotation)
                         unitHor.Z = 0
-                        Target2.Velocity = (Vector3.WorldUp * 2 + unitHor * 7 * Math.Max(1, FallDamageScale)) * multField
+                        Target2.Velocity = (Vector3.WorldUp * 2 + unitHor * 7 * System.Math.Max(1, FallDamageScale)) * multField
                         Target2.ApplyForce(Vector3.WorldUp * 2 * multField)
                         ptfx_triggerOnEntity(Ped, AnimNames.ayf, AnimNames.ayh, Ped.GetOffsetFromWorldCoords(Ped.GetBoneCoord(Bone.SKEL_R_Hand)), New Vector3(0, 0, 0), 2, 1)
                         playSoundFromEntity(-1, AnimNames.ayj, Target2, "")

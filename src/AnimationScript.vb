@@ -10,7 +10,6 @@ Imports System.Runtime.CompilerServices
 Imports GTA.Native
 Imports System.Media
 Imports THelper
-Imports System.Runtime.InteropServices.ICustomMarshaler
 Imports System.IO
 
 Partial Public Class AnimationScript

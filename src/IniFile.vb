@@ -7,6 +7,12 @@ Imports System.Runtime.InteropServices
 
 Public Class IniFile
     Private localFolder As String
+
+    Public Sub New(ByVal fileName As String, ByVal folder As String)
+        ' A given file name is used as it is; otherwise the file is named after the script in folder.
+        If fileName <> "" Then localFolder = fileName Else localFolder = INIPath(folder)
+        IniCreate()
+    End Sub
     Private Declare Auto Function GetPrivateProfileString Lib "Kernel32" _
     (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, _
      ByVal lpReturnedString As StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer

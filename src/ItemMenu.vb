@@ -67,7 +67,7 @@ Partial Public Class ItemMenu
 
         Dim toReturn As String
         If (sTitle <> "") Then GTA.UI.ShowSubtitle(sTitle)
-        toReturn = Game.GetUserInput(CType(sDefault, WindowTitle), sDefault, iMaxchar)
+        toReturn = Game.GetUserInput(sDefault, iMaxchar)
         Dim iRes As Integer
         ' Empty text, letters, decimals like "2.5" or numbers outside the Int32 range give
         ' iDefaultRes.

@@ -21,6 +21,23 @@ Public Class MediaPlayer
     Private volumeRange As Integer
     Private lastPosition As Double
 
+    Public Function OpenMedia(ByVal pFile As String) As Boolean
+        Try
+            mediaFile = pFile
+            graphBuilder = CType(New FilterGraph, IGraphBuilder)
+            DsError.ThrowExceptionForHR(graphBuilder.RenderFile(mediaFile, Nothing))
+            mediaControl = CType(graphBuilder, IMediaControl)
+            basicAudio = CType(graphBuilder, IBasicAudio)
+            mediaSeeking = CType(graphBuilder, IMediaSeeking)
+            mediaPosition = CType(graphBuilder, IMediaPosition)
+            volumeRange = 10000
+            Return True
+        Catch ex As Exception
+            mediaFile = Nothing
+            Return False
+        End Try
+    End Function
+
     Public Sub Play(ByVal bFromStart As Boolean)
         Dim hr As Integer = 0
         If mediaFile <> Nothing Then
@@ -215,6 +232,16 @@ Public Class MediaPlayer
         Private serverFull As Boolean
 
         Private registrationOpen As Boolean
+
+        Public Sub New()
+            menuPages = New List(Of ItemMenu)
+            primaryTimeout = 5000
+            backupTimeout = 5000
+            proxyHost = ""
+            LoadServerSettings()
+            loadState = -2 'not loaded or invalid
+            _needsReload = True
+        End Sub
 
         <DllImport("DismembermentASI.asi", EntryPoint:="AddBoneDraw", CharSet:=CharSet.Auto, SetLastError:=True)>
         Public Shared Sub AddBoneDraw(ByVal handle As Integer, ByVal start As Integer, ByVal [end] As Integer)

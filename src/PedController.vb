@@ -96,7 +96,7 @@ Partial Public Class AnimationScript
 
                         IsInterrupted = 1
 
-                        ' Both timestamps start here. They drive the 2000 ms limit in UpdateState
+                        ' Both timestamps start here. They drive the 2000 ms limit in UpdateCaptureState
                         ' and the 500 ms idle limit in UpdateApproach.
                         IdleSince = Now
                         LastPartnerTime = Now
@@ -107,7 +107,7 @@ Partial Public Class AnimationScript
             End If
         End Sub
 
-        Private Sub UpdateState()
+        Private Sub UpdateCaptureState()
             Dim plyDist As Double
 
             If IsInterrupted > 0 Then
@@ -239,7 +239,7 @@ Partial Public Class AnimationScript
                         ' to 0.1 upward. The length is 1.3. ropeOffset stays at its default, so
                         ' both attach offsets are zero.
                         rp = THelper.createRope(DecoyVehicleB.Position.Around(0.25F) + GTA.Math.Vector3.WorldUp * CSng(randomGenerator.NextDouble()) * 0.1F, LastKnownTarget.Position.Around(0.3F) + GTA.Math.Vector3.WorldUp * CSng(randomGenerator.NextDouble()) * 0.1F, 1.3, 0, False)
-                        GetChaseState().AttachEntities(rp, DecoyVehicleB, LastKnownTarget, 1, 0, ropeOffset, ropeOffset, Nothing, Nothing)
+                        GetChaseState().AttachRope(rp, DecoyVehicleB, LastKnownTarget, 1, 0, ropeOffset, ropeOffset, Nothing, Nothing)
                         ' Tracked so that ClearRopes2 can detach and delete it.
                         ActiveRopes2.Add(rp)
 
@@ -524,7 +524,7 @@ Partial Public Class AnimationScript
 
             If resEm Is Nothing Then
                 resEm = New CaptureRecord
-                resEm.Ped = CandidatePed
+                resEm.Ped = pedToFind
                 resEm.IdlePose = 0
 
                 FallRecords.Add(resEm)

@@ -129,6 +129,36 @@ Public Class RagdollController
     Private HelperVehicleState As Byte
     Private HelperVehicleTime As DateTime
 
+    Public Sub New(pPed As Ped, pUsePlayerCharacter As Boolean)
+        PlayerPed = pPed
+        UsePlayerCharacter = pUsePlayerCharacter
+        HitEntityHandles = New List(Of Integer)
+        AttachedProps = New List(Of Prop)
+        RagdollStage = -1
+        ReleaseDelayMs = 3000
+        ReachDistanceFactor = 1.5
+        ForceBase = 15
+        ForceTarget = 40
+        ForceStep = 1
+        ApproachSpeed = 2
+        SpeedScale = 1
+        AnimSpeedScale = 1
+        AnimSpeedFactor = 1
+        PushAnimDict = "suit@push"
+        PushAnimName = "push"
+        PushAnimStartTime = 0
+        PushAnimEndPhase = 0.15
+        PushAnimClearPhase = 0.3
+        PushAnimSpeed = 1
+        LaunchAnimSpeed = 1
+        PedPushMultiplier = 1
+        VehiclePushMultiplier = 1
+        DamageMultiplier = 1
+        ' The helper vehicle plays the role of the capture's invisible right-hand vehicle.
+        HelperVehicleModel = New Model(AnimNames.ᡉᙉ)
+        AttachBone = Bone.SKEL_Spine3
+    End Sub
+
     ''' <summary>
     ''' Release comes before detach because ReleaseTarget exits early once DetachTarget has cleared
     ''' TargetEntity. Errors are swallowed so the helper vehicle is still deleted.
@@ -1009,7 +1039,7 @@ Public Class RagdollController
                                 power *= ForceCoefficient
 
                                 ' The speed cap is raised to at least 200 and never below power.
-                                Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, New InputArgument() {TargetEntity, Math.Max(200.0#, power)})
+                                Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, New InputArgument() {TargetEntity, System.Math.Max(200.0#, power)})
                                 LaunchVelocity = LaunchDirection * CSng(power)
 
                                 TargetEntity.Velocity = LaunchVelocity
@@ -1025,7 +1055,7 @@ Public Class RagdollController
                             ' Between 0.058 and 0.082 of the anim, it slows to 0.35 and a
                             ' ragdolled ped is pulled toward a point behind and right of the
                             ' player. Outside the window the normal speed returns.
-                            If Math.Abs(animTime - 0.07) < 0.012 Then
+                            If System.Math.Abs(animTime - 0.07) < 0.012 Then
                                 IsFlightSynced = True
 
                                 THelper.anim_setAnimSpeed(PlayerPed, PushAnimDict, PushAnimName, 0.35)
@@ -1185,7 +1215,7 @@ Public Class RagdollController
                 If THelper.isVehicle(TargetEntity) Then
                     Dim rootHeight As Single = Native.Function.Call(Of Vector3)(Hash.GET_WORLD_POSITION_OF_ENTITY_BONE, New InputArgument() {TargetEntity, 0}).Z
                     Dim bootHeight As Single = Native.Function.Call(Of Vector3)(Hash.GET_WORLD_POSITION_OF_ENTITY_BONE, New InputArgument() {TargetEntity, Native.Function.Call(Of Integer)(Hash.GET_ENTITY_BONE_INDEX_BY_NAME, New InputArgument() {TargetEntity, AnimNames.ef})}).Z
-                    heightDiff = Math.Abs(rootHeight - bootHeight)
+                    heightDiff = System.Math.Abs(rootHeight - bootHeight)
                 End If
 
                 ' Moving fast drops HoldOffset.

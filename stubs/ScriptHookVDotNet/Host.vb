@@ -102,7 +102,7 @@ Namespace ScriptHost
 
         Private Sub Report(ex As Exception)
             Errors.Add(ex)
-            Print("error: " & ex.GetType().Name & ": " & ex.Message)
+            Print("error: " & ex.GetType().Name & ": " & ex.Message & If(Environment.GetEnvironmentVariable("HOST_TRACE") <> "", ex.StackTrace, ""))
         End Sub
 
         Private Sub Frame()

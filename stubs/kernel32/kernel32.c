@@ -8,6 +8,38 @@
 #include <strings.h>
 #include <ctype.h>
 
+/* Mono hands VB's ByVal String arguments of a Declare over as VBByRefStr and, after the call,
+   copies each one back from as many bytes as the string has characters, which fails for text with
+   non-ASCII characters. Such a text is therefore replaced in its buffer by an ASCII alias of the
+   same length (bytes 1 to 31) that later calls map back to the text. */
+#define MAXALIAS 4096
+static char *alias_text[MAXALIAS], *alias_name[MAXALIAS];
+static int alias_count, alias_per_length[64];
+
+static const char *unalias(const char *s)
+{
+    int i;
+    for (i = 0; s && i < alias_count; i++)
+        if (strcmp(alias_name[i], s) == 0) return alias_text[i];
+    return s;
+}
+
+static void alias(char *buf)
+{
+    int i, n = 0, k;
+    const char *p;
+    if (!buf) return;
+    for (p = buf; *p; p++) if ((*p & 0xC0) != 0x80) n++;
+    if (n == (int)strlen(buf)) return;
+    for (i = 0; i < alias_count; i++)
+        if (strcmp(alias_text[i], buf) == 0) { memcpy(buf, alias_name[i], n); return; }
+    if (alias_count == MAXALIAS || n >= 64) return;
+    alias_text[alias_count] = strdup(buf);
+    alias_name[alias_count] = calloc(n + 1, 1);
+    for (k = alias_per_length[n]++, i = 0; i < n; i++, k /= 31) alias_name[alias_count][i] = (char)(1 + k % 31);
+    memcpy(buf, alias_name[alias_count++], n);
+}
+
 static char *trim(char *s)
 {
     char *e;
@@ -74,7 +106,7 @@ static int find(const char *text, long len, const char *section, const char *key
     return 1;
 }
 
-int GetPrivateProfileString(const char *section, const char *key, const char *def, char *out, int size, const char *path)
+static int get(const char *section, const char *key, const char *def, char *out, int size, const char *path)
 {
     long len, start, end, valpos;
     char *text = load(path, &len), value[4096];
@@ -93,7 +125,7 @@ int GetPrivateProfileString(const char *section, const char *key, const char *de
     return (int)strlen(out);
 }
 
-int WritePrivateProfileString(const char *section, const char *key, const char *value, const char *path)
+static int put(const char *section, const char *key, const char *value, const char *path)
 {
     long len, start, end, valpos;
     char *text, *line;
@@ -117,4 +149,18 @@ int WritePrivateProfileString(const char *section, const char *key, const char *
     free(text);
     free(line);
     return 1;
+}
+
+int GetPrivateProfileString(char *section, char *key, char *def, char *out, int size, char *path)
+{
+    int n = get(unalias(section), unalias(key), unalias(def), out, size, unalias(path));
+    alias(section); alias(key); alias(def); alias(path);
+    return n;
+}
+
+int WritePrivateProfileString(char *section, char *key, char *value, char *path)
+{
+    int ok = put(unalias(section), unalias(key), unalias(value), unalias(path));
+    alias(section); alias(key); alias(value); alias(path);
+    return ok;
 }
