@@ -102,7 +102,7 @@ Namespace ScriptHost
 
         Private Sub Report(ex As Exception)
             Errors.Add(ex)
-            Print("error: " & ex.GetType().Name & ": " & ex.Message & If(Environment.GetEnvironmentVariable("HOST_TRACE") <> "", ex.StackTrace, ""))
+            Print("error: " & ex.GetType().Name & ": " & ex.Message)
         End Sub
 
         Private Sub Frame()
@@ -263,6 +263,7 @@ Namespace ScriptHost
 
         Private Sub WriteIni(file As String, section As String, key As String, value As String)
             Dim path = IO.Path.Combine(Environment.CurrentDirectory, file)
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
             Dim lines = If(IO.File.Exists(path), IO.File.ReadAllLines(path).ToList(), New List(Of String))
             Dim inSec = False, found = -1, i = 0
             For i = 0 To lines.Count - 1
