@@ -3,24 +3,60 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Runs the mod in the stand-in host as the README's start command does, in a fresh game folder.
+''' Runs the mod in the stand-in host as the README's start command does, in a fresh game folder
+''' holding the mod's shipped files.
 ''' </summary>
 Public Class Game
+    Implements IDisposable
+
     Public ReadOnly Host As ScriptHost.Host
     Public ReadOnly Folder As String
 
-    Public Sub New(ParamArray settings() As String)
+    Public Sub New(Optional prepare As Action(Of Game) = Nothing)
         Folder = IO.Path.Combine(IO.Path.GetTempPath(), "game-" & Guid.NewGuid().ToString("N"))
         Host = New ScriptHost.Host(Folder)
-        For Each line In settings
-            Host.Run("ini scripts/settings.ini " & line)
+        Dim shipped As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Game).Assembly.Location), "scripts")
+        For Each f In IO.Directory.GetFiles(shipped, "*", IO.SearchOption.AllDirectories)
+            Dim target As String = IO.Path.Combine(Folder, "scripts", f.Substring(shipped.Length + 1))
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(target))
+            IO.File.Copy(f, target)
         Next
+        Run("ini scripts/settings.ini ToggleKey Menu F5")
+        If prepare IsNot Nothing Then prepare(Me)
         Host.Load(GetType(AnimationScript).Assembly)
         ' The first run shows the welcome overlay, which Back leaves.
-        Host.Run("wait 400", "key Back", "wait 300")
+        Run("wait 400", "key Back", "wait 300")
     End Sub
 
-    Public Function Ini(file As String, section As String, key As String) As String
-        Return New IniFile(IO.Path.Combine(Folder, file), "").ReadString(key, section, "", False)
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Host.Quit()
+    End Sub
+
+    Public Sub Run(ParamArray lines() As String)
+        Host.Run(lines)
+    End Sub
+
+    Public Function Path(file As String) As String
+        Return IO.Path.Combine(Folder, file)
     End Function
+
+    ''' <summary>Reads a value the way the mod writes it (key slot first).</summary>
+    Public Function Ini(file As String, section As String, key As String) As String
+        Return New IniFile(Path(file), "").ReadString(key, section, "", False)
+    End Function
+
+    Public Sub SetIni(file As String, section As String, key As String, value As String)
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(Path(file)))
+        Dim writer As New IniFile(Path(file), "")
+        writer.WriteValue(key, section, value)
+    End Sub
+
+    ''' <summary>Opens the main menu and selects the item at that position.</summary>
+    Public Sub SelectMainItem(index As Integer)
+        Run("key F5", "wait 50")
+        For i = 1 To index
+            Run("key NumPad2")
+        Next
+        Run("key NumPad5", "wait 300")
+    End Sub
 End Class
