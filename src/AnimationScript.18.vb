@@ -139,15 +139,15 @@ Partial Public Class AnimationScript
 
         Partial Private Class DebrisSpawn
             ''' <summary>
-            ''' The spike rises from 2.2 below pPosition (two pulses), leaning away from the
-            ''' owner's AlertPosition, and stays out for durationMs.
+            ''' The spike grows 2.2 (two pulses) from pPosition, leaning away from the owner's
+            ''' AlertPosition, and stays out for durationMs.
             ''' </summary>
             Public Sub New(pPosition As Vector3, pOwner As PedController)
                 owner = pOwner
-                targetPosition = pPosition
+                position = pPosition
                 direction = Vector3.Normalize(Vector3.WorldUp * 3.0F + pPosition - pOwner.AlertPosition)
                 rightDirection = Vector3.Normalize(direction + Vector3.RelativeRight * 0.3F)
-                position = pPosition - direction * 2.2F
+                targetPosition = pPosition + direction * 2.2F
                 markerSize = New Vector3(0.15F, 0.15F, 1.0F)
                 shade = AnimationScript.randomGenerator.Next(20, 60)
                 durationMs = 1000

@@ -1051,7 +1051,7 @@ Public Class RagdollController
 
                         Else
                             'Speed & checkpoint sync for flight
-                            Dim animTime As Double = THelper.anim_getAnimTime(PlayerPed, PushAnimDict, CStr(PushAnimSyncValue))
+                            Dim animTime As Double = THelper.anim_getAnimTime(PlayerPed, PushAnimDict, PushAnimName)
                             ' Between 0.058 and 0.082 of the anim, it slows to 0.35 and a
                             ' ragdolled ped is pulled toward a point behind and right of the
                             ' player. Outside the window the normal speed returns.
