@@ -59,4 +59,15 @@ Public Class Game
         Next
         Run("key NumPad5", "wait 300")
     End Sub
+
+    ''' <summary>Does what a licensed reply does: renames the main menu's locked item to the unlocked one.</summary>
+    Public Sub Unlock()
+        AnimationScript.MainMenu.CurrentPage.findItem(AnimNames.MainItem7Key).name = AnimNames.ek
+    End Sub
+
+    ''' <summary>Puts on the first suit of the suits menu (the default one unless the test wrote others), closes the menu.</summary>
+    Public Sub WearSuit()
+        SelectMainItem(1)
+        Run("key NumPad5", "wait 300", "key F5", "wait 50")
+    End Sub
 End Class
