@@ -167,6 +167,7 @@ Partial Public Class AnimationScript
         End If
         If suit Is Nothing Then Exit Sub
 
+        SuitLibrary.KeepPlayerModel()
         If suit.HasModelName Then
             Dim model As Model = suit.LoadModel()
             Dim startT As Date = Now

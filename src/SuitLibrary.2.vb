@@ -2,7 +2,10 @@ Partial Public Class SuitLibrary
 
     Public Sub New()
         Suits = New List(Of Suit)
-        ' Made while the player wears their own model, which RemoveSuit restores.
+    End Sub
+
+    ' Kept when a suit is put on, so that RemoveSuit restores the player's own model.
+    Public Shared Sub KeepPlayerModel()
         modelBase = GTA.Game.Player.Character.Model
     End Sub
 
