@@ -154,11 +154,11 @@ Partial Public Class AnimationScript
                         ForceReset = True
                         ' The anchor sits half a unit back from the wall along the facing
                         ' direction; hanging pulls the ped toward it.
-                        AnchorPoint = hit.HitCoords - (BlastDirection * 0.5F)
+                        AnchorPoint = ledgeHit - (BlastDirection * 0.5F)
 
                         THelper.stopPedPlayingUpperAnim(Ped, 2)
                     End If
-                    topPoint = hit.HitCoords
+                    topPoint = ledgeHit
                 Else
                     ' Losing the ledge while attached releases it; if up is held, a crouch,
                     ' blocker or busy target starts a launch, otherwise a landing on top is

@@ -46,6 +46,8 @@ Partial Public Class AnimationScript
             StepCount = -1
             AbortDistance = 1
             SpeedMultiplier = 15
+            ' No chase has run yet: the first TryMoveTowardTarget opens its 2000 ms window.
+            IsResetRequested = True
 
             IdleAnimName = "suit@run"
             IdleAnimDict = "run"

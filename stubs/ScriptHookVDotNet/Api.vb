@@ -226,7 +226,7 @@ Namespace GTA
                 Return S.Velocity
             End Get
             Set(value As Vector3)
-                S.Velocity = value
+                S.Velocity = value : S.Driven = True
             End Set
         End Property
         Public WriteOnly Property MaxSpeed As Single
@@ -311,10 +311,10 @@ Namespace GTA
             Return entity IsNot Nothing AndAlso entity.Exists() AndAlso Exists() AndAlso Position.DistanceTo(entity.Position) < 1.2
         End Function
         Public Sub ApplyForce(direction As Vector3)
-            S.Velocity += direction
+            S.Velocity += direction : S.Driven = True
         End Sub
         Public Sub ApplyForce(direction As Vector3, rotation As Vector3)
-            S.Velocity += direction
+            S.Velocity += direction : S.Driven = True
         End Sub
         Public Sub AttachTo(entity As Entity, boneIndex As Integer)
             AttachTo(entity, boneIndex, Vector3.Zero, Vector3.Zero)
@@ -418,7 +418,7 @@ Namespace GTA
         End Property
         Public ReadOnly Property IsFalling As Boolean
             Get
-                Return IsInAir AndAlso S.Velocity.Z < -1
+                Return IsInAir AndAlso S.Falling AndAlso S.Velocity.Z < -1
             End Get
         End Property
         ' The stand-in world has no climbing, vaulting, getting up, entering vehicles or melee.

@@ -301,6 +301,10 @@ Namespace ScriptHost
                 Next
                 Print(String.Join(" ", parts))
             Next
+            For Each r In Ropes
+                Print("state: rope " & r.Key & " tied=" & String.Join(",", r.Value))
+            Next
+            If ScriptCam.HasValue Then Print("state: script camera pos=" & ScriptCam.Value.ToString().Replace(" ", ","))
         End Sub
 
         Public Shared Function Main(args As String()) As Integer

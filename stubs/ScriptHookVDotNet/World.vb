@@ -20,6 +20,9 @@ Namespace ScriptHost
         Public AttachedTo, AttachBone As Integer, AttachOffset, AttachRotation As Vector3
         Public Visible As Boolean = True, Alpha As Integer = 255, Frozen As Boolean, Collision As Boolean = True, Gravity As Boolean = True
         Public CanRagdoll As Boolean = True, RagdollUntil As DateTime
+        ' Driven: a script set or pushed the velocity this frame (the ped's own motion waits). Falling: the ped
+        ' dropped by gravity in its last frame, as in the game's fall (a ped the script drives is not falling).
+        Public Driven, Falling As Boolean
         Public Vehicle, Seat, LastDamager As Integer
         Public Weapon As WeaponHash = WeaponHash.Unarmed
         Public Clipset As String, RunTarget, LookAt As Vector3?
@@ -43,7 +46,8 @@ Namespace ScriptHost
         Friend Shared ReadOnly Rnd As New Random()
         Friend Shared ReadOnly ModelSizes As New Dictionary(Of Integer, Vector3)
         Public ReadOnly Property Entities As New List(Of EntityState)
-        Friend Ropes As New Dictionary(Of Integer, List(Of Integer))
+        ' Ropes by handle: the entities tied to each.
+        Public ReadOnly Ropes As New Dictionary(Of Integer, List(Of Integer))
         Private nextHandle As Integer = PlayerHandle, nextRope As Integer
         Friend WantedLevel As Integer, FadedOut As Boolean, CamShake As String, CamRelativeHeading As Single, Aim As Vector3?
         Friend Subtitle As ScreenItem, Notes As New List(Of ScreenItem), Help As New List(Of String), Texts As New List(Of String)
@@ -120,9 +124,24 @@ Namespace ScriptHost
                     Else
                         e.Velocity = Vector3.Normalize(d) * 5 : e.Rotation = New Vector3(0, 0, DirectionHeading(d))
                     End If
+                ElseIf e.Kind = "ped" Then
+                    ' A ped's own motion: in the air it falls, on the ground it stands (the player walks by the move controls).
+                    Dim air = HeightAboveGround(e) > 0.01
+                    e.Falling = air AndAlso e.Gravity AndAlso Not e.Driven
+                    If e.Falling Then
+                        e.Velocity -= New Vector3(0, 0, 9.8F * dt)
+                    ElseIf Not air AndAlso Not e.Driven AndAlso e.RagdollUntil <= Now Then
+                        e.Velocity = If(e.Handle = PlayerHandle, Walk(), Vector3.Zero)
+                    End If
                 End If
+                e.Driven = False
                 If e.MaxSpeed > 0 AndAlso e.Velocity.Length() > e.MaxSpeed Then e.Velocity = Vector3.Normalize(e.Velocity) * e.MaxSpeed
+                Dim before = e.Position
                 e.Position += e.Velocity * dt
+                ' A ped does not walk into a wall: a step that takes it into a box from outside keeps only its height change.
+                If e.Kind = "ped" AndAlso Not InBox(before) AndAlso InBox(New Vector3(e.Position.X, e.Position.Y, before.Z)) Then
+                    e.Position = New Vector3(before.X, before.Y, e.Position.Z) : e.Velocity = New Vector3(0, 0, e.Velocity.Z)
+                End If
                 Dim floor = GroundZ(e.Position) + If(e.Kind = "ped", 1, 0)
                 If e.Velocity.Z < 0 AndAlso e.Position.Z < floor Then e.Position = New Vector3(e.Position.X, e.Position.Y, floor) : e.Velocity = New Vector3(e.Velocity.X, e.Velocity.Y, 0)
             Next
@@ -145,6 +164,15 @@ Namespace ScriptHost
             e.Velocity = p.Velocity
         End Sub
 
+        ' The player's walk (1.5 m/s) by the held move controls (32-35: up, down, left, right), relative to the camera.
+        Private Function Walk() As Vector3
+            Dim f = CamDirection()
+            f.Z = 0
+            f = Vector3.Normalize(f)
+            Dim K = Function(id As Integer) If(Controls.Contains(id), 1.0F, 0F)
+            Return Vector3.Normalize(f * (K(32) - K(33)) + New Vector3(f.Y, -f.X, 0) * (K(35) - K(34))) * 1.5F
+        End Function
+
         ' Ground: the plane z = 0 and the tops of the box props (walls) under a point.
         Friend Function GroundZ(pos As Vector3) As Single
             Dim z As Single = 0
@@ -153,6 +181,11 @@ Namespace ScriptHost
                 If b.Size <> Vector3.Zero AndAlso top <= pos.Z + 0.01 AndAlso top > z AndAlso System.Math.Abs(pos.X - b.Position.X) <= b.Size.X / 2 AndAlso System.Math.Abs(pos.Y - b.Position.Y) <= b.Size.Y / 2 Then z = top
             Next
             Return z
+        End Function
+
+        ' A ped's centre over a box's footprint with its body (feet 1 below, head 0.8 above) across the box's height.
+        Private Function InBox(p As Vector3) As Boolean
+            Return Entities.Any(Function(b) b.Size <> Vector3.Zero AndAlso b.Collision AndAlso System.Math.Abs(p.X - b.Position.X) < b.Size.X / 2 AndAlso System.Math.Abs(p.Y - b.Position.Y) < b.Size.Y / 2 AndAlso p.Z - 1 < b.Position.Z + b.Size.Z / 2 - 0.01 AndAlso p.Z + 0.8 > b.Position.Z - b.Size.Z / 2)
         End Function
 
         Friend Function HeightAboveGround(s As EntityState) As Single
@@ -274,6 +307,17 @@ Namespace ScriptHost
             Return pivot - Vector3.Normalize(dir) * 3 + New Vector3(0, 0, 0.3)
         End Function
 
+        ' Script cameras by handle (their positions); RENDER_SCRIPT_CAMS shows the last one created instead of the gameplay camera.
+        Friend ScriptCams As New Dictionary(Of Integer, Vector3), nextCam As Integer, RenderScriptCams As Boolean
+
+        ' The shown script camera's position, Nothing while the gameplay camera is shown.
+        Public ReadOnly Property ScriptCam As Vector3?
+            Get
+                If RenderScriptCams AndAlso ScriptCams.Count > 0 Then Return ScriptCams(ScriptCams.Keys.Max())
+                Return Nothing
+            End Get
+        End Property
+
         Friend Function CamDirection() As Vector3
             Return If(Aim.HasValue, Vector3.Normalize(Aim.Value - CamPosition()), Rotate(Vector3.RelativeFront, Ent(PlayerHandle).Rotation))
         End Function
@@ -351,8 +395,8 @@ Namespace ScriptHost
                 Case Hash.SET_ENTITY_COORDS, Hash.SET_ENTITY_COORDS_NO_OFFSET : e.Position = V(1)
                 Case Hash.SET_ENTITY_ROTATION : e.Rotation = V(1)
                 Case Hash.SET_ENTITY_HEADING : e.Rotation = New Vector3(e.Rotation.X, e.Rotation.Y, F(1))
-                Case Hash.SET_ENTITY_VELOCITY : e.Velocity = V(1)
-                Case Hash.APPLY_FORCE_TO_ENTITY : e.Velocity += If(I(9) <> 0, Rotate(V(2), e.Rotation), V(2))
+                Case Hash.SET_ENTITY_VELOCITY : e.Velocity = V(1) : e.Driven = True
+                Case Hash.APPLY_FORCE_TO_ENTITY : e.Velocity += If(I(9) <> 0, Rotate(V(2), e.Rotation), V(2)) : e.Driven = True
                 Case Hash.SET_ENTITY_MAX_SPEED : e.MaxSpeed = F(1)
                 Case Hash.SET_ENTITY_VISIBLE : e.Visible = I(1) <> 0
                 Case Hash.SET_ENTITY_ALPHA : e.Alpha = I(1)
@@ -385,6 +429,10 @@ Namespace ScriptHost
                     Dim t = Ent(I(1))
                     Return t IsNot Nothing AndAlso Not Raycast(e.Position, t.Position, 0, IntersectOptions.Map, Wrap(e)).DitHitAnything
                 Case Hash.GET_CLOSEST_FIRE_POS : Return False
+                Case Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS
+                    Dim r = Raycast(V(0), V(3), 0, IntersectOptions.Everything, Wrap(Ent(I(9))))
+                    Dim t = If(r.DitHitEntity, Ent(r.HitEntity.Handle), Nothing)
+                    If t IsNot Nothing Then t.Health -= I(6) : t.LastDamager = I(9)
                 Case Hash.SET_PED_COMPONENT_VARIATION : e.Components(I(1)) = {I(2), I(3), I(4)}
                 Case Hash.GET_PED_DRAWABLE_VARIATION, Hash.GET_PED_TEXTURE_VARIATION
                     Dim c As Integer() = Nothing
@@ -399,6 +447,12 @@ Namespace ScriptHost
                     If Ropes.ContainsKey(I(0)) Then Ropes(I(0)).Add(I(1)) : If hash = Hash.ATTACH_ENTITIES_TO_ROPE Then Ropes(I(0)).Add(I(2))
                 Case Hash.GET_HASH_KEY : Return Joaat(S(0))
                 Case Hash.GET_GAMEPLAY_CAM_COORD : Return CamPosition()
+                Case Hash.CREATE_CAM
+                    nextCam += 1 : ScriptCams(nextCam) = CamPosition()
+                    Return nextCam
+                Case Hash.SET_CAM_COORD : If ScriptCams.ContainsKey(I(0)) Then ScriptCams(I(0)) = V(1)
+                Case Hash.DESTROY_CAM : ScriptCams.Remove(I(0))
+                Case Hash.RENDER_SCRIPT_CAMS : RenderScriptCams = CBool(Arg(0))
                 Case Hash.GET_GAMEPLAY_CAM_ROT : Return DirectionRotation(CamDirection())
             End Select
             Return Nothing
