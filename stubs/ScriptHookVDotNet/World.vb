@@ -48,7 +48,9 @@ Namespace ScriptHost
         Public ReadOnly Property Entities As New List(Of EntityState)
         ' Ropes by handle: the entities tied to each.
         Public ReadOnly Ropes As New Dictionary(Of Integer, List(Of Integer))
-        Private nextHandle As Integer = PlayerHandle, nextRope As Integer
+        ' Handles are never reused, not even by a later host in the same process.
+        Private Shared nextHandle As Integer = PlayerHandle + 1
+        Private nextRope As Integer
         Friend WantedLevel As Integer, FadedOut As Boolean, CamShake As String, CamRelativeHeading As Single, Aim As Vector3?
         Friend Subtitle As ScreenItem, Notes As New List(Of ScreenItem), Help As New List(Of String), Texts As New List(Of String)
         Public ReadOnly Property Drawn As New List(Of String)
@@ -72,8 +74,8 @@ Namespace ScriptHost
 
         Friend Function Create(kind As String, model As Integer, pos As Vector3, heading As Single) As EntityState
             Dim hp = If(kind = "ped", 200, 1000)
-            Dim s As New EntityState With {.Handle = nextHandle, .Kind = kind, .Model = model, .Position = pos, .Rotation = New Vector3(0, 0, heading), .Health = hp, .MaxHealth = hp}
-            nextHandle += 1
+            Dim s As New EntityState With {.Handle = If(Entities.Count = 0, PlayerHandle, nextHandle), .Kind = kind, .Model = model, .Position = pos, .Rotation = New Vector3(0, 0, heading), .Health = hp, .MaxHealth = hp}
+            If s.Handle <> PlayerHandle Then nextHandle += 1
             If Not ModelSizes.ContainsKey(model) Then ModelSizes(model) = If(kind = "ped", New Vector3(0.6, 0.6, 1.8), If(kind = "vehicle", New Vector3(2, 4.5, 1.5), New Vector3(1, 1, 1)))
             Entities.Add(s)
             Return s
