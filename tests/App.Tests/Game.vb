@@ -30,6 +30,8 @@ Public Class Game
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Host.Quit()
+        Environment.CurrentDirectory = IO.Path.GetTempPath()
+        IO.Directory.Delete(Folder, True)
     End Sub
 
     Public Sub Run(ParamArray lines() As String)
