@@ -23,7 +23,7 @@ Public Class AiTests
             g.SetIni("scripts/settings.ini", "File", "Action_" & a, g.Path(Suit).ToLower())
             g.SetIni("scripts/settings.ini", "Request", "Action_" & a, "1")
         Next
-        Seen(g, 2000, Function() Items().Count = actions.Length)
+        g.Seen(2000, Function() Items().Count = actions.Length)
         Return Items()
     End Function
 
@@ -72,25 +72,15 @@ Public Class AiTests
         Return HandleOf(Invoke(ai, "FindTargetFor", New GTA.Ped(victim.Handle)))
     End Function
 
-    ''' <summary>True when the check holds on some frame within ms.</summary>
-    Private Shared Function Seen(g As Game, ms As Integer, check As Func(Of Boolean)) As Boolean
-        Dim [end] = Now.AddMilliseconds(ms)
-        Do
-            If check() Then Return True
-            g.Run("ticks 1")
-        Loop While Now < [end]
-        Return False
-    End Function
-
     <Fact>
     Public Sub SecondActionEnemyChasesAndHurtsThePlayer()
         Using g = Suited()
             Dim ai = Request(g, "second").Single()
             Dim enemy = PedOf(g, ai)
             Assert.Equal(New GTA.Model("mp_m_freemode_01").Hash, enemy.Model)
-            Assert.True(Seen(g, 10000, Function() enemy.Position.DistanceTo(g.Host.Player.Position) < 6))
+            Assert.True(g.Seen(10000, Function() enemy.Position.DistanceTo(g.Host.Player.Position) < 6))
             Dim aimed = False
-            Assert.True(Seen(g, 30000, Function()
+            Assert.True(g.Seen(30000, Function()
                                            aimed = aimed OrElse HandleOf(Field(Field(ai, "Controller"), "Target")) = Host.PlayerHandle
                                            Return aimed AndAlso g.Host.Player.Health < 200
                                        End Function))
@@ -105,8 +95,8 @@ Public Class AiTests
             g.Run("aim 0 -10 1", "spawn ped 0 14 1")
             Dim victim = g.Host.Entities.Last()
             Dim ai = Request(g, "third").Single()
-            Assert.True(Seen(g, 3000, Function() HandleOf(Field(ai, "CurrentTarget")) = victim.Handle))
-            Assert.True(Seen(g, 30000, Function() victim.Health < 200))
+            Assert.True(g.Seen(3000, Function() HandleOf(Field(ai, "CurrentTarget")) = victim.Handle))
+            Assert.True(g.Seen(30000, Function() victim.Health < 200))
             Assert.Empty(g.Host.Errors)
         End Using
     End Sub
@@ -119,7 +109,7 @@ Public Class AiTests
             Dim ais = Request(g, "first", "second")
             PedOf(g, ais(1)).Health = 30
             Dim dead = Function(ai As Object) PedOf(g, ai).Health <= 0
-            Assert.True(Seen(g, 30000, Function() ais.Any(dead)))
+            Assert.True(g.Seen(30000, Function() ais.Any(dead)))
             g.Run("ticks 2")
             For Each ai In ais
                 Assert.Equal(Not dead(ai), Items().Contains(ai) AndAlso InGroup(ai, If(ai Is ais(0), "loadedMods", "modsToRemove")))

@@ -38,6 +38,16 @@ Public Class Game
         Host.Run(lines)
     End Sub
 
+    ''' <summary>True when the check holds on some frame within ms.</summary>
+    Public Function Seen(ms As Integer, check As Func(Of Boolean)) As Boolean
+        Dim [end] = Now.AddMilliseconds(ms)
+        Do
+            If check() Then Return True
+            Run("ticks 1")
+        Loop While Now < [end]
+        Return False
+    End Function
+
     Public Function Path(file As String) As String
         Return IO.Path.Combine(Folder, file)
     End Function

@@ -26,16 +26,6 @@ Public Class PowerTests
         g.Run("controldown INPUT_RELOAD", "wait 400", "controlup INPUT_RELOAD")
     End Sub
 
-    ''' <summary>True when the check holds on some frame within ms.</summary>
-    Private Shared Function Seen(g As Game, ms As Integer, check As Func(Of Boolean)) As Boolean
-        Dim [end] = Now.AddMilliseconds(ms)
-        Do
-            If check() Then Return True
-            g.Run("ticks 1")
-        Loop While Now < [end]
-        Return False
-    End Function
-
     <Fact>
     Public Sub ContextControlCyclesThePowerShowsAndSavesIt()
         Using g = Armed(1, False)
@@ -50,7 +40,7 @@ Public Class PowerTests
     Public Sub EatHeadPullsTheVictimInAndBitesIt()
         Using g = Armed(0)
             Release(g)
-            Assert.True(Seen(g, 1500, Function() Victim(g).Health <= 0))
+            Assert.True(g.Seen(1500, Function() Victim(g).Health <= 0))
             Assert.NotEqual(0, Victim(g).AttachedTo)
             Assert.True(g.Host.Player.MaxHealth > 200)
             Assert.Empty(g.Host.Errors)
@@ -62,9 +52,9 @@ Public Class PowerTests
         Using g = Armed(1)
             Release(g)
             Dim throwing = Function() g.Host.Player.IsPlaying(AnimNames.ThrowPlayDict, AnimNames.ThrowPlayClip)
-            Assert.True(Seen(g, 1000, throwing))
-            Assert.True(Seen(g, 1000, Function() Victim(g).Health < 200 AndAlso Victim(g).Position.Y > 7))
-            Assert.True(Seen(g, 1500, Function() Not throwing()))
+            Assert.True(g.Seen(1000, throwing))
+            Assert.True(g.Seen(1000, Function() Victim(g).Health < 200 AndAlso Victim(g).Position.Y > 7))
+            Assert.True(g.Seen(1500, Function() Not throwing()))
             Assert.Empty(g.Host.Errors)
         End Using
     End Sub
@@ -73,8 +63,8 @@ Public Class PowerTests
     Public Sub GroundSpikesImpaleAndThrowTheVictim()
         Using g = Armed(2)
             Release(g)
-            Assert.True(Seen(g, 1000, Function() Victim(g).AttachedTo <> 0 AndAlso Victim(g).Position.Z > 2))
-            Assert.True(Seen(g, 1500, Function() Victim(g).Health <= 0 AndAlso Victim(g).AttachedTo = 0))
+            Assert.True(g.Seen(1000, Function() Victim(g).AttachedTo <> 0 AndAlso Victim(g).Position.Z > 2))
+            Assert.True(g.Seen(1500, Function() Victim(g).Health <= 0 AndAlso Victim(g).AttachedTo = 0))
             Assert.Empty(g.Host.Errors)
         End Using
     End Sub
@@ -83,8 +73,8 @@ Public Class PowerTests
     Public Sub JumpLaunchesThePlayerWhoComesBackDown()
         Using g = Armed(0, False)
             g.Run("control INPUT_JUMP")
-            Assert.True(Seen(g, 1000, Function() g.Host.Player.Position.Z > 5))
-            Assert.True(Seen(g, 3000, Function() g.Host.Player.Position.Z < 1.1))
+            Assert.True(g.Seen(1000, Function() g.Host.Player.Position.Z > 5))
+            Assert.True(g.Seen(3000, Function() g.Host.Player.Position.Z < 1.1))
             Assert.Empty(g.Host.Errors)
         End Using
     End Sub
@@ -111,7 +101,7 @@ Public Class PowerTests
         Using g = Armed(0)
             Victim(g).Health = 5000
             Release(g)
-            Assert.True(Seen(g, 1500, Function() Victim(g).Health < 5000 AndAlso Victim(g).AttachedTo = 0))
+            Assert.True(g.Seen(1500, Function() Victim(g).Health < 5000 AndAlso Victim(g).AttachedTo = 0))
             g.Run("wait 500")
             Assert.Equal(0, Victim(g).AttachedTo)
             Assert.True(Victim(g).Health > 0)
@@ -124,7 +114,7 @@ Public Class PowerTests
     Public Sub ReleaseWithoutATargetStartsNothing(cycles As Integer, dict As String, clip As String)
         Using g = Armed(cycles, False)
             Release(g)
-            Assert.False(Seen(g, 500, Function() g.Host.Player.IsPlaying(dict, clip)))
+            Assert.False(g.Seen(500, Function() g.Host.Player.IsPlaying(dict, clip)))
         End Using
     End Sub
 
@@ -132,7 +122,7 @@ Public Class PowerTests
     Public Sub NoLaunchFromTheAir()
         Using g = Armed(0, False)
             g.Run("player 0 0 10", "ticks 2", "control INPUT_JUMP")
-            Assert.False(Seen(g, 400, Function() g.Host.Player.Position.Z > 10.05))
+            Assert.False(g.Seen(400, Function() g.Host.Player.Position.Z > 10.05))
         End Using
     End Sub
 End Class
