@@ -163,11 +163,11 @@ Partial Public Class AnimationScript
                         LastLook = Now
                     End If
 
-                    flatDistance = Controller.Ped.Position.DistanceTo2D(target.Position)
+                    If Exists(target) Then flatDistance = Controller.Ped.Position.DistanceTo2D(target.Position)
 
                     ' The ray starts 2 units ahead of the ped toward MoveTarget and ignores the
                     ' ped itself.
-                    ray = World.Raycast(
+                    If Exists(target) Then ray = World.Raycast(
                         Controller.Ped.Position + direction * 2.0F,
                         target.Position,
                         IntersectOptions.Everything,
@@ -176,8 +176,9 @@ Partial Public Class AnimationScript
 
                     ' Sight needs a horizontal distance under 75 and any of: an unblocked ray, a
                     ' ray stopped by the target or something attached to it, or the native
-                    ' line-of-sight check.
-                    hasLineOfSight = flatDistance < 75 AndAlso
+                    ' line-of-sight check. With no target (a covering ped heading for its cover
+                    ' point) MoveTarget counts as in sight.
+                    hasLineOfSight = Not Exists(target) OrElse flatDistance < 75 AndAlso
                         (
                             (Not ray.DitHitAnything OrElse entityIs(ray.HitEntity, target)) OrElse
                             (Exists(ray.HitEntity) AndAlso ray.HitEntity.IsAttachedTo(target)) OrElse
@@ -203,7 +204,7 @@ Partial Public Class AnimationScript
 
                             Controller.Ped.Velocity *= 0.1F
 
-                            Controller.TryGrab(target.Position.Around(3.0F), Nothing, True)
+                            If Exists(target) Then Controller.TryGrab(target.Position.Around(3.0F), Nothing, True)
                         End If
 
                         If Controller.AnimationMode = 0 AndAlso Controller.ActionCode = 0 Then
@@ -274,7 +275,7 @@ Partial Public Class AnimationScript
 
                 Controller.ForwardSpeed = Cooldown
 
-                Controller.TryMoveTowardTarget(target.Position)
+                Controller.TryMoveTowardTarget(If(Exists(target), target.Position, MoveTarget))
             Else
                 Controller.ResetChase()
             End If

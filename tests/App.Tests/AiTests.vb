@@ -7,13 +7,13 @@ Public Class AiTests
     Private Const Suit As String = "scripts/App/suits/stone.ini"
     Private Const Any As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static
 
-    Private Shared Function Suited() As Game
+    Private Shared Function Suited(Optional wear As Boolean = True) As Game
         Dim g As New Game(Sub(x)
                               x.SetIni(Suit, AnimNames.ᥛᙆ, AnimNames.ᥳᙆ, "mp_m_freemode_01")
                               x.SetIni(Suit, AnimNames.ᥡᙆ, AnimNames.ᥟᙆ, "Stone")
                           End Sub)
         g.Unlock()
-        g.WearSuit()
+        If wear Then g.WearSuit()
         Return g
     End Function
 
@@ -97,6 +97,21 @@ Public Class AiTests
             Dim ai = Request(g, "third").Single()
             Assert.True(g.Seen(3000, Function() HandleOf(Field(ai, "CurrentTarget")) = victim.Handle))
             Assert.True(g.Seen(30000, Function() victim.Health < 200))
+            Assert.Empty(g.Host.Errors)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ThirdActionWithNobodyAliveHeadsForItsCoverPoint()
+        Using g = Suited(False)
+            ' The player is dead and nobody else is near: the AI has no living target.
+            g.Host.Player.Health = 0
+            Dim ai = Request(g, "third").Single()
+            Dim cover = Function() DirectCast(Field(ai, "CoverPoint"), GTA.Math.Vector3)
+            Assert.True(g.Seen(3000, Function() cover() <> GTA.Math.Vector3.Zero))
+            Dim start = PedOf(g, ai).Position.DistanceTo2D(cover())
+            g.Run("wait 3000")
+            Assert.True(PedOf(g, ai).Position.DistanceTo2D(cover()) < start - 5)
             Assert.Empty(g.Host.Errors)
         End Using
     End Sub
