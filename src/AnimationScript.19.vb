@@ -108,8 +108,13 @@ Partial Public Class AnimationScript
             Case AnimNames.MainItem5Key
                 If currentTab IsNot Nothing Then CyclePower()
             Case AnimNames.MainItem6Key
-                _menuConfig.UpdateLatestVersion()
-                UI.ShowSubtitle(menuTitle & " / " & _menuConfig.latestVersion)
+                Try
+                    _menuConfig.UpdateLatestVersion()
+                    UI.ShowSubtitle(menuTitle & " / " & _menuConfig.latestVersion)
+                Catch ex As Exception
+                    THelper.logMsg(_menuConfig._modTitle & " / " & ex.Message, True, True, False, "", 0)
+                    THelper.showMessage(ex.Message, _menuConfig._modTitle, False, "", True)
+                End Try
             Case AnimNames.MainItem7Key
                 _menuConfig.TryLicenseCheck()
             Case AnimNames.OptionSoundKey

@@ -57,6 +57,17 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub FailedUpdateCheckIsShownAndTheMenuStaysUsable()
+        Using g As New Game()
+            g.SelectMainItem(7)
+            Assert.Contains("notify: Animation Script: Invalid URI", g.Host.Output)
+            g.Run("key NumPad2", "wait 50")
+            Assert.Equal(AnimNames.MainItem7Key, AnimationScript.MainMenu.GetCurrentItem().name)
+            Assert.Empty(g.Host.Errors)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OptionToggledIsSavedAndShownAndBackReturnsToTheMainMenu()
         Using g As New Game()
             Assert.Equal("False", g.Ini(Config, "AutoHeal", "Settings"))
