@@ -674,9 +674,6 @@ Namespace GTA
         Public Shared Sub FadeScreenOut(time As Integer)
             Host.W.FadedOut = True
         End Sub
-        Public Shared Function GetUserInput(windowTitle As WindowTitle, startText As String, maxLength As Integer) As String
-            Return GetUserInput(startText, maxLength)
-        End Function
         Public Shared Function GetUserInput(startText As String, maxLength As Integer) As String
             Dim s = Host.W.TypedAnswer()
             Return If(s.Length > maxLength AndAlso maxLength > 0, s.Substring(0, maxLength), s)
@@ -835,10 +832,6 @@ Namespace GTA
     Public Enum RopeType
         ThickRope = 4
         ThinMetalWire = 5
-    End Enum
-
-    Public Enum WindowTitle
-        FMMC_KEY_TIP8 = 0
     End Enum
 
     Public Enum CameraShake

@@ -1,5 +1,5 @@
 /* Stand-in for the two INI functions of Kernel32 (a Windows DLL) that src/IniFile.vb declares.
-   Built by .ci/run into libKernel32.so beside App.dll, where Mono finds it by that name.
+   Built by the build (Directory.Build.targets) into libKernel32.so beside App.dll, where Mono finds it by that name.
    Windows semantics the mod relies on: default returned when the section or key is missing,
    sections and keys matched without case, created on write, value cut to the buffer size. */
 #include <stdio.h>
