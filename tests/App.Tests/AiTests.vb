@@ -78,11 +78,12 @@ Public Class AiTests
             Dim ai = Request(g, "second").Single()
             Dim enemy = PedOf(g, ai)
             Assert.Equal(New GTA.Model("mp_m_freemode_01").Hash, enemy.Model)
-            Assert.True(g.Seen(10000, Function() enemy.Position.DistanceTo(g.Host.Player.Position) < 6))
-            Dim aimed = False
+            ' Ground spikes may push the player off before the enemy closes in, so each is seen within the whole fight.
+            Dim aimed = False, near = False
             Assert.True(g.Seen(30000, Function()
                                            aimed = aimed OrElse HandleOf(Field(Field(ai, "Controller"), "Target")) = Host.PlayerHandle
-                                           Return aimed AndAlso g.Host.Player.Health < 200
+                                           near = near OrElse enemy.Position.DistanceTo(g.Host.Player.Position) < 6
+                                           Return aimed AndAlso near AndAlso g.Host.Player.Health < 200
                                        End Function))
             Assert.Empty(g.Host.Errors)
         End Using
