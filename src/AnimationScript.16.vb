@@ -520,7 +520,7 @@ Partial Public Class AnimationScript
                                     ' Priority counts those hits and is reset with each new
                                     ' attack.
                                     If Not Exists(Enemy) Then
-                                        Enemy = DirectCast(target, Ped)
+                                        Enemy = TryCast(target, Ped)
                                         Priority = 0
                                     End If
 
@@ -571,9 +571,10 @@ Partial Public Class AnimationScript
             LastHit = Now
             Dim attackCode As Int16
 
-            ' At a TargetDistance of 100 or more only LastHit is restamped, so the current attack
-            ' and its phase count are kept.
-            If TargetDistance >= 100 Then Return
+            ' At a TargetDistance of 100 or more, or with AttackOptions empty until UpdateAttack
+            ' refills it, only LastHit is restamped, so the current attack and its phase count are
+            ' kept.
+            If TargetDistance >= 100 OrElse AttackOptions.Count <= 0 Then Return
 
             Phase = 0
             Priority = 0
@@ -586,8 +587,7 @@ Partial Public Class AnimationScript
 
             [Step] = CShort(randomGenerator.Next(5000, 10000))
 
-            ' Attacks are taken from the front of AttackOptions, which must hold at least one
-            ' entry.
+            ' Attacks are taken from the front of AttackOptions.
             attackCode = CShort(AttackOptions.Item(0))
             AttackOptions.RemoveAt(0)
 

@@ -195,6 +195,43 @@ Public Class AiTests
     End Sub
 
     <Fact>
+    Public Sub MeleeOnAVehicleTargetHitsItWithoutTakingItForAnEnemy()
+        Using g = Suited(False)
+            ' A car within melee reach of the AI (10 ahead of the player) is the target, and melee the attack.
+            Dim ai = Make(g, "Third")
+            g.Run("spawn vehicle 0 14 0 adder")
+            Dim car = New GTA.Vehicle(g.Host.Entities.Last().Handle)
+            GetType(AnimationScript).GetField("stateCounter", Any).SetValue(Nothing, 0S)
+            Invoke(ai, "UpdateAttack", car)
+            Dim current = ai.GetType().GetField("CurrentAttack", Any)
+            current.SetValue(ai, [Enum].Parse(current.FieldType, "melee"))
+            ai.GetType().GetField("LastHit", Any).SetValue(ai, Now)
+            ai.GetType().GetField("Distance", Any).SetValue(ai, 15.0)
+            Invoke(ai, "UpdateAttack", car)
+            Assert.Null(Field(ai, "Enemy"))
+            Assert.Equal(car.Handle, HandleOf(Field(Field(ai, "Controller"), "Target")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnAttackEndingOnAnEmptyBagIsFollowedFromTheRefilledBag()
+        Using g = Suited()
+            g.Run("spawn ped 0 80 1")
+            Dim victim = New GTA.Ped(g.Host.Entities.Last().Handle)
+            Dim ai = Make(g, "Second")
+            GetType(AnimationScript).GetField("stateCounter", Any).SetValue(Nothing, 0S)
+            Invoke(ai, "UpdateAttack", victim)
+            Dim bag = DirectCast(Field(ai, "AttackOptions"), IList)
+            ' The bag's last entry was drawn, then the attack's last phase ends.
+            bag.Clear()
+            ai.GetType().GetField("Phase", Any).SetValue(ai, Field(ai, "Stance"))
+            Invoke(ai, "AdvanceAttack")
+            Invoke(ai, "UpdateAttack", victim)
+            Assert.Equal(7, bag.Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SuperPedBelowZeroIsRevivedInItsGroupAndADeadOneIsDropped()
         Using g = Suited()
             Dim ai = Make(g, "Second")
