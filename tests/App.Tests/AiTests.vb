@@ -166,7 +166,7 @@ Public Class AiTests
     End Sub
 
     <Fact>
-    Public Sub AttackBagYieldsEachAttackAsOftenAsAddedWithItsReach()
+    Public Sub AttackBagYieldsEachAttackAsOftenAsAddedWithItsReachAndIsRefilledOnceEmpty()
         Using g = Suited()
             ' Out of every attack's reach, so the pass fills the bag and draws without attacking.
             g.Run("spawn ped 0 80 1")
@@ -191,6 +191,13 @@ Public Class AiTests
             ai.GetType().GetField("TargetDistance", Any).SetValue(ai, 100.0)
             Invoke(ai, "ChooseNextAttack")
             Assert.Equal(last, Field(ai, "CurrentAttack").ToString())
+            ' In range, an attack whose last phase ends on the empty bag is kept; the next pass refills the bag and draws from it.
+            ai.GetType().GetField("TargetDistance", Any).SetValue(ai, 0.0)
+            ai.GetType().GetField("Phase", Any).SetValue(ai, Field(ai, "Stance"))
+            Invoke(ai, "AdvanceAttack")
+            Assert.Equal(last, Field(ai, "CurrentAttack").ToString())
+            Invoke(ai, "UpdateAttack", victim)
+            Assert.Equal(7, bag.Count)
         End Using
     End Sub
 
@@ -210,24 +217,6 @@ Public Class AiTests
             Invoke(ai, "UpdateAttack", car)
             Assert.Null(Field(ai, "Enemy"))
             Assert.Equal(car.Handle, HandleOf(Field(Field(ai, "Controller"), "Target")))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub AnAttackEndingOnAnEmptyBagIsFollowedFromTheRefilledBag()
-        Using g = Suited()
-            g.Run("spawn ped 0 80 1")
-            Dim victim = New GTA.Ped(g.Host.Entities.Last().Handle)
-            Dim ai = Make(g, "Second")
-            GetType(AnimationScript).GetField("stateCounter", Any).SetValue(Nothing, 0S)
-            Invoke(ai, "UpdateAttack", victim)
-            Dim bag = DirectCast(Field(ai, "AttackOptions"), IList)
-            ' The bag's last entry was drawn, then the attack's last phase ends.
-            bag.Clear()
-            ai.GetType().GetField("Phase", Any).SetValue(ai, Field(ai, "Stance"))
-            Invoke(ai, "AdvanceAttack")
-            Invoke(ai, "UpdateAttack", victim)
-            Assert.Equal(7, bag.Count)
         End Using
     End Sub
 
