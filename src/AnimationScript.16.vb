@@ -518,7 +518,7 @@ Partial Public Class AnimationScript
                                 If CurrentAttack = AIAttacks.melee Then
                                     ' Melee sticks to one Enemy for three successful hits.
                                     ' Priority counts those hits and is reset with each new
-                                    ' attack.
+                                    ' Enemy.
                                     If Not Exists(Enemy) Then
                                         Enemy = TryCast(target, Ped)
                                         Priority = 0
@@ -577,7 +577,8 @@ Partial Public Class AnimationScript
             If TargetDistance >= 100 OrElse AttackOptions.Count <= 0 Then Return
 
             Phase = 0
-            Priority = 0
+            ' The melee hit count runs on across attacks until its Enemy is let go.
+            If Not Exists(Enemy) Then Priority = 0
 
             ' A default of 1 to 5 phases and a Distance of 1 apply unless the attack below
             ' overrides them.

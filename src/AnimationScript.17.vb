@@ -197,7 +197,7 @@ Partial Public Class AnimationScript
 
             For Each Indicator In candidates
                 Try
-                    If Exists(Indicator) AndAlso Indicator.IsAlive AndAlso hasEntityBeenDamagedByEnt(victim, Indicator, 1) Then
+                    If Exists(Indicator) AndAlso Indicator.IsAlive AndAlso isPed(Indicator) AndAlso hasEntityBeenDamagedByEnt(victim, Indicator, 1) Then
                         ' Clears the damage record so the same hit does not select this attacker
                         ' again.
                         clearEntityLastDamageEntity(victim)

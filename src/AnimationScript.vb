@@ -79,8 +79,6 @@ Partial Public Class AnimationScript
     Private currentTab As PedController
     Shared Private pendingActions As New List(Of ActionItem)
     Shared Private modFolderName As String = AnimNames.ModFolder
-    Shared Private spawnedEntities As New List(Of Entity)
-    Shared Private lastSpawnTime As Date
     Shared Private canSpawn As Boolean = True
     Private isVehicleMode As Boolean
     Private cameraMode As Byte

@@ -1,4 +1,5 @@
 Imports System.Reflection
+Imports GTA.Math
 Imports ScriptHost
 Imports Xunit
 
@@ -217,6 +218,43 @@ Public Class AiTests
             Invoke(ai, "UpdateAttack", car)
             Assert.Null(Field(ai, "Enemy"))
             Assert.Equal(car.Handle, HandleOf(Field(Field(ai, "Controller"), "Target")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EachSuperPedLooksForTheNearestTargetAroundItselfNeverItself()
+        Using g = Suited(False)
+            Dim one = Make(g, "Third"), two = Make(g, "Third")
+            PedOf(g, one).Position = New Vector3(50, 50, 1)
+            PedOf(g, two).Position = New Vector3(52, 50, 1)
+            Dim nearest = Function(ai As Object) HandleOf(Invoke(ai, "FindNearestTarget", GTA.GameplayCamera.Position, 200.0, True, False))
+            ' The second asks within a second of the first.
+            Assert.Equal(Ped(two).Handle, nearest(one))
+            Assert.Equal(Ped(one).Handle, nearest(two))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MeleeLetsGoOfItsEnemyAfterThreeHitsOverOnePhaseAttacks()
+        Using g = Suited(False)
+            ' Out of reach while the bag is filled, then within melee reach (10 ahead of the AI).
+            Dim ai = Make(g, "Third")
+            g.Run("spawn ped 0 80 1")
+            Dim victim = New GTA.Ped(g.Host.Entities.Last().Handle)
+            GetType(AnimationScript).GetField("stateCounter", Any).SetValue(Nothing, 0S)
+            Invoke(ai, "UpdateAttack", victim)
+            victim.Position = New Vector3(0, 14, 1)
+            Dim current = ai.GetType().GetField("CurrentAttack", Any)
+            For hit = 1 To 3
+                Assert.Equal(If(hit = 1, 0, victim.Handle), HandleOf(Field(ai, "Enemy")))
+                current.SetValue(ai, [Enum].Parse(current.FieldType, "melee"))
+                ai.GetType().GetField("Stance", Any).SetValue(ai, CByte(1))
+                ai.GetType().GetField("Phase", Any).SetValue(ai, CByte(0))
+                ai.GetType().GetField("LastHit", Any).SetValue(ai, Now)
+                ai.GetType().GetField("Distance", Any).SetValue(ai, 15.0)
+                Invoke(ai, "UpdateAttack", victim)
+            Next
+            Assert.Null(Field(ai, "Enemy"))
         End Using
     End Sub
 
