@@ -115,9 +115,10 @@ Partial Public Class ItemMenu
             End If
             If (SearchEnabled) Then
                 ' Keys codes for A–Z and D0–D9 equal the character codes of 'A'–'Z' and '0'–'9',
-                ' so ChrW turns those keys into the typed character.
+                ' so ChrW turns those keys into the typed character. The numpad keys give
+                ' lowercase letters and are left to navigation.
                 char1 = ChrW(keyCode)
-                If (Char.IsLetter(char1) OrElse Char.IsNumber(char1)) Then
+                If (Char.IsUpper(char1) OrElse Char.IsNumber(char1)) Then
                     searchText &= char1
                     Dim foundSomething As Boolean = False
                     ' Matching is case-insensitive. A caption that starts with the text wins
@@ -848,12 +849,11 @@ ByVal sName As String, ByVal sCaption As String, Optional sValue As String = "",
 
 
         Dim itemToAdd As New MenuItem(sName, sCaption)
-        ' An Integer compared with Nothing is compared with 0, so an index of 0 appends the item
-        ' and any other index inserts it before that position.
-        If (LatestPage.index = Nothing) Then
+        ' An index of -1 appends the item and any other index inserts it before that position.
+        If (index = -1) Then
             LatestPage.itens.Add(itemToAdd)
         Else
-            LatestPage.itens.Insert(LatestPage.index, itemToAdd)
+            LatestPage.itens.Insert(index, itemToAdd)
         End If
         LatestPage.latestItemCreated = itemToAdd
         itemToAdd.value = sValue

@@ -32,4 +32,29 @@ Public Class ItemMenuTests
         ' The parent drops the key that brought it back.
         Assert.Equal(ItemMenu.MenuResult.none, main.HandleKey(Keys.NumPad8))
     End Sub
+
+    <Fact>
+    Public Sub InsertItemAppendsOrInsertsAtTheIndexGivenWhateverIsSelected()
+        Dim menu As New ItemMenu("Main", False)
+        menu.InsertItem("a", "A", "", -1)
+        menu.InsertItem("b", "B", "", -1)
+        menu.OpenMenu()
+        menu.HandleKey(Keys.NumPad2)
+        menu.InsertItem("c", "C", "", -1)
+        menu.InsertItem("z", "Z", "", 0)
+        Assert.Equal({"z", "a", "b", "c"}, menu.CurrentPage.itens.Select(Function(i) i.name))
+    End Sub
+
+    <Fact>
+    Public Sub SearchTakesLettersWhileTheNumpadStillNavigates()
+        Dim menu As New ItemMenu("Search", True)
+        For Each caption In {"First", "Bob", "Options"}
+            menu.InsertItem(caption.ToLower(), caption, "", -1)
+        Next
+        menu.OpenMenu()
+        menu.HandleKey(Keys.NumPad2)
+        Assert.Equal("bob", menu.GetCurrentItem().name)
+        menu.HandleKey(Keys.O)
+        Assert.Equal("options", menu.GetCurrentItem().name)
+    End Sub
 End Class
