@@ -339,7 +339,10 @@ Partial Public Class AnimationScript
                 End If
                 If AnimPhase > 100 Then
                     ' The attack phase is capped at 2 s from LastGuardTime.
-                    If Now.Subtract(LastGuardTime).TotalMilliseconds > 2000.0 Then StopAllAnimations()
+                    If Now.Subtract(LastGuardTime).TotalMilliseconds > 2000.0 Then
+                        StopAllAnimations()
+                        Return
+                    End If
                     ' When IsScared, the attack ends 100 ms after the first hit, since AnimLocked
                     ' becomes 2 in ApplyEatForce.
                     If IsScared AndAlso AnimLocked = 2 AndAlso Now.Subtract(LastThreatTime).TotalMilliseconds > 100.0 Then

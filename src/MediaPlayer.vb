@@ -126,7 +126,7 @@ Public Class MediaPlayer
             Dim hrDuration As Integer = mediaPosition.get_Duration(duration)
             Dim hrPosition As Integer = mediaPosition.get_CurrentPosition(position)
             Dim finished As Boolean = position >= duration
-            If Not finished Then finished = (lastPosition = position)
+            If Not finished AndAlso isRunning Then finished = (lastPosition = position)
             lastPosition = position
             If finished Then isRunning = False
             Return finished

@@ -445,8 +445,8 @@ Public Class RagdollController
             If IsPedTarget Then
                 If CustomAnimDict <> "" Then
                     AttachState = 1
-                    ActiveAnimName = CustomAnimDict
-                    ActiveAnimDict = CustomAnimName
+                    ActiveAnimName = CustomAnimName
+                    ActiveAnimDict = CustomAnimDict
                     ActiveStartPhase = 0.0#
                     ActiveBlendPhase = 0.108
                     ActiveEndPhase = 0.223
@@ -1304,14 +1304,13 @@ Public Class RagdollController
                 End If
             Next
 
-            ' Closes the window 5 s after ImpactTime. The check is only reached while the entity
-            ' still flies fast.
-            If Now.Subtract(ImpactTime).TotalMilliseconds > 5000 Then
-                ImpactEntity = Nothing
-                DamageMultiplier = 1.0#
-                HitEntityHandles.Clear()
-            End If
+        End If
 
+        ' Closes the window 5 s after ImpactTime, whether or not the entity still flies fast.
+        If Now.Subtract(ImpactTime).TotalMilliseconds > 5000 Then
+            ImpactEntity = Nothing
+            DamageMultiplier = 1.0#
+            HitEntityHandles.Clear()
         End If
 
     End Sub

@@ -19,6 +19,23 @@ Public Class SoundTests
     End Sub
 
     <Fact>
+    Public Sub PausedSoundResumesWhereItWas()
+        Using g As New Game()
+            Dim player As New MediaPlayer
+            Assert.True(player.OpenMedia(THelper.modFilesFolder() & AnimNames.GrabSoundFile))
+            player.Play(True)
+            Threading.Thread.Sleep(100)
+            player.Pause()
+            ' Polled while paused, the unchanged position is not the end.
+            Assert.False(player.IsFinished())
+            Assert.False(player.IsFinished())
+            player.Play(False)
+            Assert.True(player.GetPosition() >= 0.09)
+            player.CloseMedia()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MissingSoundFileIsLoggedNotThrown()
         Using g As New Game()
             Assert.Null(THelper.play3DSound(THelper.modFilesFolder() & "nope.wav", GTA.Game.Player.Character, False, 1, 75, False, False))
