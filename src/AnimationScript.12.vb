@@ -197,6 +197,7 @@ Partial Public Class AnimationScript
                 ElseIf FallLevel = 4 Then
                     If Now.Subtract(LastFallRecordTime).TotalMilliseconds > 500 Then
                         FallLevel = 5
+                        LastFallRecordTime = Now
                         anim_setAnimSpeed(Ped, AnimNames.RecoverSpeedDict, AnimNames.RecoverSpeedClip, 0.5)
                     End If
                 ElseIf FallLevel = 5 Then

@@ -166,7 +166,7 @@ Partial Public Class AnimationScript
 
                 If CoverState = 1 Then
 
-                    If Microsoft.VisualBasic.DateAndTime.Now.Subtract(LastCoverTime).TotalMilliseconds > 1500 Then ResetImpactState()
+                    If Microsoft.VisualBasic.DateAndTime.Now.Subtract(LastCoverTime).TotalMilliseconds > 1500 Then ResetImpactState() : Return
 
                     If Not anim_isPlayingPedAnim(Ped, CrawlAnimName, CrawlAnimDict, 1) Then
 
@@ -436,10 +436,10 @@ Partial Public Class AnimationScript
             Dim curhead As Double = directionToHeading(PreviousVelocity)
             Dim fwd As Double = System.Math.Min(1, Speed / 50)
             If IgnoreStuckCheck AndAlso getLookingBehind(200) Then fwd = 0
-            ' The bank target is four times the heading change since the previous call, clamped to
-            ' ±45 and scaled by speed up to 50. A 5° turn at Speed 50 gives 20°, and a negative
-            ' Speed inverts the bank.
-            Dim g As Double = System.Math.Max(-45, System.Math.Min(45, (Gravity - curhead) * 4)) * fwd
+            ' The bank target is four times the heading change since the previous call (the short
+            ' way round, so crossing north is a small change), clamped to ±45 and scaled by speed up
+            ' to 50. A 5° turn at Speed 50 gives 20°, and a negative Speed inverts the bank.
+            Dim g As Double = System.Math.Max(-45, System.Math.Min(45, ((Gravity - curhead + 540) Mod 360 - 180) * 4)) * fwd
             ' Eases the bank 10% per call toward the target so the roll does not snap.
             FallSpeed2 += (g - FallSpeed2) * 0.1
             rs.Y = FallSpeed2

@@ -250,7 +250,7 @@ Partial Public Class AnimationScript
             If drawRight Then
                 Dim offArm As New Vector3(0.368!, -0.093!, 0.08!)
                 Dim coordsArm As Vector3 = Ped.GetBoneCoord(Bone.IK_L_Hand, offArm)
-                forwardUnitRight = Vector3.Normalize(Ped.GetBoneCoord(Bone.IK_L_Hand, offArm + New Vector3(3.299!, -0.074!, 2.627!)) - coordsShoulder)
+                forwardUnitRight = Vector3.Normalize(Ped.GetBoneCoord(Bone.IK_L_Hand, offArm + New Vector3(3.299!, -0.074!, 2.627!)) - coordsArm)
                 World.DrawMarker(MarkerType.UpsideDownCone, coordsArm, forwardUnitRight, New Vector3(-90, 0, 0), New Vector3(0.11!, 0.12!, 0.55!), Color.Black)
             End If
         End Sub

@@ -416,7 +416,7 @@ Partial Public Class AnimationScript
                         DirectCast(Blocker, GTA.Ped).Task.ClearAllImmediately()
 
                     Else
-                        If Not Blocker.IsAttachedTo(cle) Then
+                        If Not Blocker.IsAttachedTo(Ped) Then
 
                             Blocker.Detach()
                             THelper.attachEntToEnt(Blocker, Ped, 0, Ped.GetBoneIndex(GTA.Bone.IK_L_Hand), New GTA.Math.Vector3(-0.115F, -0.122F, 0.123F), New GTA.Math.Vector3(-90, 90, -15), False, False, False, True, True)
