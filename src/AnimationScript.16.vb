@@ -577,8 +577,6 @@ Partial Public Class AnimationScript
             If TargetDistance >= 100 OrElse AttackOptions.Count <= 0 Then Return
 
             Phase = 0
-            ' The melee hit count runs on across attacks until its Enemy is let go.
-            If Not Exists(Enemy) Then Priority = 0
 
             ' A default of 1 to 5 phases and a Distance of 1 apply unless the attack below
             ' overrides them.
