@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports GTA.Math
 Imports ScriptHost
 Imports Xunit
@@ -6,7 +5,6 @@ Imports Xunit
 ''' <summary>AI super-peds made by the settings-file action requests: first beside the player, second against it, third at whatever is nearest.</summary>
 Public Class AiTests
     Private Const Suit As String = "scripts/App/suits/stone.ini"
-    Private Const Any As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static
 
     Private Shared Function Suited(Optional wear As Boolean = True) As Game
         Dim g As New Game(Sub(x)
@@ -30,14 +28,6 @@ Public Class AiTests
 
     Private Shared Function Items() As List(Of Object)
         Return DirectCast(Field(Nothing, "pendingActions"), IEnumerable).Cast(Of Object)().ToList()
-    End Function
-
-    Private Shared Function Field(o As Object, name As String) As Object
-        Return If(o Is Nothing, GetType(AnimationScript), o.GetType()).GetField(name, Any).GetValue(o)
-    End Function
-
-    Private Shared Function Invoke(o As Object, name As String, ParamArray args() As Object) As Object
-        Return o.GetType().GetMethod(name, Any).Invoke(o, args)
     End Function
 
     Private Shared Function Ped(ai As Object) As GTA.Ped

@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -83,3 +84,17 @@ Public Class Game
         Run("key NumPad5", "wait 300", "key F5", "wait 50")
     End Sub
 End Class
+
+''' <summary>Reaches the mod's private members by name.</summary>
+Public Module Members
+    Public Const Any As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static
+
+    ''' <summary>The field of the object, or the shared field of AnimationScript given Nothing.</summary>
+    Public Function Field(o As Object, name As String) As Object
+        Return If(o Is Nothing, GetType(AnimationScript), o.GetType()).GetField(name, Any).GetValue(o)
+    End Function
+
+    Public Function Invoke(o As Object, name As String, ParamArray args() As Object) As Object
+        Return o.GetType().GetMethod(name, Any).Invoke(o, args)
+    End Function
+End Module

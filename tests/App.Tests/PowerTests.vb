@@ -4,7 +4,6 @@ Imports Xunit
 ''' <summary>The player's powers, driven by the controls behind the licence.</summary>
 Public Class PowerTests
     Private Const Config As String = "scripts/App/App.ini"
-    Private Const Any As Reflection.BindingFlags = Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
 
     ''' <summary>A licensed player in a suit with the power picked by `cycles` presses of the context control, a ped 6 ahead under the aim.</summary>
     Private Shared Function Armed(cycles As Integer, Optional victim As Boolean = True, Optional prepare As Action(Of Game) = Nothing) As Game
@@ -113,15 +112,14 @@ Public Class PowerTests
     Public Sub StrikePhaseOverTwoSecondsEndsWithoutMovingOrStriking()
         Using g = Armed(0)
             ' The player's controller in the strike phase on the victim, begun three seconds ago.
-            Dim script = g.Host.Scripts(0)
-            Dim c = script.GetType().GetField("currentTab", Any).GetValue(script)
+            Dim c = Field(g.Host.Scripts(0), "currentTab")
             Dim bitten As New GTA.Ped(Victim(g).Handle)
             Dim values As New Dictionary(Of String, Object) From {{"Blocker", bitten}, {"Companion", bitten}, {"AnimPhase", CByte(101)}, {"CompanionState", CByte(1)}, {"LastGuardTime", Now.AddSeconds(-3)}}
             For Each v In values
                 c.GetType().GetField(v.Key, Any).SetValue(c, v.Value)
             Next
-            c.GetType().GetMethod("UpdateEatSequence", Any).Invoke(c, Nothing)
-            Assert.Equal(0, CInt(c.GetType().GetField("AnimPhase", Any).GetValue(c)))
+            Invoke(c, "UpdateEatSequence")
+            Assert.Equal(0, CInt(Field(c, "AnimPhase")))
             Assert.Equal(GTA.Math.Vector3.Zero, g.Host.Player.Velocity)
             Assert.Equal(0, Victim(g).AttachedTo)
         End Using
