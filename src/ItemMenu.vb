@@ -487,8 +487,8 @@ Partial Public Class ItemMenu
     End Sub
     Private Sub DrawControllerHint()
         Dim col As Color
-        Dim xDefault As Double = 0.84
-        Dim yDefault As Double = 0.835
+        Dim yDefault As Double = 0.84
+        Dim xDefault As Double = 0.835
         ' A hintFade of 1 hides the hint. Each tick with a controller takes 0.05 off, so the hint
         ' is fully shown after 20 ticks. At 0.5 the text alpha is 127 and the box alpha 75. Values
         ' under 0.001 snap to 0, which stops the fade.
@@ -497,15 +497,13 @@ Partial Public Class ItemMenu
             If (hintFade < 0.001) Then hintFade = Nothing
         End If
         col = Color.FromArgb(CInt(255 * (1 - (hintFade / 1))), 255, 255, 255)
-        ' Here yDefault is the horizontal position and xDefault the vertical one, as the argument
-        ' order shows.
-        DrawRectangle(yDefault + 0.094, xDefault + 0.0435, 0.2, 0.1, Color.FromArgb(CInt(150 * (1 - (hintFade / 1))), 0, 0, 0))
+        DrawRectangle(xDefault + 0.094, yDefault + 0.0435, 0.2, 0.1, Color.FromArgb(CInt(150 * (1 - (hintFade / 1))), 0, 0, 0))
 
-        DrawText(AnimNames.ᢇ, yDefault, xDefault, col, False, True, 0.3)
-        xDefault += 0.04
-        DrawText(AnimNames.ᢉ, yDefault, xDefault, col, False, True, 0.3)
-        xDefault += 0.025
-        DrawText(AnimNames.ᢋ, yDefault, xDefault, col, False, True, 0.3)
+        DrawText(AnimNames.ᢇ, xDefault, yDefault, col, False, True, 0.3)
+        yDefault += 0.04
+        DrawText(AnimNames.ᢉ, xDefault, yDefault, col, False, True, 0.3)
+        yDefault += 0.025
+        DrawText(AnimNames.ᢋ, xDefault, yDefault, col, False, True, 0.3)
 
     End Sub
     Private Sub DisableControllerControls()
