@@ -103,7 +103,7 @@ Partial Public Class ItemMenu
     End Function
 
     Public Function HandleKey(keyCode As System.Windows.Forms.Keys) As MenuResult
-        Dim char1 As Char
+        Dim typedChar As Char
         If (IsOpen) Then
             If (IsInputCoolingDown()) Then Return MenuResult.none
             ' A child menu sets GoBackRequested when it hands control back, so the parent drops
@@ -117,9 +117,9 @@ Partial Public Class ItemMenu
                 ' Keys codes for A–Z and D0–D9 equal the character codes of 'A'–'Z' and '0'–'9',
                 ' so ChrW turns those keys into the typed character. The numpad keys give
                 ' lowercase letters and are left to navigation.
-                char1 = ChrW(keyCode)
-                If (Char.IsUpper(char1) OrElse Char.IsNumber(char1)) Then
-                    searchText &= char1
+                typedChar = ChrW(keyCode)
+                If (Char.IsUpper(typedChar) OrElse Char.IsNumber(typedChar)) Then
+                    searchText &= typedChar
                     Dim foundSomething As Boolean = False
                     ' Matching is case-insensitive. A caption that starts with the text wins
                     ' first, then any caption that contains it, so with "ca", "Cat" beats an
