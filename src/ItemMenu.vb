@@ -529,12 +529,10 @@ Partial Public Class ItemMenu
         Dim sizeDescY As Double
         Dim titleY As Double
         Dim selectedY As Double
-        Dim iListIndex As Integer
         Dim itemSelected As MenuItem = Nothing
-        Dim timeSpendRepositioning As TimeSpan = Now.Subtract(lastControllerTime)
         ' Pad controls stay disabled for 500 ms after the last tick that saw a controller,
         ' including while the menu is closed.
-        If (timeSpendRepositioning.TotalMilliseconds < 500) Then
+        If (Now.Subtract(lastControllerTime).TotalMilliseconds < 500) Then
             DisableControllerControls()
         End If
 
@@ -624,18 +622,16 @@ Partial Public Class ItemMenu
                 If (SearchEnabled AndAlso searchText <> "") Then
                     UI.ShowSubtitle(searchText, 100)
 
-                    Dim timeSpendTryingToRespond As TimeSpan = Now.Subtract(lastSearchTime)
                     ' The search text clears 1000 ms after the last search key, so the next letter
                     ' starts a new search.
-                    If (timeSpendTryingToRespond.TotalMilliseconds > 1000) Then
+                    If (Now.Subtract(lastSearchTime).TotalMilliseconds > 1000) Then
                         searchText = ""
                     End If
                 End If
                 THelper.toggleMenuControl((Not ArrowKeysEnabled))
                 ' Lets the closed branch restore menu controls once rather than every tick.
                 MenuControlsHidden = True
-                Dim timepsend As TimeSpan = Now.Subtract(CurrentPage.timerAux)
-                If (timepsend.TotalMilliseconds > 100) Then
+                If (Now.Subtract(CurrentPage.timerAux).TotalMilliseconds > 100) Then
                     CurrentPage.timerAux = Now
                 End If
                 xDefault = (0.015 + LeftOffset) 'tl corner of the menu
@@ -655,7 +651,6 @@ Partial Public Class ItemMenu
                     postYStart += yDefault * 1.5 * menuScale
                 End If
                 itemSelected = Nothing
-                iListIndex = Pages.IndexOf(CurrentPage)
                 For i = 0 To (CurrentPage.itens.Count - 1)
                     item = CurrentPage.itens(i)
 
