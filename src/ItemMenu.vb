@@ -65,13 +65,13 @@ Partial Public Class ItemMenu
     Public Function GetIntInput(ByVal iDefaultRes As Integer, Optional ByVal sTitle As String = "", Optional ByVal sDefault As String = "", Optional ByVal iMaxchar As Integer = 10) As Integer
         LastInputTime = Now
 
-        Dim toReturn As String
+        Dim sInput As String
         If (sTitle <> "") Then GTA.UI.ShowSubtitle(sTitle)
-        toReturn = Game.GetUserInput(sDefault, iMaxchar)
+        sInput = Game.GetUserInput(sDefault, iMaxchar)
         Dim iRes As Integer
         ' Empty text, letters, decimals like "2.5" or numbers outside the Int32 range give
         ' iDefaultRes.
-        If (Integer.TryParse(toReturn, iRes) = True) Then
+        If (Integer.TryParse(sInput, iRes) = True) Then
             Return iRes
         Else
             Return iDefaultRes
@@ -80,14 +80,14 @@ Partial Public Class ItemMenu
     Public Function GetFloatInput(
   ByVal fDefaultRes As Double, Optional ByVal sTitle As String = "", Optional sDefault As String = "", Optional ByVal iMaxchar As Integer = 10) As Double
         LastInputTime = Now
-        Dim toReturn As String
+        Dim sInput As String
         If (sTitle <> "") Then GTA.UI.ShowSubtitle(sTitle)
-        toReturn = Game.GetUserInput(sDefault, iMaxchar)
-        Dim iRes As Double
+        sInput = Game.GetUserInput(sDefault, iMaxchar)
+        Dim fRes As Double
         ' Double.TryParse uses the current culture, so whether "1.5" or "1,5" parses depends on
         ' the system locale. A failed parse gives fDefaultRes.
-        If (Double.TryParse(toReturn, iRes) = True) Then
-            Return iRes
+        If (Double.TryParse(sInput, fRes) = True) Then
+            Return fRes
         Else
             Return fDefaultRes
         End If
