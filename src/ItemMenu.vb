@@ -524,7 +524,7 @@ Partial Public Class ItemMenu
         Dim xDefault As Double
         Dim yDefault As Double
         Dim postYStart As Double
-        Dim bi As Double
+        Dim rowHeight As Double
         Dim sizeOffset As Double
         Dim sizeDescY As Double
         Dim titleY As Double
@@ -637,12 +637,12 @@ Partial Public Class ItemMenu
                 xDefault = (0.015 + LeftOffset) 'tl corner of the menu
                 yDefault = (0.028 * menuScale) 'offset between items and the title
                 postYStart = 0.025 + TopOffset
-                bi = 0.027
+                rowHeight = 0.027
 
                 ' This is half the box width less 0.003. With BoxWidth 0.2 the box centre sits
                 ' 0.097 right of xDefault, so its left edge is 0.003 left of the text.
                 sizeOffset = BoxWidth * 0.5 - 0.003
-                sizeDescY = bi * 0.5 - 0.002
+                sizeDescY = rowHeight * 0.5 - 0.002
                 selectedY = postYStart
                 titleY = postYStart
                 If (CurrentPage.title <> "") Then
@@ -660,7 +660,7 @@ Partial Public Class ItemMenu
                     ' The selected row is skipped here and drawn after the descriptions and extra
                     ' lines, so its larger highlight boxes are painted over neighbouring rows.
                     If (CurrentPage.index <> i) Then
-                        DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth, bi, Color.FromArgb(item.backGAlpha, item.backGColor.R, item.backGColor.G, item.backGColor.B))
+                        DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth, rowHeight, Color.FromArgb(item.backGAlpha, item.backGColor.R, item.backGColor.G, item.backGColor.B))
                         DrawText(item.getCaption(), xDefault, postYStart, item.textColor, False, True, 0.3 * menuScale)
                     Else
                         itemSelected = CurrentPage.itens(i)
@@ -679,7 +679,7 @@ Partial Public Class ItemMenu
                         '主菜单中显示所选项目(itemselection)的描述
                         'displays descripton of selected item
                         For Each d In itemSelected.description
-                            DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth, bi * 0.7, Color.FromArgb(150, 0, 0, 0))
+                            DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth, rowHeight * 0.7, Color.FromArgb(150, 0, 0, 0))
                             DrawText(d, xDefault, postYStart, Color.White, False, True, 0.21)
                             postYStart += yDefault
                         Next
@@ -688,7 +688,7 @@ Partial Public Class ItemMenu
 
                 If (ExtraLines.Count > Nothing) Then
                     For Each d In ExtraLines
-                        DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth, bi * 0.7, Color.FromArgb(150, 0, 0, 0))
+                        DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth, rowHeight * 0.7, Color.FromArgb(150, 0, 0, 0))
                         DrawText(d, xDefault, postYStart, Color.White, False, True, 0.21)
                         postYStart += yDefault
                     Next
@@ -701,13 +701,13 @@ Partial Public Class ItemMenu
                     'display selectedItem
                     postYStart = selectedY
                     'draw rectbackground in black, slighty bigger than the original
-                    DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth + 0.0085, bi + 0.017, Color.FromArgb(200, 0, 0, 0))
+                    DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth + 0.0085, rowHeight + 0.017, Color.FromArgb(200, 0, 0, 0))
                     'draw rectbackground in blue
-                    DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth + 0.005, bi + 0.01, Color.FromArgb(200, 25, 200, 255))
+                    DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth + 0.005, rowHeight + 0.01, Color.FromArgb(200, 25, 200, 255))
                     'draw selected in black
-                    DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth + 0.0025, bi + 0.005, Color.FromArgb(200, 0, 0, 0))
+                    DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth + 0.0025, rowHeight + 0.005, Color.FromArgb(200, 0, 0, 0))
                     'draw selected in white
-                    DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth, bi, Color.FromArgb(200, 255, 255, 255))
+                    DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth, rowHeight, Color.FromArgb(200, 255, 255, 255))
 
                     ' GetCurrentItem returns the same item as itemSelected here, since the loop
                     ' found the index in range.
@@ -717,8 +717,8 @@ Partial Public Class ItemMenu
 
                 ' The title is drawn last so it and the page caption sit above every row.
                 If (CurrentPage.title <> "") Then
-                    DrawRectangle(xDefault + sizeOffset, titleY + sizeDescY, BoxWidth * 1.045, bi * 1.55, Color.FromArgb(200, 0, 0, 0))
-                    DrawRectangle(xDefault + sizeOffset, titleY + sizeDescY, BoxWidth * 1.015, bi * 1.15, Color.FromArgb(200, 255, 255, 255))
+                    DrawRectangle(xDefault + sizeOffset, titleY + sizeDescY, BoxWidth * 1.045, rowHeight * 1.55, Color.FromArgb(200, 0, 0, 0))
+                    DrawRectangle(xDefault + sizeOffset, titleY + sizeDescY, BoxWidth * 1.015, rowHeight * 1.15, Color.FromArgb(200, 255, 255, 255))
                     DrawText(CurrentPage.title & pageCaption, xDefault - sizeOffset * 0.02, titleY - sizeDescY * 0.3, Color.Black, False, True, 0.4 * menuScale)
                 End If
 
