@@ -39,12 +39,10 @@ Public Class MediaPlayer
     End Function
 
     Public Sub Play(ByVal bFromStart As Boolean)
-        Dim hr As Integer = 0
         If mediaFile <> Nothing Then
             Try
                 If bFromStart OrElse IsFinished() Then SeekTo(0)
-                hr = mediaControl.Run()
-                DsError.ThrowExceptionForHR(hr)
+                DsError.ThrowExceptionForHR(mediaControl.Run())
                 isRunning = True
             Catch ex As Exception
                 RaiseEvent MedClose()
@@ -123,8 +121,8 @@ Public Class MediaPlayer
             End If
             Dim duration As Double = 0
             Dim position As Double = 0
-            Dim hrDuration As Integer = mediaPosition.get_Duration(duration)
-            Dim hrPosition As Integer = mediaPosition.get_CurrentPosition(position)
+            mediaPosition.get_Duration(duration)
+            mediaPosition.get_CurrentPosition(position)
             Dim finished As Boolean = position >= duration
             If Not finished AndAlso isRunning Then finished = (lastPosition = position)
             lastPosition = position
@@ -138,9 +136,7 @@ Public Class MediaPlayer
 
     Public Sub SetRate(ByVal NewRate As Double)
         Try
-            Dim hr As Integer = 0
-            hr = mediaPosition.put_Rate(NewRate)
-            DsError.ThrowExceptionForHR(hr)
+            DsError.ThrowExceptionForHR(mediaPosition.put_Rate(NewRate))
         Catch ex As Exception
             RaiseEvent MedClose()
         End Try
@@ -148,7 +144,6 @@ Public Class MediaPlayer
 
     Public Sub CloseMedia()
         Try
-            Dim hr As Integer = 0
             CloseInterfaces()
         Catch ex As Exception
             RaiseEvent MedClose()
@@ -157,7 +152,6 @@ Public Class MediaPlayer
 
     Private Sub CloseInterfaces()
         Try
-            Dim hr As Integer = 0
             mediaSeeking = Nothing
             mediaPosition = Nothing
             mediaControl = Nothing
