@@ -6,11 +6,11 @@ Imports System.IO
 Imports System.Runtime.InteropServices
 
 Public Class IniFile
-    Private localFolder As String
+    Private filePath As String
 
     Public Sub New(ByVal fileName As String, ByVal folder As String)
         ' A given file name is used as it is; otherwise the file is named after the script in folder.
-        If fileName <> "" Then localFolder = fileName Else localFolder = INIPath(folder)
+        If fileName <> "" Then filePath = fileName Else filePath = INIPath(folder)
         IniCreate()
     End Sub
     Private Declare Auto Function GetPrivateProfileString Lib "Kernel32" _
@@ -219,7 +219,7 @@ Public Class IniFile
         ' Returns default_value when the key or section is missing, which is how the Read methods
         ' detect an empty entry. At most 499 characters plus the terminator fit in the 500 buffer,
         ' so longer values come back cut short.
-        Dim temp As Integer = GetPrivateProfileString(section_name, key_name, default_value, retVal, 500, localFolder)
+        Dim temp As Integer = GetPrivateProfileString(section_name, key_name, default_value, retVal, 500, filePath)
         Return retVal.ToString()
     End Function
 
@@ -227,32 +227,32 @@ Public Class IniFile
     Public Sub WriteValue(ByVal key_name As String, ByVal section_name As String, ByVal value As String)
         ' The result is ignored, so a failed write goes unnoticed. Missing sections and keys are
         ' created.
-        WritePrivateProfileString(section_name, key_name, value, localFolder)
+        WritePrivateProfileString(section_name, key_name, value, filePath)
     End Sub
 
     ' write bool
     Public Sub WriteBool(ByVal key_name As String, ByVal section_name As String, ByVal value As Boolean)
         If (value) Then
-            WritePrivateProfileString(section_name, key_name, AnimNames.BoolTrueValue, localFolder)
+            WritePrivateProfileString(section_name, key_name, AnimNames.BoolTrueValue, filePath)
         Else
-            WritePrivateProfileString(section_name, key_name, AnimNames.BoolFalseValue, localFolder)
+            WritePrivateProfileString(section_name, key_name, AnimNames.BoolFalseValue, filePath)
         End If
     End Sub
 
     Public Sub WriteColor(ByVal key_name As String, ByVal section_name As String, ByVal value As Color)
         Dim fmtValue As String = value.A & AnimNames.ColorSeparator1 & value.R & AnimNames.ColorSeparator2 & value.G & AnimNames.ColorSeparator3 & value.B
-        WritePrivateProfileString(section_name, key_name, fmtValue, localFolder)
+        WritePrivateProfileString(section_name, key_name, fmtValue, filePath)
     End Sub
 
     Private Function IniCreate() As Boolean
         ' create if missing
-        If (Not File.Exists(localFolder)) Then
+        If (Not File.Exists(filePath)) Then
             ' Dispose releases the handle right away, so the profile calls can open the file. An
             ' existing file is left untouched.
-            File.CreateText(localFolder).Dispose()
+            File.CreateText(filePath).Dispose()
         End If
 
-        Return File.Exists(localFolder)
+        Return File.Exists(filePath)
     End Function
 
 End Class
