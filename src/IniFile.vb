@@ -35,7 +35,7 @@ Public Class IniFile
                 ' active pack
                 result = AnimNames.UserPackFolder & scriptName
             End If
-        Catch generatedExceptionName As Exception
+        Catch ex As Exception
             ' fallback
             result = AnimNames.FallbackIniPath
         End Try
@@ -65,7 +65,7 @@ Public Class IniFile
             If (ls.Count = 3) Then
                 Try
                     ReadVector3 = New Vector3(CSng(ls(0)), CSng(ls(1)), CSng(ls(2)))
-                Catch generatedExceptionName As Exception
+                Catch ex As Exception
                 End Try
             End If
         Else
@@ -126,7 +126,7 @@ Public Class IniFile
                 ' Case-sensitive parse. A failed parse, including the missing-value text when
                 ' bWriteDefault is False, returns kDefault.
                 Return System.[Enum].Parse(GetType(Keys), str, False)
-            Catch generatedExceptionName As Exception
+            Catch ex As Exception
                 Return kDefault
             End Try
         End If
@@ -185,28 +185,28 @@ Public Class IniFile
                 ' Thrown only to reach the Catch, so the fallback lives in one place.
                 Throw New Exception(AnimNames.IntParseError) ' just pass to Catch-block
             End If
-        Catch generatedExceptionName As Exception
+        Catch ex As Exception
             nResult = iDefault
         End Try
         Return CInt(nResult)
     End Function
 
-    Public Function ReadColor(ByVal sOption As String, ByVal sCategory As String, ByVal iDefault As Color, Optional bWriteDefault As Boolean = True) As Color
+    Public Function ReadColor(ByVal sOption As String, ByVal sCategory As String, ByVal cDefault As Color, Optional bWriteDefault As Boolean = True) As Color
         Dim sInput As String = ReadValue(sOption, sCategory, AnimNames.ColorReadDefault)
         If (bWriteDefault AndAlso sInput = AnimNames.ColorEmpty) Then
-            WriteColor(sOption, sCategory, iDefault)
+            WriteColor(sOption, sCategory, cDefault)
         End If
 
-        ReadColor = iDefault
+        ReadColor = cDefault
         Dim data As String() = sInput.Split(";"c)
 
         ' Needs exactly four parts in A;R;G;B order. A non-numeric part, or any component outside
-        ' 0-255, makes FromArgb or CInt throw, which keeps iDefault.
+        ' 0-255, makes FromArgb or CInt throw, which keeps cDefault.
         If (data.Count = 4) Then
             Try
                 ' A, R, G, B
                 ReadColor = Color.FromArgb(CInt(data(0)), CInt(data(1)), CInt(data(2)), CInt(data(3)))
-            Catch generatedExceptionName As Exception
+            Catch ex As Exception
                 ' nothing
             End Try
         End If
@@ -219,7 +219,7 @@ Public Class IniFile
         ' Returns default_value when the key or section is missing, which is how the Read methods
         ' detect an empty entry. At most 499 characters plus the terminator fit in the 500 buffer,
         ' so longer values come back cut short.
-        Dim temp As Integer = GetPrivateProfileString(section_name, key_name, default_value, retVal, 500, filePath)
+        GetPrivateProfileString(section_name, key_name, default_value, retVal, 500, filePath)
         Return retVal.ToString()
     End Function
 
