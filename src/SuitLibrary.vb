@@ -548,10 +548,10 @@ Partial Public Class SuitLibrary
 
             Dim suitItem As Suit ' class item
             Dim sCfgName As String
-            Dim iCfgContent As StreamWriter
+            Dim cfgWriter As StreamWriter
             Dim ini As IniFile
             Dim idKey As Short
-            Dim varData As String
+            Dim sModelName As String
             Dim varItem As Suit.TComponentVariation
 
             If Not Directory.Exists(sFolder) Then Directory.CreateDirectory(sFolder)
@@ -564,10 +564,10 @@ Partial Public Class SuitLibrary
 
                 ' create config file with default values
                 sCfgName = sFolder & sFileNamePattern.Replace(AnimNames.ajq, AnimNames.ajs)
-                iCfgContent = New StreamWriter(sCfgName)
-                iCfgContent.Write(AnimNames.aju)
-                iCfgContent.Close()
-                iCfgContent.Dispose()
+                cfgWriter = New StreamWriter(sCfgName)
+                cfgWriter.Write(AnimNames.aju)
+                cfgWriter.Close()
+                cfgWriter.Dispose()
 
                 ini = New IniFile(sCfgName, "")
                 ' The return values are discarded. These reads are there to have the default
@@ -582,12 +582,12 @@ Partial Public Class SuitLibrary
                 Try
                     ini = New IniFile(f.FullName, "")
                     'getting suit model name
-                    varData = ini.ReadString(AnimNames.ᥳᙆ, AnimNames.ᥛᙆ, "", True)
+                    sModelName = ini.ReadString(AnimNames.ᥳᙆ, AnimNames.ᥛᙆ, "", True)
                     ' The placeholder model value is treated the same as no model.
-                    If varData = AnimNames.ᥝᙆ Then varData = "" 'removes default
+                    If sModelName = AnimNames.ᥝᙆ Then sModelName = "" 'removes default
 
                     'create suit
-                    suitItem = New Suit(varData, ini.ReadString(AnimNames.ᥟᙆ, AnimNames.ᥡᙆ, AnimNames.ᥣᙆ & Me.Suits.Count + 1, True), Me.Suits.Count + 1)
+                    suitItem = New Suit(sModelName, ini.ReadString(AnimNames.ᥟᙆ, AnimNames.ᥡᙆ, AnimNames.ᥣᙆ & Me.Suits.Count + 1, True), Me.Suits.Count + 1)
                     suitItem.SourceFile = ini
                     suitItem.Owner = Me
                     'associates id based on ini each read
