@@ -129,9 +129,8 @@ Partial Public Class SuitLibrary
             Public Sub attach(ByVal pUser As Ped)
                 user = pUser
 
-                ' The bone id is resolved to the ped's bone index before attaching. The offsets
-                ' are passed as new Vector3 values built from their components.
-                THelper.attachEntToEnt(Me.objPart, Me.user, 0, THelper.getPedBoneIndex(Me.user, Me.destBoneId), New Vector3(Me.posOffset.X, Me.posOffset.Y, Me.posOffset.Z), New Vector3(Me.rotOffset.X, Me.rotOffset.Y, Me.rotOffset.Z), False, False, False, False, True)
+                ' The bone id is resolved to the ped's bone index before attaching.
+                THelper.attachEntToEnt(Me.objPart, Me.user, 0, THelper.getPedBoneIndex(Me.user, Me.destBoneId), Me.posOffset, Me.rotOffset, False, False, False, False, True)
                 ' Motion blur is turned off once attached, and ShowParts turns it off again when
                 ' it shows the part.
                 Native.Function.Call(Hash.SET_ENTITY_MOTION_BLUR, objPart, False)
