@@ -522,7 +522,7 @@ Partial Public Class ItemMenu
         Dim i As Short
         Dim item As MenuItem
         Dim xDefault As Double
-        Dim yDefault As Double
+        Dim rowStep As Double
         Dim postYStart As Double
         Dim rowHeight As Double
         Dim sizeOffset As Double
@@ -635,7 +635,7 @@ Partial Public Class ItemMenu
                     CurrentPage.timerAux = Now
                 End If
                 xDefault = (0.015 + LeftOffset) 'tl corner of the menu
-                yDefault = (0.028 * menuScale) 'offset between items and the title
+                rowStep = (0.028 * menuScale) 'offset between items and the title
                 postYStart = 0.025 + TopOffset
                 rowHeight = 0.027
 
@@ -648,7 +648,7 @@ Partial Public Class ItemMenu
                 If (CurrentPage.title <> "") Then
                     ' A title pushes the first item down by 1.5 rows, scaled by menuScale a second
                     ' time. At menuScale 1 that is 0.042.
-                    postYStart += yDefault * 1.5 * menuScale
+                    postYStart += rowStep * 1.5 * menuScale
                 End If
                 itemSelected = Nothing
                 For i = 0 To (CurrentPage.itens.Count - 1)
@@ -667,7 +667,7 @@ Partial Public Class ItemMenu
                         selectedY = postYStart
 
                     End If
-                    postYStart += yDefault
+                    postYStart += rowStep
                 Next
 
                 If (itemSelected IsNot Nothing) Then
@@ -681,7 +681,7 @@ Partial Public Class ItemMenu
                         For Each d In itemSelected.description
                             DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth, rowHeight * 0.7, Color.FromArgb(150, 0, 0, 0))
                             DrawText(d, xDefault, postYStart, Color.White, False, True, 0.21)
-                            postYStart += yDefault
+                            postYStart += rowStep
                         Next
                     End If
                 End If
@@ -690,7 +690,7 @@ Partial Public Class ItemMenu
                     For Each d In ExtraLines
                         DrawRectangle(xDefault + sizeOffset, postYStart + sizeDescY, BoxWidth, rowHeight * 0.7, Color.FromArgb(150, 0, 0, 0))
                         DrawText(d, xDefault, postYStart, Color.White, False, True, 0.21)
-                        postYStart += yDefault
+                        postYStart += rowStep
                     Next
                 End If
 
