@@ -6,7 +6,7 @@ Partial Public Class SuitLibrary
 
     ' Kept when a suit is put on, so that RemoveSuit restores the player's own model.
     Public Shared Sub KeepPlayerModel()
-        modelBase = GTA.Game.Player.Character.Model
+        playerModel = GTA.Game.Player.Character.Model
     End Sub
 
     Partial Public Class Suit

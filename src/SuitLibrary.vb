@@ -311,11 +311,11 @@ Partial Public Class SuitLibrary
             'set base ped components
             If Me.ped.Handle = Game.Player.Character.Handle Then 'person is player ------
                 If Me.HasModelName Then 'has a valid model
-                    ' The player model is restored from the shared SuitLibrary.modelBase, not from
+                    ' The player model is restored from the shared SuitLibrary.playerModel, not from
                     ' this suit's own modelBase field, so every suit restores to the same stored
                     ' model. This only runs when the ped is the player and the suit has a model
                     ' name of its own.
-                    Native.Function.Call(Hash.SET_PLAYER_MODEL, Game.Player, SuitLibrary.modelBase.Hash)
+                    Native.Function.Call(Hash.SET_PLAYER_MODEL, Game.Player, SuitLibrary.playerModel.Hash)
                     ' The half-second wait lets the model swap settle before clothes and weapons
                     ' are restored for the hash of the model the player now has.
                     Script.Wait(500)
@@ -503,7 +503,7 @@ Partial Public Class SuitLibrary
     ''' Suit Entity Base Model Reference
     ''' </summary>
     ''' <remarks></remarks>
-    Private Shared modelBase As New Model
+    Private Shared playerModel As New Model
 
     ''' <summary>
     ''' Checks for a Loaded Suit based on its Predefined Input Key
