@@ -5,7 +5,7 @@ Imports GTA.Native
 ''' <summary>
 ''' Drives one grab, hold and throw cycle for PlayerPed and must be ticked every frame. RagdollStage
 ''' runs -1 (idle), 0 (approach), 1 (start cling anim), 2 (cling until impact phase), 3 (pull target
-''' until end phase) and 4 (holding). PushStage and IsLaunched cover the throw, and AttachState 1 to
+''' until end phase) and 4 (holding). PushStage and IsLaunched cover the throw, and ReleaseAnimState 1 to
 ''' 3 covers the release animation.
 ''' </summary>
 Public Class RagdollController
@@ -101,7 +101,7 @@ Public Class RagdollController
     Public BikeLaunchForce As Double
     Public FallbackLaunchForce As Double
     Public ActiveLaunchForce As Double
-    Public AttachState As Byte
+    Public ReleaseAnimState As Byte
     Public LastTargetCheckTime As DateTime
     Private IsGestureAnimPlaying As Boolean
     Public LastPushTime As DateTime
@@ -210,7 +210,7 @@ Public Class RagdollController
             UpdateImpact()
             UpdateReleaseAnim()
 
-            ' ReleaseTarget(True) picks no release animation and leaves AttachState at 2.
+            ' ReleaseTarget(True) picks no release animation and leaves ReleaseAnimState at 2.
             If PlayerPed.IsRagdoll Then
                 ReleaseTarget(True)
             End If
@@ -250,7 +250,7 @@ Public Class RagdollController
     ''' running.
     ''' </summary>
     Public Function IsTargetFree() As Boolean
-        Return Not THelper.Exists(TargetEntity) AndAlso AttachState = 0
+        Return Not THelper.Exists(TargetEntity) AndAlso ReleaseAnimState = 0
     End Function
 
     ''' <summary>
@@ -432,19 +432,19 @@ Public Class RagdollController
 
     Public Sub ReleaseTarget(Optional bDontPlayAnims As Boolean = False)
         ' Does nothing while a release animation runs or when there is no target.
-        If AttachState <> 0 OrElse THelper.Exists(TargetEntity) = False Then Exit Sub
+        If ReleaseAnimState <> 0 OrElse THelper.Exists(TargetEntity) = False Then Exit Sub
 
         NeedsAnimReset = False
         TargetEntity.IsVisible = True
         TargetEntity.ResetAlpha()
         ' State 2 with no animation chosen; a kind with a configured animation moves to 1 below.
-        AttachState = 2
+        ReleaseAnimState = 2
         ActiveAnimName = ""
         ActiveAnimDict = ""
         If Not bDontPlayAnims Then
             If IsPedTarget Then
                 If CustomAnimDict <> "" Then
-                    AttachState = 1
+                    ReleaseAnimState = 1
                     ActiveAnimName = CustomAnimName
                     ActiveAnimDict = CustomAnimDict
                     ActiveStartPhase = 0.0#
@@ -456,7 +456,7 @@ Public Class RagdollController
             Else
                 If IsBikeTarget OrElse IsObjectTarget Then
                     If BikeAnimName <> "" Then
-                        AttachState = 1
+                        ReleaseAnimState = 1
                         ActiveAnimName = BikeAnimName
                         ActiveAnimDict = BikeAnimDict
                         ActiveStartPhase = 0.0#
@@ -467,7 +467,7 @@ Public Class RagdollController
                     End If
                 Else
                     If FallbackAnimName <> "" Then
-                        AttachState = 1
+                        ReleaseAnimState = 1
                         ActiveAnimName = FallbackAnimName
                         ActiveAnimDict = FallbackAnimDict
                         ActiveStartPhase = 0.101
@@ -486,11 +486,11 @@ Public Class RagdollController
     End Sub
 
     Private Sub UpdateReleaseAnim()
-        If AttachState <= 0 Then Exit Sub
+        If ReleaseAnimState <= 0 Then Exit Sub
 
         ' In states 2 and 3 an animation that is no longer playing at all finishes the release at
         ' once.
-        If AttachState > 1 Then
+        If ReleaseAnimState > 1 Then
             If Not THelper.anim_isPlayingPedAnim(PlayerPed, ActiveAnimDict, ActiveAnimName, 1.0#) Then
                 FinishReleaseAnim()
                 Exit Sub
@@ -498,7 +498,7 @@ Public Class RagdollController
         End If
 
         'Politely handle anims
-        If AttachState = 1 Then
+        If ReleaseAnimState = 1 Then
             ' State 1 re-requests the animation each tick until it reports playing. It then sets
             ' the speed once and moves to 2.
             If Not THelper.anim_isPlayingPedAnim(PlayerPed, ActiveAnimDict, ActiveAnimName, 1.0#) Then
@@ -507,15 +507,15 @@ Public Class RagdollController
                 If AnimSpeedFactor <> 1.0 Then
                     THelper.anim_setAnimSpeed(PlayerPed, ActiveAnimDict, ActiveAnimName, AnimSpeedFactor)
                 End If
-                AttachState = 2
+                ReleaseAnimState = 2
             End If
 
-        ElseIf AttachState = 2 Then
+        ElseIf ReleaseAnimState = 2 Then
             ' The throw happens once the animation passes ActiveBlendPhase, and only once, since
             ' the state moves to 3.
             If Not THelper.anim_isPlayingPedAnim(PlayerPed, ActiveAnimDict, ActiveAnimName, ActiveBlendPhase) Then
 
-                AttachState = 3
+                ReleaseAnimState = 3
                 If THelper.Exists(TargetEntity) Then
                     TargetEntity.Detach()
                     If THelper.isPed(TargetEntity) Then
@@ -552,7 +552,7 @@ Public Class RagdollController
 
             End If
 
-        ElseIf AttachState = 3 Then
+        ElseIf ReleaseAnimState = 3 Then
             ' State 3 ends once the animation passes ActiveEndPhase.
             If Not THelper.anim_isPlayingPedAnim(PlayerPed, ActiveAnimDict, ActiveAnimName, ActiveEndPhase) Then
                 FinishReleaseAnim()
@@ -563,11 +563,11 @@ Public Class RagdollController
     End Sub
 
     Private Sub FinishReleaseAnim()
-        ' AttachState is cleared first so IsTargetFree can turn true once DetachTarget drops the
+        ' ReleaseAnimState is cleared first so IsTargetFree can turn true once DetachTarget drops the
         ' target.
-        If AttachState <= 0 Then Exit Sub
+        If ReleaseAnimState <= 0 Then Exit Sub
 
-        AttachState = 0
+        ReleaseAnimState = 0
         THelper.anim_stopPedAnim(PlayerPed, ActiveAnimDict, ActiveAnimName, 2.0)
         DetachTarget()
 
@@ -601,7 +601,7 @@ Public Class RagdollController
     End Sub
 
     Public Function IsAnimating() As Boolean
-        Return AttachState > 0
+        Return ReleaseAnimState > 0
     End Function
 
     Private Sub AbortRagdoll()
@@ -901,7 +901,7 @@ Public Class RagdollController
 
                     ' With DontUseRagdoll, a held ped keeps playing its own animation instead of
                     ' ragdolling, except while a release animation runs.
-                    If DontUseRagdoll AndAlso THelper.isPed(TargetEntity) AndAlso AttachState = 0 Then
+                    If DontUseRagdoll AndAlso THelper.isPed(TargetEntity) AndAlso ReleaseAnimState = 0 Then
                         If Not THelper.anim_isPlayingPedAnim(TargetEntity, AnimNames.dn, AnimNames.dq, 1.0#) Then
                             THelper.anim_playPedAnim(CType(TargetEntity, Ped), AnimNames.ds, AnimNames.du, 8.0, 9, False, 1.0, 0.0#, True)
                         End If
@@ -940,7 +940,7 @@ Public Class RagdollController
                     ' The hold anim runs for non-ped targets or when IsAlwaysAnimating, and waits
                     ' 200 ms after StopPendingAnim.
                     If (IsAlwaysAnimating OrElse Not THelper.isPed(TargetEntity)) AndAlso Now.Subtract(AnimStopTime).TotalMilliseconds > 200 Then
-                        If RagdollAnimDict <> "" AndAlso AttachState = 0 Then
+                        If RagdollAnimDict <> "" AndAlso ReleaseAnimState = 0 Then
                             If Not THelper.anim_isPlayingPedAnim(PlayerPed, RagdollAnimDict, RagdollAnimName, 1.0#) Then
                                 THelper.anim_playPedAnim(PlayerPed, RagdollAnimDict, RagdollAnimName, 8.0, 57, False, 1.0, 0.0#, True)
                                 IsPendingAnimPlaying = True
@@ -962,7 +962,7 @@ Public Class RagdollController
                             AbortRagdoll()
                             Exit Sub
                         End If
-                        If AttachState = 0 Then
+                        If ReleaseAnimState = 0 Then
                             NeedsAnimReset = True
                             AttachTarget()
                         End If
