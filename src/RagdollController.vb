@@ -108,7 +108,7 @@ Public Class RagdollController
     Public NeedsExtraAnim As Boolean
     Private SmoothedHeight As Double
     Public SpeedScale As Double
-    Public ReleaseDelayMs As Integer
+    Public GrabTimeoutMs As Integer
     Public AnimSpeedFactor As Double
     Private PushAnimDict As String
     Private PushAnimName As String
@@ -135,7 +135,7 @@ Public Class RagdollController
         HitEntityHandles = New List(Of Integer)
         AttachedProps = New List(Of Prop)
         RagdollStage = -1
-        ReleaseDelayMs = 3000
+        GrabTimeoutMs = 3000
         ReachDistanceFactor = 1.5
         ForceBase = 15
         ForceTarget = 40
@@ -620,9 +620,9 @@ Public Class RagdollController
                 Dim Dir As Vector3 = Vector3.Normalize(TargetEntity.Position - PlayerPed.Position)
 
                 If RagdollStage = 0 Then '1-Landing
-                    ' A stage 0 approach times out after ReleaseDelayMs; IsTimedOut separates this
+                    ' A stage 0 approach times out after GrabTimeoutMs; IsTimedOut separates this
                     ' from other aborts.
-                    If Now.Subtract(StageStartTime).TotalMilliseconds > ReleaseDelayMs Then
+                    If Now.Subtract(StageStartTime).TotalMilliseconds > GrabTimeoutMs Then
                         IsTimedOut = True
                         AbortRagdoll()
                         Exit Sub
@@ -734,7 +734,7 @@ Public Class RagdollController
 
                 ElseIf RagdollStage = 1 Then '2-Animating cling
                     ' Stage 1 gets twice the stage 0 timeout.
-                    If Now.Subtract(StageStartTime).TotalMilliseconds > ReleaseDelayMs * 2 Then
+                    If Now.Subtract(StageStartTime).TotalMilliseconds > GrabTimeoutMs * 2 Then
                         AbortRagdoll()
                         Exit Sub
                     End If
