@@ -67,7 +67,7 @@ Public Class RagdollController
     Public IsImpulseApplied As Boolean
     Public IsFallApplied As Boolean
     Private HelperVehicleModel As Model
-    Public IsSettleStage As Boolean
+    Public IsHoldStage As Boolean
     Public ShouldRestoreCollision As Boolean
     Public Shared PropModelName As String = AnimNames.ទ
     Public IsMassIgnored As Boolean
@@ -615,7 +615,7 @@ Public Class RagdollController
     Private Sub UpdateRagdoll()
         Try
             ' Reflects the stage at the start of this tick.
-            IsSettleStage = RagdollStage = 4
+            IsHoldStage = RagdollStage = 4
             If THelper.Exists(TargetEntity) Then
                 Dim Dir As Vector3 = Vector3.Normalize(TargetEntity.Position - PlayerPed.Position)
 
