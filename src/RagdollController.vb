@@ -1254,9 +1254,9 @@ Public Class RagdollController
                 If THelper.Exists(nearbyPed) AndAlso Not HitEntityHandles.Contains(nearbyPed.Handle) AndAlso
                     nearbyPed.Handle <> PlayerPed.Handle AndAlso Not nearbyPed.IsInVehicle Then
 
-                    Dim pPedIsTouching As Boolean = (nearbyPed.IsTouching(ImpactEntity) OrElse ImpactEntity.IsTouching(nearbyPed)) AndAlso Not nearbyPed.IsInVehicle
+                    Dim pedIsTouching As Boolean = (nearbyPed.IsTouching(ImpactEntity) OrElse ImpactEntity.IsTouching(nearbyPed)) AndAlso Not nearbyPed.IsInVehicle
 
-                    If Not pPedIsTouching Then
+                    If Not pedIsTouching Then
                         ' Radius 0.75 m, widened to 1.5 m for peds in the air.
                         Dim contactRadius As Double = 0.75
                         If THelper.isEntInAir(nearbyPed, 1.5, IntersectOptions.Everything, 0.5) Then
@@ -1267,10 +1267,10 @@ Public Class RagdollController
                         ' A zero-length capsule is a sphere around the ped that excludes the ped
                         ' itself.
                         Dim contactHit As RaycastResult = World.RaycastCapsule(nearbyPed.Position, nearbyPed.Position, CSng(contactRadius), IntersectOptions.Everything, nearbyPed)
-                        If contactHit.DitHitEntity AndAlso THelper.entityIs(contactHit.HitEntity, ImpactEntity) Then pPedIsTouching = True
+                        If contactHit.DitHitEntity AndAlso THelper.entityIs(contactHit.HitEntity, ImpactEntity) Then pedIsTouching = True
                     End If
 
-                    If pPedIsTouching Then
+                    If pedIsTouching Then
 
                         HitEntityHandles.Add(nearbyPed.Handle)
 
