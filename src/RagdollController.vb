@@ -350,10 +350,9 @@ Public Class RagdollController
                 IsBikeTarget = True
                 TargetAlpha = 255
             Else
-                Dim dimensions As Vector3 = TargetEntity.Model.GetDimensions
                 ' Length is the bounding-box diagonal. Example: 4.5 x 2 x 1.5 gives about 5.15,
                 ' which counts as small when IsSmallVehicle is set.
-                If dimensions.Length < 5.3 AndAlso IsSmallVehicle Then
+                If TargetEntity.Model.GetDimensions.Length < 5.3 AndAlso IsSmallVehicle Then
                     RagdollAnimDict = AnimNames.cc
                     RagdollAnimName = AnimNames.ce
                     AnimTimeOffset = 0.164
@@ -632,8 +631,7 @@ Public Class RagdollController
                     ' For vehicles, reach is 30% of the bounding-box diagonal. Example: a 5 m
                     ' diagonal gives 1.5 m.
                     If THelper.isVehicle(TargetEntity) Then
-                        Dim dimensions As Vector3 = TargetEntity.Model.GetDimensions
-                        reachDistance = dimensions.Length * 0.3
+                        reachDistance = TargetEntity.Model.GetDimensions.Length * 0.3
                     End If
 
                     Dim distance As Double = TargetEntity.Position.DistanceTo(PlayerPed.Position)
@@ -1085,8 +1083,7 @@ Public Class RagdollController
                         ' ImpactEntity keeps tracking it.
                         Dim keepTime As Double = 50
 
-                        Dim targetIsPed As Boolean = THelper.isPed(TargetEntity)
-                        If targetIsPed Then
+                        If THelper.isPed(TargetEntity) Then
                             keepTime = 100.0#
                         End If
                         If Now.Subtract(LaunchTime).TotalMilliseconds < keepTime Then
@@ -1111,8 +1108,7 @@ Public Class RagdollController
                     ' A held ped is re-ragdolled once LaunchTime is over 1 s old.
                     If RagdollStage > 2 AndAlso Now.Subtract(LaunchTime).TotalMilliseconds > 1000 Then
                         If THelper.isPed(TargetEntity) Then
-                            Dim targetPed As Ped = CType(TargetEntity, Ped)
-                            THelper.setPedToRagdoll(targetPed, -1, -1, 0, True, True, False)
+                            THelper.setPedToRagdoll(CType(TargetEntity, Ped), -1, -1, 0, True, True, False)
                         End If
                     End If
                 End If
