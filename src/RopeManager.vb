@@ -69,8 +69,6 @@ Public Class RopeManager
                 e2.Health = 100
             End If
         End If
-        Dim b1, b2 As InputArgument
-
         If boneNameE1 <> Nothing AndAlso boneNameE1 <> "" Then
             If THelper.isPed(e1) Then
                 pos1 = CType(e1, Ped).GetBoneCoord(boneNameE1)
@@ -89,9 +87,6 @@ Public Class RopeManager
             End If
             offset_E2 = New Vector3(0, 0, 0)
         End If
-
-        b1 = New InputArgument(boneNameE1)
-        b2 = New InputArgument(boneNameE2)
 
         ' Length is measured before offsets are applied, so offsets never change it. Without
         ' forcedDist the floor is 10 m, e.g. 3 m apart gives 10 m.
@@ -114,7 +109,7 @@ Public Class RopeManager
             pos2 = [Function].Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, e2, offset_E2.X, offset_E2.Y, offset_E2.Z)
         End If
 
-        [Function].Call(Hash.ATTACH_ENTITIES_TO_ROPE, rope.Handle, e1, e2, pos1.X, pos1.Y, pos1.Z, pos2.X, pos2.Y, pos2.Z, distance, False, False, b1, b2)
+        [Function].Call(Hash.ATTACH_ENTITIES_TO_ROPE, rope.Handle, e1, e2, pos1.X, pos1.Y, pos1.Z, pos2.X, pos2.Y, pos2.Z, distance, False, False, New InputArgument(boneNameE1), New InputArgument(boneNameE2))
         Return rope
     End Function
 
