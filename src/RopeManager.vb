@@ -113,8 +113,8 @@ Public Class RopeManager
         Return rope
     End Function
 
-    Sub HookRope(ByVal rope As Rope, ByVal e As Entity, ByVal hookPos As Vector3, Optional ByVal pLastParam As Boolean = False)
-        [Function].Call(Hash.ATTACH_ROPE_TO_ENTITY, rope.Handle, e, hookPos.X, hookPos.Y, hookPos.Z, pLastParam)
+    Sub HookRope(ByVal rope As Rope, ByVal ent As Entity, ByVal hookPos As Vector3, Optional ByVal pLastParam As Boolean = False)
+        [Function].Call(Hash.ATTACH_ROPE_TO_ENTITY, rope.Handle, ent, hookPos.X, hookPos.Y, hookPos.Z, pLastParam)
         [Function].Call(CType(6020487492214106537UL, Hash), rope.Handle)
     End Sub
 End Class
