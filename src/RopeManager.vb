@@ -26,9 +26,8 @@ Public Class RopeManager
         End If
         Dim nul As New InputArgument(0)
         [Function].Call(Hash.ROPE_LOAD_TEXTURES)
-        Dim normalizedDirection = Vector3.Normalize(pos2 - pos1)
         ' The rope is oriented along the line from pos1 to pos2.
-        Dim rot = THelper.directionToRotation(normalizedDirection, 0.0)
+        Dim rot = THelper.directionToRotation(Vector3.Normalize(pos2 - pos1), 0.0)
 
         Dim rope = CreateRope(pos1.X, pos1.Y, pos1.Z, rot.X, rot.Y, rot.Z, distance, pRopeType, distance, 0.0, 0.0F, False, False, False, 10.0F, False, nul)
         ' Yields to the game before physics is activated on the new rope.
