@@ -840,8 +840,7 @@ Public Class RagdollController
                         ' The velocity equals the remaining offset to a point 1.9 m ahead of the
                         ' right hand and 2.2 m up, so the gap would close in about one second.
                         If THelper.Exists(TargetEntity) Then
-                            Dim facing As Vector3 = THelper.RotationToDirection(PlayerPed.Rotation)
-                            TargetEntity.Velocity = PlayerPed.GetBoneCoord(Bone.SKEL_R_Hand) + facing * 1.9! + Vector3.WorldUp * 2.2! - TargetEntity.Position
+                            TargetEntity.Velocity = PlayerPed.GetBoneCoord(Bone.SKEL_R_Hand) + THelper.RotationToDirection(PlayerPed.Rotation) * 1.9! + Vector3.WorldUp * 2.2! - TargetEntity.Position
                         End If
                     End If
                 ElseIf RagdollStage = 4 Then
@@ -1049,11 +1048,10 @@ Public Class RagdollController
 
                         Else
                             'Speed & checkpoint sync for flight
-                            Dim animTime As Double = THelper.anim_getAnimTime(PlayerPed, PushAnimDict, PushAnimName)
                             ' Between 0.058 and 0.082 of the anim, it slows to 0.35 and a
                             ' ragdolled ped is pulled toward a point behind and right of the
                             ' player. Outside the window the normal speed returns.
-                            If System.Math.Abs(animTime - 0.07) < 0.012 Then
+                            If System.Math.Abs(THelper.anim_getAnimTime(PlayerPed, PushAnimDict, PushAnimName) - 0.07) < 0.012 Then
                                 IsFlightSynced = True
 
                                 THelper.anim_setAnimSpeed(PlayerPed, PushAnimDict, PushAnimName, 0.35)
