@@ -172,7 +172,7 @@ Partial Public Class AnimationScript
             End If
         End If
 
-        If leftHotkey.isPressed() Then
+        If moveUpHotkey.isPressed() Then
             currentTab.LastStandTime = Now
         ElseIf moveDownHotkey.isPressed() Then
             currentTab.LastGrabTime = Now
@@ -180,13 +180,13 @@ Partial Public Class AnimationScript
 
         If moveLeftHotkey.isPressed() Then
             currentTab.LastJumpTime = Now
-        ElseIf downHotkey.isPressed() Then
+        ElseIf moveRightHotkey.isPressed() Then
             currentTab.LastLandTime = Now
         End If
 
-        If forwardHotkey.isPressed() Then
+        If sprintShoulderHotkey.isPressed() Then
             currentTab.LastThrowTime = Now
-        ElseIf backHotkey.isPressed() Then
+        ElseIf duckShoulderHotkey.isPressed() Then
             currentTab.LastDodgeTime = Now
         End If
 
@@ -215,12 +215,12 @@ Partial Public Class AnimationScript
             ElseIf _isGodMode Then
                 _isGodMode = False
                 currentTab.CurrentSprint = PedController.TSprintLevel.run
-            ElseIf duckShoulderHotkey.justPressed() Then
+            ElseIf duckShoulderAlt1Hotkey.justPressed() Then
                 currentTab.CurrentSprint = PedController.TSprintLevel.walk
             End If
             ' The same press that switches to walk above also toggles crouch on that frame.
             If currentTab.CurrentSprint = PedController.TSprintLevel.walk Then
-                If duckShoulderHotkey.justPressed() Then
+                If duckShoulderAlt1Hotkey.justPressed() Then
                     If currentTab.CurrentIdlePose = PedController.TIdlePose.crouch Then
                         currentTab.CurrentIdlePose = PedController.TIdlePose.stand
                     Else
@@ -231,7 +231,7 @@ Partial Public Class AnimationScript
             End If
         End If
 
-        If blockHotkey.isPressed() Then currentTab.StartLaunch(False)
+        If jumpHotkey.isPressed() Then currentTab.StartLaunch(False)
         If coverHotkey.justReleased() Then currentTab.TryCapture(currentTab.Target, False)
 
         ' The aim direction is only steered toward the camera line when there is no target.

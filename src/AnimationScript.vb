@@ -44,22 +44,22 @@ Partial Public Class AnimationScript
     Shared Private trainDerailer As TDerailTrain
     Private hotkeySystem As THotkeySystem
     Private aimHotkey As THotkeySystem.THotkey
-    Private blockHotkey As THotkeySystem.THotkey
+    Private jumpHotkey As THotkeySystem.THotkey
     Private jumpAltHotkey As THotkeySystem.THotkey
-    Private leftHotkey As THotkeySystem.THotkey
+    Private moveUpHotkey As THotkeySystem.THotkey
     Private moveDownHotkey As THotkeySystem.THotkey
     Private moveLeftHotkey As THotkeySystem.THotkey
-    Private downHotkey As THotkeySystem.THotkey
-    Private forwardHotkey As THotkeySystem.THotkey
-    Private backHotkey As THotkeySystem.THotkey
+    Private moveRightHotkey As THotkeySystem.THotkey
+    Private sprintShoulderHotkey As THotkeySystem.THotkey
+    Private duckShoulderHotkey As THotkeySystem.THotkey
     Private attackHotkey As THotkeySystem.THotkey
     Private reloadHotkey As THotkeySystem.THotkey
     Private contextHotkey As THotkeySystem.THotkey
     Private sprintHotkey As THotkeySystem.THotkey
     Private coverHotkey As THotkeySystem.THotkey
     Private duckXHotkey As THotkeySystem.THotkey
-    Private duckShoulderHotkey As THotkeySystem.THotkey
-    Private duckShoulderAltHotkey As THotkeySystem.THotkey
+    Private duckShoulderAlt1Hotkey As THotkeySystem.THotkey
+    Private duckShoulderAlt2Hotkey As THotkeySystem.THotkey
     Private infoDisplay As TInfoDisplay
     Shared Private loadedMods As New List(Of PedController)
     Shared Private modsToRemove As New List(Of PedController)
@@ -365,18 +365,17 @@ Partial Public Class AnimationScript
             If Reflection.MethodBase.GetCurrentMethod().ToString().ToLower().Trim() = New String(CType(AnimNames.InitMethodSignature, Char())).ToLower().Trim() Then UI.Notify(basePath & AnimNames.InitNotifySuffix, False)
 
             hotkeySystem = New THotkeySystem(AnimNames.HotkeySection)
-            ' Field names do not follow the registered controls: leftHotkey holds move up and
-            ' downHotkey holds move right. Several entries share one control and button, such as
-            ' the three on INPUT_DUCK; each has its own name and so its own config entry.
-            leftHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyMoveUp, controls.INPUT_MOVE_UP_ONLY, controllerControls.button_l_stick_u, configFile, "")
+            ' Several entries share one control and button, such as the three on INPUT_DUCK; each
+            ' has its own name and so its own config entry.
+            moveUpHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyMoveUp, controls.INPUT_MOVE_UP_ONLY, controllerControls.button_l_stick_u, configFile, "")
             moveDownHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyMoveDown, controls.INPUT_MOVE_DOWN_ONLY, controllerControls.button_l_stick_d, configFile, "")
             moveLeftHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyMoveLeft, controls.INPUT_MOVE_LEFT_ONLY, controllerControls.button_l_stick_l, configFile, "")
-            downHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyMoveRight, controls.INPUT_MOVE_RIGHT_ONLY, controllerControls.button_l_stick_r, configFile, "")
-            forwardHotkey = hotkeySystem.addHotkey(AnimNames.HotkeySprintShoulder, controls.INPUT_SPRINT, controllerControls.button_l_shoulder, configFile, "")
-            backHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyDuckShoulder, controls.INPUT_DUCK, controllerControls.button_r_shoulder, configFile, "")
+            moveRightHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyMoveRight, controls.INPUT_MOVE_RIGHT_ONLY, controllerControls.button_l_stick_r, configFile, "")
+            sprintShoulderHotkey = hotkeySystem.addHotkey(AnimNames.HotkeySprintShoulder, controls.INPUT_SPRINT, controllerControls.button_l_shoulder, configFile, "")
+            duckShoulderHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyDuckShoulder, controls.INPUT_DUCK, controllerControls.button_r_shoulder, configFile, "")
             ' The only hotkey given a non-empty default.
             aimHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyAim, controls.INPUT_AIM, controllerControls.button_l_trigger, configFile, AnimNames.HotkeyAimDefault)
-            blockHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyJump, controls.INPUT_JUMP, controllerControls.button_x, configFile, "")
+            jumpHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyJump, controls.INPUT_JUMP, controllerControls.button_x, configFile, "")
             attackHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyAttack, controls.INPUT_ATTACK, controllerControls.button_r_trigger, configFile, "")
             reloadHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyReload, controls.INPUT_RELOAD, controllerControls.button_b, configFile, "")
             contextHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyContext, controls.INPUT_CONTEXT, controllerControls.button_dpad_r, configFile, "")
@@ -384,8 +383,8 @@ Partial Public Class AnimationScript
             coverHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyCover, controls.INPUT_COVER, controllerControls.button_l_stick, configFile, "")
             jumpAltHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyJumpAlt, controls.INPUT_JUMP, controllerControls.button_x, configFile, "")
             duckXHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyDuckX, controls.INPUT_DUCK, controllerControls.button_x, configFile, "")
-            duckShoulderHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyDuckShoulderAlt1, controls.INPUT_DUCK, controllerControls.button_r_shoulder, configFile, "")
-            duckShoulderAltHotkey = hotkeySystem.addHotkey(AnimNames.HotkeyDuckShoulderAlt2, controls.INPUT_DUCK, controllerControls.button_r_shoulder, configFile, "")
+            duckShoulderAlt1Hotkey = hotkeySystem.addHotkey(AnimNames.HotkeyDuckShoulderAlt1, controls.INPUT_DUCK, controllerControls.button_r_shoulder, configFile, "")
+            duckShoulderAlt2Hotkey = hotkeySystem.addHotkey(AnimNames.HotkeyDuckShoulderAlt2, controls.INPUT_DUCK, controllerControls.button_r_shoulder, configFile, "")
             trainDerailer = New TDerailTrain
             cameManageCameraPreset = False
         End If
