@@ -113,7 +113,7 @@ Partial Public Class AnimationScript
     Dim _lastScanTime As DateTime
 #End Region
 
-#Region "Timers"
+#Region "License manager"
     Shared _menuConfig As MediaPlayer.LicenseManager
 #End Region
 
@@ -280,12 +280,12 @@ Partial Public Class AnimationScript
                 modInfoMenu = New ItemMenu(AnimNames.ModInfoMenuTitle, False)
                 modRegistry = New SuitLibrary
                 modRegistry.LoadFolder(modFilesFolder() & AnimNames.SuitsSubfolder, AnimNames.SuitsPattern, basePath)
-                For Each i1 In modRegistry.Suits
+                For Each suit In modRegistry.Suits
                     ' The shown number is the 1-based list position, e.g. the third suit shows "3"
                     ' followed by the separator and description; the item key uses the suit's own
                     ' Index instead. obj keeps the suit for the menu handler.
-                    modListMenu.InsertItem(AnimNames.ModListItemPrefix & i1.Index, (modRegistry.Suits.IndexOf(i1) + 1) & AnimNames.ModListItemSeparator & i1.Description, "", -1).obj = i1
-                    modInfoMenu.InsertItem(AnimNames.ModInfoItemPrefix & i1.Index, (modRegistry.Suits.IndexOf(i1) + 1) & AnimNames.ModInfoItemSeparator & i1.Description, "", -1).obj = i1
+                    modListMenu.InsertItem(AnimNames.ModListItemPrefix & suit.Index, (modRegistry.Suits.IndexOf(suit) + 1) & AnimNames.ModListItemSeparator & suit.Description, "", -1).obj = suit
+                    modInfoMenu.InsertItem(AnimNames.ModInfoItemPrefix & suit.Index, (modRegistry.Suits.IndexOf(suit) + 1) & AnimNames.ModInfoItemSeparator & suit.Description, "", -1).obj = suit
                 Next
                 ' Added after the loop so these entries always follow the suits.
                 modListMenu.InsertItem(AnimNames.ModListExtra1Key, AnimNames.ModListExtra1Text, "", -1)
