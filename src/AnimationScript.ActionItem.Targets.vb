@@ -21,19 +21,19 @@ Partial Public Class AnimationScript
         ''' <summary>
         ''' True only when another controller already targets the subject and the subject has under
         ''' 500 health. The lists searched depend on this controller's state: stunned uses
-        ''' loadedMods, sprinting uses modsToRemove, and any other state uses both.
+        ''' allyControllers, sprinting uses enemyControllers, and any other state uses both.
         ''' </summary>
         Private Function IsOtherPursuerOn(ByVal subject As Entity) As Boolean
             TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             Dim controllers As New List(Of PedController)
 
             If Controller.IsStunned Then
-                controllers.AddRange(loadedMods)
+                controllers.AddRange(allyControllers)
             ElseIf Controller.IsSprinting Then
-                controllers.AddRange(modsToRemove)
+                controllers.AddRange(enemyControllers)
             Else
-                controllers.AddRange(loadedMods)
-                controllers.AddRange(modsToRemove)
+                controllers.AddRange(allyControllers)
+                controllers.AddRange(enemyControllers)
             End If
 
             For Each item In controllers
@@ -141,14 +141,14 @@ Partial Public Class AnimationScript
         End Sub
 
         ''' <summary>
-        ''' Returns whom to attack on behalf of the victim, or Nothing. The order is: a tab-menu AI
+        ''' Returns whom to attack on behalf of the victim, or Nothing. The order is: an independent AI
         ''' targeting the victim, then whoever damaged the victim, then a cop when the victim is the
         ''' wanted player, then a target others already pursue.
         ''' </summary>
         Private Function FindTargetFor(ByVal victim As Ped) As Ped
             TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
 
-            For Each ai In tabMenus
+            For Each ai In independentControllers
                 If Not ai Is Controller AndAlso entityIs(ai.Target, victim) Then
                     If Not entityIs(ai.Ped, FirstTargetPed) Then
                         Return ai.Ped
@@ -226,14 +226,14 @@ Partial Public Class AnimationScript
         End Function
 
         ''' <summary>
-        ''' Searches modsToRemove before loadedMods and returns the first controller whose ped is
+        ''' Searches enemyControllers before allyControllers and returns the first controller whose ped is
         ''' the subject.
         ''' </summary>
         Private Function FindPursuerFor(ByVal subject As Entity) As PedController
             TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             Dim controllers As New List(Of PedController)
-            controllers.AddRange(modsToRemove)
-            controllers.AddRange(loadedMods)
+            controllers.AddRange(enemyControllers)
+            controllers.AddRange(allyControllers)
 
             For Each item In controllers
                 If entityIs(item.Ped, subject) Then

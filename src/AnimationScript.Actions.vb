@@ -11,20 +11,20 @@ Partial Public Class AnimationScript
         Dim ai As ActionItem = SpawnActionItem(suit)
         ai.FirstTargetPed = Game.Player.Character
         ai.Controller.IsStunned = True
-        loadedMods.Add(ai.Controller)
+        allyControllers.Add(ai.Controller)
     End Sub
 
     Private Sub ApplySecondAction(ByVal suit As SuitLibrary.Suit)
         Dim ai As ActionItem = SpawnActionItem(suit)
         ai.SecondCompanion = Game.Player.Character
         ai.Controller.IsSprinting = True
-        modsToRemove.Add(ai.Controller)
+        enemyControllers.Add(ai.Controller)
     End Sub
 
     Private Sub ApplyThirdAction(ByVal suit As SuitLibrary.Suit)
         Dim ai As ActionItem = SpawnActionItem(suit)
         ai.Controller.IsCovering = True
-        tabMenus.Add(ai.Controller)
+        independentControllers.Add(ai.Controller)
     End Sub
 
     Private Function SpawnActionItem(ByVal suit As SuitLibrary.Suit) As ActionItem
@@ -48,7 +48,7 @@ Partial Public Class AnimationScript
         For Each ai As ActionItem In New List(Of ActionItem)(pendingActions)
             ai.UpdateBehaviour()
         Next
-        For Each list As List(Of PedController) In New List(Of PedController)() {loadedMods, modsToRemove, tabMenus}
+        For Each list As List(Of PedController) In New List(Of PedController)() {allyControllers, enemyControllers, independentControllers}
             For Each controller As PedController In New List(Of PedController)(list)
                 If controller Is currentTab Then Continue For
                 If THelper.Exists(controller.Ped) AndAlso controller.Ped.IsAlive Then controller.UpdateBehaviour() Else list.Remove(controller)

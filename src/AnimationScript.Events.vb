@@ -162,7 +162,7 @@ Partial Public Class AnimationScript
     Private Sub LoadSuit(ByVal suit As SuitLibrary.Suit)
         If currentTab IsNot Nothing Then
             currentTab.ResetPedHealth()
-            tabMenus.Remove(currentTab)
+            independentControllers.Remove(currentTab)
             currentTab = Nothing
         End If
         If _selectedMod IsNot Nothing Then
@@ -200,7 +200,7 @@ Partial Public Class AnimationScript
         activeMode = currentTab.AttackKind
         THelper.HUD_selectedPower = CInt(activeMode)
         currentTab.Initialize()
-        tabMenus.Add(currentTab)
+        independentControllers.Add(currentTab)
     End Sub
 
     Private Sub OnAborted(ByVal sender As Object, ByVal e As EventArgs)
@@ -212,9 +212,9 @@ Partial Public Class AnimationScript
             ai.Cleanup()
             If THelper.Exists(ped) Then ped.Delete()
         Next
-        loadedMods.Clear()
-        modsToRemove.Clear()
-        tabMenus.Clear()
+        allyControllers.Clear()
+        enemyControllers.Clear()
+        independentControllers.Clear()
     End Sub
 #End Region
 

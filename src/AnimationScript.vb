@@ -61,8 +61,8 @@ Partial Public Class AnimationScript
     Private duckShoulderAlt1Hotkey As THotkeySystem.THotkey
     Private duckShoulderAlt2Hotkey As THotkeySystem.THotkey
     Private infoDisplay As TInfoDisplay
-    Shared Private loadedMods As New List(Of PedController)
-    Shared Private modsToRemove As New List(Of PedController)
+    Shared Private allyControllers As New List(Of PedController)
+    Shared Private enemyControllers As New List(Of PedController)
     Shared Private stateCounter As Int16 = 0
     Shared Private isInitialized As Boolean = False
     Private isPaused As Boolean
@@ -75,7 +75,7 @@ Partial Public Class AnimationScript
     Private tickCounter As Int16
     Shared Private isLoading As Boolean = False
     Private wasLoaded As Boolean
-    Shared Private tabMenus As New List(Of PedController)
+    Shared Private independentControllers As New List(Of PedController)
     Private currentTab As PedController
     Shared Private pendingActions As New List(Of ActionItem)
     Shared Private modFolderName As String = AnimNames.ModFolder

@@ -119,7 +119,7 @@ Public Class AiTests
             Assert.True(g.Seen(30000, Function() ais.Any(dead)))
             g.Run("ticks 2")
             For Each ai In ais
-                Assert.Equal(Not dead(ai), Items().Contains(ai) AndAlso InGroup(ai, If(ai Is ais(0), "loadedMods", "modsToRemove")))
+                Assert.Equal(Not dead(ai), Items().Contains(ai) AndAlso InGroup(ai, If(ai Is ais(0), "allyControllers", "enemyControllers")))
             Next
             Assert.Empty(g.Host.Errors)
         End Using
@@ -132,9 +132,9 @@ Public Class AiTests
             Dim x = g.Host.Entities.Last()
             Dim player = New GTA.Ped(Host.PlayerHandle)
             Dim ally = Make(g, "First"), mate = Make(g, "First"), enemy = Make(g, "Second"), wild = Make(g, "Third")
-            Assert.True(InGroup(ally, "loadedMods") AndAlso InGroup(enemy, "modsToRemove") AndAlso InGroup(wild, "tabMenus"))
+            Assert.True(InGroup(ally, "allyControllers") AndAlso InGroup(enemy, "enemyControllers") AndAlso InGroup(wild, "independentControllers"))
             THelper.reloadEntitiesAround(player, 100, True, False, 0, -1)
-            ' A tab-menu AI at the victim comes first; the player's own aim makes only an enemy strike back.
+            ' An independent AI at the victim comes first; the player's own aim makes only an enemy strike back.
             Aim(wild, player)
             Assert.Equal(Ped(wild).Handle, FindFor(ally, player))
             Aim(wild, Nothing)
@@ -258,10 +258,10 @@ Public Class AiTests
             ped.Health = -10
             g.Run("ticks 2")
             Assert.True(ped.Health > 500)
-            Assert.True(InGroup(ai, "modsToRemove") AndAlso Items().Contains(ai))
+            Assert.True(InGroup(ai, "enemyControllers") AndAlso Items().Contains(ai))
             ped.Health = 0
             g.Run("ticks 2")
-            Assert.False(InGroup(ai, "modsToRemove") OrElse Items().Contains(ai))
+            Assert.False(InGroup(ai, "enemyControllers") OrElse Items().Contains(ai))
             Assert.Empty(g.Host.Errors)
         End Using
     End Sub
