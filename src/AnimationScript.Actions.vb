@@ -50,7 +50,7 @@ Partial Public Class AnimationScript
         Next
         For Each list As List(Of PedController) In New List(Of PedController)() {allyControllers, enemyControllers, independentControllers}
             For Each controller As PedController In New List(Of PedController)(list)
-                If controller Is currentTab Then Continue For
+                If controller Is playerController Then Continue For
                 If THelper.Exists(controller.Ped) AndAlso controller.Ped.IsAlive Then controller.UpdateBehaviour() Else list.Remove(controller)
             Next
         Next
@@ -58,7 +58,7 @@ Partial Public Class AnimationScript
 
     ' activeMode is shared: the controller follows the last chosen power, and the HUD shows it.
     Private Sub UpdateAbility()
-        currentTab.AttackKind = activeMode
+        playerController.AttackKind = activeMode
         THelper.HUD_selectedPower = CInt(activeMode)
     End Sub
 

@@ -8,7 +8,7 @@ Partial Public Class AnimationScript
 
     Private Sub UpdateCamera()
         ' The custom camera runs only in vehicle mode with a living player and a controller.
-        If currentTab Is Nothing OrElse Game.Player.Character.IsDead OrElse Not isVehicleMode Then
+        If playerController Is Nothing OrElse Game.Player.Character.IsDead OrElse Not isVehicleMode Then
             THelper.deactivateCam()
         Else
             If THelper.isButtonJustPressed(THelper.controls.INPUT_NEXT_CAMERA, False) Then
@@ -39,7 +39,7 @@ Partial Public Class AnimationScript
     End Sub
 
     Private Sub DrawMeter()
-        If Not currentTab Is Nothing Then
+        If Not playerController Is Nothing Then
             ' Refills at most once per second by aimSpeed * meterStep, capped at meterMax. No
             ' refill while meterHeld is set.
             If (Now.Subtract(_lastInputTime).TotalMilliseconds > 1000) Then
@@ -63,17 +63,17 @@ Partial Public Class AnimationScript
 
             ' Clears the flag so each alert costs only once. It takes aimSpeed * 10, floored at 0,
             ' and restarts the refill second.
-            If currentTab.IsAlerted Then
-                currentTab.IsAlerted = False
+            If playerController.IsAlerted Then
+                playerController.IsAlerted = False
                 jumpHeight -= aimSpeed * 10
                 If jumpHeight < 0.0 Then jumpHeight = 0.0
                 _lastInputTime = Now
-                currentTab.LastImpactTime = Now.Subtract(New TimeSpan(0, 0, 10))
+                playerController.LastImpactTime = Now.Subtract(New TimeSpan(0, 0, 10))
             End If
 
             ' LastImpactTime is refreshed every call while the meter stays full.
             If (ratio >= 1.0) Then
-                currentTab.LastImpactTime = Now
+                playerController.LastImpactTime = Now
 
                 ' The full-meter subtitle stays hidden for 3 s after a power change, since
                 ' CyclePower sets lastShotTime.
@@ -81,7 +81,7 @@ Partial Public Class AnimationScript
                     UI.ShowSubtitle(AnimNames.MeterFullMessage, 10)
                 End If
 
-                If (currentTab.IsFleeing AndAlso currentTab.FallDamageScale < 0.5) Then
+                If (playerController.IsFleeing AndAlso playerController.FallDamageScale < 0.5) Then
                     If (Now.Subtract(lastAnimTime).TotalMilliseconds > 1000) Then
                         lastAnimTime = Now
                         If (Not THelper.anim_isPlayingPedAnim(Game.Player.Character, AnimNames.StrugglePlayingDict, AnimNames.StrugglePlayingName, 1)) Then
@@ -104,9 +104,9 @@ Partial Public Class AnimationScript
                 healthTick -= 0.02
                 ' While the meter is full, FallDamageScale drains 0.001 per call down to about
                 ' 0.2. Otherwise it recovers toward 1.0.
-                If (currentTab.FallDamageScale > 0.2) Then currentTab.FallDamageScale -= 0.001
+                If (playerController.FallDamageScale > 0.2) Then playerController.FallDamageScale -= 0.001
             Else
-                If (currentTab.FallDamageScale < 1.0) Then currentTab.FallDamageScale += 0.001
+                If (playerController.FallDamageScale < 1.0) Then playerController.FallDamageScale += 0.001
 
                 ' The fill colour runs from (255, 255, 127) when empty to pure red when full.
                 Dim remaining As Double = (1.0 - ratio)
@@ -116,9 +116,9 @@ Partial Public Class AnimationScript
     End Sub
 
     Private Sub DrawStaminaBar()
-        ' There is no null check here; it runs only from ProcessFrame, after currentTab is
+        ' There is no null check here; it runs only from ProcessFrame, after playerController is
         ' checked. A FallDamageScale of 1.0 shows a half-filled bar.
-        Dim ratio As Double = System.Math.Max(0.0, System.Math.Min(1.0, currentTab.FallDamageScale / 2))
+        Dim ratio As Double = System.Math.Max(0.0, System.Math.Min(1.0, playerController.FallDamageScale / 2))
 
         Static barPos As Vector2 = New Vector2(0.1935F, 0.961F)
         Static barSize As Vector2 = New Vector2(0.088F, 0.011F)
@@ -127,7 +127,7 @@ Partial Public Class AnimationScript
     End Sub
 
     Private Sub HandleControls()
-        If currentTab Is Nothing Then Exit Sub
+        If playerController Is Nothing Then Exit Sub
         ScanTarget()
         ' Forces unarmed every call so powers replace weapons.
         If Game.Player.Character.Weapons.Current.Hash <> WeaponHash.Unarmed Then
@@ -138,56 +138,56 @@ Partial Public Class AnimationScript
         Dim targetOffset As Double = 0.0
         ' A key counts only within 100 ms of its last press. Jump gives 90, jump plus stand 45,
         ' land -90, land plus stand -45, land plus grab 225, grab alone 180.
-        If Now.Subtract(currentTab.LastJumpTime).TotalMilliseconds < 100 Then
+        If Now.Subtract(playerController.LastJumpTime).TotalMilliseconds < 100 Then
             targetOffset += 90
-            If Now.Subtract(currentTab.LastStandTime).TotalMilliseconds < 100 Then
+            If Now.Subtract(playerController.LastStandTime).TotalMilliseconds < 100 Then
                 targetOffset += -45
-            ElseIf Now.Subtract(currentTab.LastGrabTime).TotalMilliseconds < 100 Then
+            ElseIf Now.Subtract(playerController.LastGrabTime).TotalMilliseconds < 100 Then
                 targetOffset += 45
             End If
-        ElseIf Now.Subtract(currentTab.LastLandTime).TotalMilliseconds < 100 Then
+        ElseIf Now.Subtract(playerController.LastLandTime).TotalMilliseconds < 100 Then
             targetOffset += -90
-            If Now.Subtract(currentTab.LastStandTime).TotalMilliseconds < 100 Then
+            If Now.Subtract(playerController.LastStandTime).TotalMilliseconds < 100 Then
                 targetOffset += 45
-            ElseIf Now.Subtract(currentTab.LastGrabTime).TotalMilliseconds < 100 Then
+            ElseIf Now.Subtract(playerController.LastGrabTime).TotalMilliseconds < 100 Then
                 ' This assigns rather than adds, so the result is 225, not -90 + 225.
                 targetOffset = 225
             End If
-        ElseIf Now.Subtract(currentTab.LastGrabTime).TotalMilliseconds < 100 Then
+        ElseIf Now.Subtract(playerController.LastGrabTime).TotalMilliseconds < 100 Then
             targetOffset += 180
         End If
 
         ' Eases the offset 10% of the remaining gap per call, so turns never snap. From 0 toward
         ' 90 it reads 9, then 17.1, then 24.4.
         headingOffset += (targetOffset - headingOffset) * 0.1
-        currentTab.SetRunDirection(THelper.HeadingToDirection(camHeading + headingOffset))
+        playerController.SetRunDirection(THelper.HeadingToDirection(camHeading + headingOffset))
 
         ' While the controller can't act, force points at a live target, otherwise along the
         ' camera.
-        If Not currentTab.CanAct() Then
-            If THelper.Exists(currentTab.Target) AndAlso currentTab.IsTargeted Then
-                currentTab.ForceVector = Vector3.Normalize(currentTab.Target.Position - currentTab.Ped.Position)
+        If Not playerController.CanAct() Then
+            If THelper.Exists(playerController.Target) AndAlso playerController.IsTargeted Then
+                playerController.ForceVector = Vector3.Normalize(playerController.Target.Position - playerController.Ped.Position)
             Else
-                currentTab.ForceVector = THelper.getPlayerCamDir()
+                playerController.ForceVector = THelper.getPlayerCamDir()
             End If
         End If
 
         If moveUpHotkey.isPressed() Then
-            currentTab.LastStandTime = Now
+            playerController.LastStandTime = Now
         ElseIf moveDownHotkey.isPressed() Then
-            currentTab.LastGrabTime = Now
+            playerController.LastGrabTime = Now
         End If
 
         If moveLeftHotkey.isPressed() Then
-            currentTab.LastJumpTime = Now
+            playerController.LastJumpTime = Now
         ElseIf moveRightHotkey.isPressed() Then
-            currentTab.LastLandTime = Now
+            playerController.LastLandTime = Now
         End If
 
         If sprintShoulderHotkey.isPressed() Then
-            currentTab.LastThrowTime = Now
+            playerController.LastThrowTime = Now
         ElseIf duckShoulderHotkey.isPressed() Then
-            currentTab.LastDodgeTime = Now
+            playerController.LastDodgeTime = Now
         End If
 
         Dim aimJustPressed As Boolean = CBool(aimHotkey.justPressed())
@@ -195,15 +195,15 @@ Partial Public Class AnimationScript
         ' first frame.
         If aimJustPressed OrElse aimHotkey.isPressed() Then
             If duckXHotkey.isPressed() Then
-                currentTab.TryGrab(_targetPosition, _targetEntity, False)
+                playerController.TryGrab(_targetPosition, _targetEntity, False)
             Else
-                currentTab.UpdateState(aimJustPressed)
+                playerController.UpdateState(aimJustPressed)
             End If
         End If
 
         THelper.toggleControl(THelper.controls.INPUT_MELEE_ATTACK_LIGHT, False)    '// remove punching
 
-        If Not currentTab.ClampVerticalAim Then
+        If Not playerController.ClampVerticalAim Then
             ' Holding sprint keeps the sprint level. _isGodMode marks one pending drop to run, 300
             ' ms after release.
             If sprintHotkey.isPressed() Then
@@ -211,41 +211,41 @@ Partial Public Class AnimationScript
                 _isGodMode = True
             End If
             If Now.Subtract(lastHealTime).TotalMilliseconds < 300 Then
-                currentTab.CurrentSprint = PedController.TSprintLevel.sprint
+                playerController.CurrentSprint = PedController.TSprintLevel.sprint
             ElseIf _isGodMode Then
                 _isGodMode = False
-                currentTab.CurrentSprint = PedController.TSprintLevel.run
+                playerController.CurrentSprint = PedController.TSprintLevel.run
             ElseIf duckShoulderAlt1Hotkey.justPressed() Then
-                currentTab.CurrentSprint = PedController.TSprintLevel.walk
+                playerController.CurrentSprint = PedController.TSprintLevel.walk
             End If
             ' The same press that switches to walk above also toggles crouch on that frame.
-            If currentTab.CurrentSprint = PedController.TSprintLevel.walk Then
+            If playerController.CurrentSprint = PedController.TSprintLevel.walk Then
                 If duckShoulderAlt1Hotkey.justPressed() Then
-                    If currentTab.CurrentIdlePose = PedController.TIdlePose.crouch Then
-                        currentTab.CurrentIdlePose = PedController.TIdlePose.stand
+                    If playerController.CurrentIdlePose = PedController.TIdlePose.crouch Then
+                        playerController.CurrentIdlePose = PedController.TIdlePose.stand
                     Else
-                        currentTab.CurrentIdlePose = PedController.TIdlePose.crouch
+                        playerController.CurrentIdlePose = PedController.TIdlePose.crouch
                     End If
-                    currentTab.ApplyMovementClipset()
+                    playerController.ApplyMovementClipset()
                 End If
             End If
         End If
 
-        If jumpHotkey.isPressed() Then currentTab.StartLaunch(False)
-        If coverHotkey.justReleased() Then currentTab.TryCapture(currentTab.Target, False)
+        If jumpHotkey.isPressed() Then playerController.StartLaunch(False)
+        If coverHotkey.justReleased() Then playerController.TryCapture(playerController.Target, False)
 
         ' The aim direction is only steered toward the camera line when there is no target.
-        If Not THelper.Exists(currentTab.Target) Then currentTab.SetDirection(GetAimDirection())
+        If Not THelper.Exists(playerController.Target) Then playerController.SetDirection(GetAimDirection())
 
-        If attackHotkey.isPressed() Then currentTab.BeginSpike()
-        If attackHotkey.justReleased() Then currentTab.UpdateSpike()
+        If attackHotkey.isPressed() Then playerController.BeginSpike()
+        If attackHotkey.justReleased() Then playerController.UpdateSpike()
 
-        If reloadHotkey.isPressed() Then currentTab.BeginEat()
-        If reloadHotkey.justReleased() Then currentTab.UpdateEat()
+        If reloadHotkey.isPressed() Then playerController.BeginEat()
+        If reloadHotkey.justReleased() Then playerController.UpdateEat()
     End Sub
 
     Private Sub ProcessFrame()
-        If currentTab Is Nothing Then
+        If playerController Is Nothing Then
             Exit Sub
         End If
 
@@ -255,11 +255,11 @@ Partial Public Class AnimationScript
     End Sub
 
     Private Function GetPowerLabel() As String
-        If currentTab.AttackKind = AttackKind.eatHead Then
+        If playerController.AttackKind = AttackKind.eatHead Then
             Return AnimNames.EatHeadLabel
-        ElseIf currentTab.AttackKind = AttackKind.shootSpikes Then
+        ElseIf playerController.AttackKind = AttackKind.shootSpikes Then
             Return AnimNames.ShootSpikesLabel
-        ElseIf currentTab.AttackKind = AttackKind.groundSpikes Then
+        ElseIf playerController.AttackKind = AttackKind.groundSpikes Then
             Return AnimNames.GroundSpikesLabel
         End If
 
@@ -269,15 +269,15 @@ Partial Public Class AnimationScript
     Private Sub CyclePower()
         ' Steps through the powers from currentMode to lastPower, wrapping back to currentMode.
         ' The choice is saved to the ini as an integer.
-        currentTab.AttackKind += 1
-        If currentTab.AttackKind > lastPower Then currentTab.AttackKind = currentMode
+        playerController.AttackKind += 1
+        If playerController.AttackKind > lastPower Then playerController.AttackKind = currentMode
 
         lastShotTime = Now
 
         UI.ShowSubtitle(AnimNames.PowerPrefix & GetPowerLabel())
 
         ' activeMode is shared, so every instance sees the last chosen power.
-        activeMode = currentTab.AttackKind
+        activeMode = playerController.AttackKind
         THelper.HUD_selectedPower = CInt(activeMode)
 
         configFile.WriteValue(AnimNames.SettingsSection, AnimNames.PowerKey, CStr(CInt(activeMode)))
@@ -290,23 +290,23 @@ Partial Public Class AnimationScript
         ' only when the controller is free.
         If Now.Subtract(_lastScanTime).TotalMilliseconds > 100 Then
             _lastScanTime = Now
-            If Not currentTab.CanAct() AndAlso Not currentTab.IsTargeted AndAlso Not currentTab.HasLineOfSight Then
+            If Not playerController.CanAct() AndAlso Not playerController.IsTargeted AndAlso Not playerController.HasLineOfSight Then
 
                 ' Skips the blocker, the candidate and whatever is held, including the held ped's
                 ' vehicle or the held vehicle's passengers. This keeps them from being picked as
                 ' the target.
                 Dim ignoredHandles As New List(Of Integer)
-                If THelper.Exists(currentTab.Blocker) Then ignoredHandles.Add(currentTab.Blocker.Handle)
-                If THelper.Exists(currentTab.CandidatePed) Then ignoredHandles.Add(currentTab.CandidatePed.Handle)
+                If THelper.Exists(playerController.Blocker) Then ignoredHandles.Add(playerController.Blocker.Handle)
+                If THelper.Exists(playerController.CandidatePed) Then ignoredHandles.Add(playerController.CandidatePed.Handle)
 
-                If THelper.Exists(currentTab.Controller.TargetEntity) Then
-                    ignoredHandles.Add(currentTab.Controller.TargetEntity.Handle)
+                If THelper.Exists(playerController.Controller.TargetEntity) Then
+                    ignoredHandles.Add(playerController.Controller.TargetEntity.Handle)
 
-                    If THelper.isPed(currentTab.Controller.TargetEntity) Then
-                        Dim pedVehicle As Vehicle = DirectCast(currentTab.Controller.TargetEntity, Ped).CurrentVehicle
+                    If THelper.isPed(playerController.Controller.TargetEntity) Then
+                        Dim pedVehicle As Vehicle = DirectCast(playerController.Controller.TargetEntity, Ped).CurrentVehicle
                         If THelper.Exists(pedVehicle) Then ignoredHandles.Add(pedVehicle.Handle)
-                    ElseIf THelper.isVehicle(currentTab.Controller.TargetEntity) Then
-                        For Each passenger As Ped In THelper.getVehPassengers(DirectCast(currentTab.Controller.TargetEntity, Vehicle))
+                    ElseIf THelper.isVehicle(playerController.Controller.TargetEntity) Then
+                        For Each passenger As Ped In THelper.getVehPassengers(DirectCast(playerController.Controller.TargetEntity, Vehicle))
                             ignoredHandles.Add(passenger.Handle)
                         Next
                     End If
@@ -314,14 +314,14 @@ Partial Public Class AnimationScript
 
                 Dim radius As Double = 1.5
                 ' shootSpikes aims with a much narrower pick radius than the other powers.
-                If currentTab.AttackKind = AttackKind.shootSpikes Then
+                If playerController.AttackKind = AttackKind.shootSpikes Then
                     radius = 0.25
                 End If
 
                 Dim direction As Vector3 = Vector3.Normalize(_spawnPosition - THelper.getPlayerCamPos())
                 Dim target As Entity = THelper.getTargetedEntity(Nothing, radius, True, True, True, ignoredHandles, True, THelper.getPlayerCamPos(), direction, True, True, True, 100)
 
-                currentTab.Target = target
+                playerController.Target = target
             End If
         End If
     End Sub
@@ -331,7 +331,7 @@ Partial Public Class AnimationScript
     End Function
 
     Private Function HasPlayer() As Boolean
-        Return Not currentTab Is Nothing
+        Return Not playerController Is Nothing
     End Function
 
     Private Function IsActive() As Boolean

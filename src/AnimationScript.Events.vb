@@ -37,10 +37,10 @@ Partial Public Class AnimationScript
         Next
         UpdateAimPoint()
         UpdateCamera()
-        If currentTab IsNot Nothing Then
+        If playerController IsNot Nothing Then
             HandleControls()
             If contextHotkey.justPressed() Then CyclePower()
-            currentTab.UpdateBehaviour()
+            playerController.UpdateBehaviour()
             ProcessFrame()
             DrawMeter()
         End If
@@ -106,7 +106,7 @@ Partial Public Class AnimationScript
             Case AnimNames.MainItem4Key
                 LoadSuit(Nothing)
             Case AnimNames.MainItem5Key
-                If currentTab IsNot Nothing Then CyclePower()
+                If playerController IsNot Nothing Then CyclePower()
             Case AnimNames.MainItem6Key
                 Try
                     _menuConfig.UpdateLatestVersion()
@@ -160,10 +160,10 @@ Partial Public Class AnimationScript
     ''' Nothing only removes the suit and restores the player.
     ''' </summary>
     Private Sub LoadSuit(ByVal suit As SuitLibrary.Suit)
-        If currentTab IsNot Nothing Then
-            currentTab.ResetPedHealth()
-            independentControllers.Remove(currentTab)
-            currentTab = Nothing
+        If playerController IsNot Nothing Then
+            playerController.ResetPedHealth()
+            independentControllers.Remove(playerController)
+            playerController = Nothing
         End If
         If _selectedMod IsNot Nothing Then
             _selectedMod.RemoveSuit()
@@ -195,12 +195,12 @@ Partial Public Class AnimationScript
         suit.IsActive = True
         _selectedMod = suit
 
-        currentTab = New PedController(suit.ped, True)
-        currentTab.AttackKind = CType(configFile.ReadInt(AnimNames.SettingsSection, AnimNames.PowerKey, CInt(currentMode), True), AttackKind)
-        activeMode = currentTab.AttackKind
+        playerController = New PedController(suit.ped, True)
+        playerController.AttackKind = CType(configFile.ReadInt(AnimNames.SettingsSection, AnimNames.PowerKey, CInt(currentMode), True), AttackKind)
+        activeMode = playerController.AttackKind
         THelper.HUD_selectedPower = CInt(activeMode)
-        currentTab.Initialize()
-        independentControllers.Add(currentTab)
+        playerController.Initialize()
+        independentControllers.Add(playerController)
     End Sub
 
     Private Sub OnAborted(ByVal sender As Object, ByVal e As EventArgs)

@@ -76,7 +76,7 @@ Partial Public Class AnimationScript
     Shared Private isLoading As Boolean = False
     Private wasLoaded As Boolean
     Shared Private independentControllers As New List(Of PedController)
-    Private currentTab As PedController
+    Private playerController As PedController
     Shared Private pendingActions As New List(Of ActionItem)
     Shared Private modFolderName As String = AnimNames.ModFolder
     Shared Private canSpawn As Boolean = True

@@ -138,7 +138,7 @@ Public Class AiTests
             Aim(wild, player)
             Assert.Equal(Ped(wild).Handle, FindFor(ally, player))
             Aim(wild, Nothing)
-            Dim tab = Field(g.Host.Scripts(0), "currentTab")
+            Dim tab = Field(g.Host.Scripts(0), "playerController")
             Aim(tab, Ped(ally))
             Assert.Equal(0, FindFor(ally, Ped(ally)))
             Aim(tab, Ped(enemy))

@@ -73,7 +73,7 @@ Public Class GrabTests
             Assert.InRange(ped.Health, 1, 199)
             Assert.True(ped.RagdollUntil > Now)
             ' The car comes to rest; 5 s after the throw its hit window still closes, so the ped can be hit again.
-            Dim ragdoll = DirectCast(Field(Field(g.Host.Scripts(0), "currentTab"), "Controller"), RagdollController)
+            Dim ragdoll = DirectCast(Field(Field(g.Host.Scripts(0), "playerController"), "Controller"), RagdollController)
             Assert.Contains(ped.Handle, ragdoll.HitEntityHandles)
             car.Velocity = Vector3.Zero
             g.Run("wait 4300")
