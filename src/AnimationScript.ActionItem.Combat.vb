@@ -7,8 +7,8 @@ Partial Public Class AnimationScript
     Partial Private Class ActionItem
 
         Public Controller As PedController
-        Public FirstTargetPed As Ped
-        Public SecondCompanion As Ped
+        Public GuardedPed As Ped
+        Public HuntedPed As Ped
         Public AllyPeds As List(Of Ped)
         Private LastSeen As Date
         Private IsStuck As Boolean
@@ -95,9 +95,9 @@ Partial Public Class AnimationScript
 
             MoveTarget = Vector3.Zero
 
-            If Not Exists(result) Then result = FirstTargetPed
+            If Not Exists(result) Then result = GuardedPed
 
-            If Not Exists(result) Then result = SecondCompanion
+            If Not Exists(result) Then result = HuntedPed
 
             ' A ped in a car is chased through its vehicle; a ped in a helicopter or plane yields
             ' no target.
@@ -391,7 +391,7 @@ Partial Public Class AnimationScript
 
                         ' The first target ped, allies, and vehicles carrying either are never
                         ' attacked.
-                        If Exists(target) AndAlso (entityIs(target, FirstTargetPed) OrElse
+                        If Exists(target) AndAlso (entityIs(target, GuardedPed) OrElse
                            pedListContains(AllyPeds, target.Handle) OrElse
                            IsVehicleOccupiedByAlly(target)) Then target = Nothing
 
@@ -645,7 +645,7 @@ Partial Public Class AnimationScript
                     occupant = vehicle.GetPedOnSeat(CType(seat, VehicleSeat))
 
                     If Exists(occupant) AndAlso (
-                        entityIs(occupant, FirstTargetPed) OrElse
+                        entityIs(occupant, GuardedPed) OrElse
                         pedListContains(AllyPeds, occupant.Handle)
                         ) Then
                         Return True

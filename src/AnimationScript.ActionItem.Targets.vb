@@ -52,14 +52,14 @@ Partial Public Class AnimationScript
         End Function
 
         ''' <summary>
-        ''' True if FirstTargetPed or any ally is within radius, boundary included. AllyPeds must be
+        ''' True if GuardedPed or any ally is within radius, boundary included. AllyPeds must be
         ''' set, since AddRange rejects Nothing.
         ''' </summary>
         Private Function IsAnyPedWithin(ByVal position As Vector3, ByVal radius As Double) As Boolean
             TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             Dim peds As New List(Of Ped)
 
-            If Exists(FirstTargetPed) Then peds.Add(FirstTargetPed)
+            If Exists(GuardedPed) Then peds.Add(GuardedPed)
             peds.AddRange(AllyPeds)
 
             For Each item In peds
@@ -109,10 +109,10 @@ Partial Public Class AnimationScript
                 orderListByDistance(entities, GameplayCamera.Position, True)
 
                 Dim entityUpd As Entity = Nothing
-                ' Defending FirstTargetPed comes first. Otherwise the first ally with an attacker
+                ' Defending GuardedPed comes first. Otherwise the first ally with an attacker
                 ' wins, and the controller's own ped is checked last.
-                If Exists(FirstTargetPed) Then
-                    entityUpd = FindTargetFor(FirstTargetPed)
+                If Exists(GuardedPed) Then
+                    entityUpd = FindTargetFor(GuardedPed)
                 Else
                     For Each ally In AllyPeds
                         entityUpd = FindTargetFor(ally)
@@ -123,11 +123,11 @@ Partial Public Class AnimationScript
 
 
                 ' As a last resort, attack another AI that is bound to or targeting
-                ' FirstTargetPed.
+                ' GuardedPed.
                 If Not Exists(entityUpd) Then
-                    If Exists(FirstTargetPed) Then
+                    If Exists(GuardedPed) Then
                         For Each otherAI In pendingActions
-                            If entityIs(otherAI.SecondCompanion, FirstTargetPed) OrElse entityIs(otherAI.CurrentTarget, FirstTargetPed) Then
+                            If entityIs(otherAI.HuntedPed, GuardedPed) OrElse entityIs(otherAI.CurrentTarget, GuardedPed) Then
                                 entityUpd = otherAI.Controller.Ped
                                 Exit For
                             End If
@@ -150,7 +150,7 @@ Partial Public Class AnimationScript
 
             For Each ai In independentControllers
                 If Not ai Is Controller AndAlso entityIs(ai.Target, victim) Then
-                    If Not entityIs(ai.Ped, FirstTargetPed) Then
+                    If Not entityIs(ai.Ped, GuardedPed) Then
                         Return ai.Ped
                     End If
                 End If

@@ -8,8 +8,8 @@ Partial Public Class AnimationScript
     Partial Private Class ActionItem      'AllAI
         Public IsAlive As Boolean
         Public Marker As Blip
-        Private PlayerCompanionSet As Boolean
-        Private SecondCompanionSet As Boolean
+        Private GuardsPlayer As Boolean
+        Private HuntsPlayer As Boolean
         Private LastMoved As Date
         Public StepLevel As Short
         Private Radius As Double
@@ -103,12 +103,12 @@ Partial Public Class AnimationScript
             If Controller.Ped.IsDead Then
                 Cleanup()
             Else
-                ' The companion slots remember that they held the player, so a stale player ped is
+                ' Both slots remember that they held the player, so a stale player ped is
                 ' replaced by the current player character.
-                If THelper.entityIs(FirstTargetPed, Game.Player.Character) Then PlayerCompanionSet = True
-                If THelper.entityIs(SecondCompanion, Game.Player.Character) Then SecondCompanionSet = True
-                If PlayerCompanionSet AndAlso Not THelper.Exists(FirstTargetPed) Then FirstTargetPed = Game.Player.Character
-                If SecondCompanionSet AndAlso Not THelper.Exists(SecondCompanion) Then SecondCompanion = Game.Player.Character
+                If THelper.entityIs(GuardedPed, Game.Player.Character) Then GuardsPlayer = True
+                If THelper.entityIs(HuntedPed, Game.Player.Character) Then HuntsPlayer = True
+                If GuardsPlayer AndAlso Not THelper.Exists(GuardedPed) Then GuardedPed = Game.Player.Character
+                If HuntsPlayer AndAlso Not THelper.Exists(HuntedPed) Then HuntedPed = Game.Player.Character
                 Controller.Ped.BlockPermanentEvents = True
                 ' On every 100th counter step, a ped within 200 of the camera resets the
                 ' relocation timer. One farther away for over 5000 ms that is not ready gets its
@@ -230,7 +230,7 @@ Partial Public Class AnimationScript
                         Dim height As Double = 0
                         If THelper.Exists(target) Then
                             ' Non-allied targets are kept at 15 instead of 4, plus StepLevel.
-                            If Not (THelper.pedListContains(AllyPeds, target.Handle) OrElse THelper.entityIs(FirstTargetPed, target)) Then offset = 15
+                            If Not (THelper.pedListContains(AllyPeds, target.Handle) OrElse THelper.entityIs(GuardedPed, target)) Then offset = 15
                         End If
                         offset += StepLevel * 1
                         ' Z is zeroed after normalizing, so the back-off shrinks when heights

@@ -9,14 +9,14 @@ Partial Public Class AnimationScript
     ' group, which IsOtherPursuerOn reads by its flag. The third attacks whatever is nearest.
     Private Sub ApplyFirstAction(ByVal suit As SuitLibrary.Suit)
         Dim ai As ActionItem = SpawnActionItem(suit)
-        ai.FirstTargetPed = Game.Player.Character
+        ai.GuardedPed = Game.Player.Character
         ai.Controller.IsStunned = True
         allyControllers.Add(ai.Controller)
     End Sub
 
     Private Sub ApplySecondAction(ByVal suit As SuitLibrary.Suit)
         Dim ai As ActionItem = SpawnActionItem(suit)
-        ai.SecondCompanion = Game.Player.Character
+        ai.HuntedPed = Game.Player.Character
         ai.Controller.IsSprinting = True
         enemyControllers.Add(ai.Controller)
     End Sub
