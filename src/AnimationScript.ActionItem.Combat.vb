@@ -14,9 +14,9 @@ Partial Public Class AnimationScript
         Private IsStuck As Boolean
         Private CurrentTarget As Entity
         Private LastHit As Date
-        Private [Step] As Int16
+        Private TimeLimit As Int16
         Private Phase As Byte
-        Private Stance As Byte
+        Private PhaseLimit As Byte
         Private Distance As Double
         Private AttackOptions As List(Of AIAttacks)
         Private CurrentAttack As AIAttacks
@@ -31,14 +31,14 @@ Partial Public Class AnimationScript
         Private AimPoint As Vector3
         Private MoveTarget As Vector3
         Private TargetSpeed As Double
-        Private Cooldown As Double
-        Private IsEnraged As Boolean
+        Private ChaseSpeed As Double
+        Private IsLeaping As Boolean
 
         Private LastFlee As Date
         Private LastLook As Date
 
         Private Enemy As Ped
-        Private Priority As Int16
+        Private EnemyHits As Int16
 
         Private IsFleeing As Boolean
         Private LastStepTime As Date
@@ -187,18 +187,18 @@ Partial Public Class AnimationScript
 
                     ' Out of sight or beyond 50 units, the ped leaps along streets, but only when
                     ' no map geometry lies in a 0.5 radius capsule reaching 1.5 above it.
-                    ' IsEnraged marks that a leap was started.
+                    ' IsLeaping marks that a leap was started.
                     If (Not hasLineOfSight OrElse flatDistance > 50) AndAlso
                        HasClearPath() Then
                         Controller.ResetChase()
                         FindStreetRoute(target)
 
-                        IsEnraged = True
+                        IsLeaping = True
                     Else
                         ' The first pass back in sight after a leap cancels the animation, keeps
                         ' 10% of the velocity and grabs at a point within 3 units of the target.
-                        If IsEnraged Then
-                            IsEnraged = False
+                        If IsLeaping Then
+                            IsLeaping = False
 
                             Controller.ResetAnimation()
 
@@ -266,14 +266,14 @@ Partial Public Class AnimationScript
             ' within it. The result is clamped to 10..50, so TargetSpeed 5 still yields 10.
             If Now.Subtract(LastFlee).TotalMilliseconds < 500 Then
                 If targetGap > 15 Then
-                    Cooldown = TargetSpeed * 1.1
+                    ChaseSpeed = TargetSpeed * 1.1
                 Else
-                    Cooldown = TargetSpeed * 0.99
+                    ChaseSpeed = TargetSpeed * 0.99
                 End If
 
-                Cooldown = System.Math.Min(50, System.Math.Max(10, Cooldown))
+                ChaseSpeed = System.Math.Min(50, System.Math.Max(10, ChaseSpeed))
 
-                Controller.ForwardSpeed = Cooldown
+                Controller.ForwardSpeed = ChaseSpeed
 
                 Controller.TryMoveTowardTarget(If(Exists(target), target.Position, MoveTarget))
             Else
@@ -429,17 +429,17 @@ Partial Public Class AnimationScript
                                     pool.RemoveAt(index)
                                 End While
 
-                                ' Step is a random limit between 5000 and 10000 milliseconds for
+                                ' TimeLimit is a random limit between 5000 and 10000 milliseconds for
                                 ' the current attack.
-                                [Step] = CShort(randomGenerator.Next(5000, 10000))
+                                TimeLimit = CShort(randomGenerator.Next(5000, 10000))
 
                                 ChooseNextAttack()
                             End If
 
-                            ' Attacks rotate after Step milliseconds since LastHit or once Stance
+                            ' Attacks rotate after TimeLimit milliseconds since LastHit or once PhaseLimit
                             ' phases are done, but never while dodging.
-                            If Now.Subtract(LastHit).TotalMilliseconds > [Step] OrElse
-                                Phase >= Stance Then
+                            If Now.Subtract(LastHit).TotalMilliseconds > TimeLimit OrElse
+                                Phase >= PhaseLimit Then
                                 If Not IsDodging Then ChooseNextAttack()
                             End If
 
@@ -517,15 +517,15 @@ Partial Public Class AnimationScript
                             Else
                                 If CurrentAttack = AIAttacks.melee Then
                                     ' Melee sticks to one Enemy for three successful hits.
-                                    ' Priority counts those hits and is reset with each new
+                                    ' EnemyHits counts those hits and is reset with each new
                                     ' Enemy.
                                     If Not Exists(Enemy) Then
                                         Enemy = TryCast(target, Ped)
-                                        Priority = 0
+                                        EnemyHits = 0
                                     End If
 
                                     If Exists(Enemy) AndAlso
-                                       Priority < 3 Then
+                                       EnemyHits < 3 Then
                                         ' Control de target para golpear 3 veces al enemigo antes de cambiar
                                         target = Enemy
                                     End If
@@ -541,9 +541,9 @@ Partial Public Class AnimationScript
 
                                 If Controller.UpdateSpike() Then
                                     If CurrentAttack = AIAttacks.melee Then
-                                        Priority += 1
+                                        EnemyHits += 1
 
-                                        If Exists(Enemy) AndAlso Priority >= 3 Then
+                                        If Exists(Enemy) AndAlso EnemyHits >= 3 Then
                                             Enemy = Nothing
                                         End If
                                     End If
@@ -557,14 +557,14 @@ Partial Public Class AnimationScript
         End Sub
 
         ''' <summary>
-        ''' Phase counts completed steps of the current attack; Stance is how many it gets before
+        ''' Phase counts completed steps of the current attack; PhaseLimit is how many it gets before
         ''' the next one is chosen.
         ''' </summary>
         Private Sub AdvanceAttack()
             Phase += 1
             Attempts += 1
 
-            If Phase >= Stance Then ChooseNextAttack()
+            If Phase >= PhaseLimit Then ChooseNextAttack()
         End Sub
 
         Private Sub ChooseNextAttack()
@@ -580,11 +580,11 @@ Partial Public Class AnimationScript
 
             ' A default of 1 to 5 phases and a Distance of 1 apply unless the attack below
             ' overrides them.
-            Stance = CByte(randomGenerator.Next(1, 6))
+            PhaseLimit = CByte(randomGenerator.Next(1, 6))
 
             Distance = 1.0
 
-            [Step] = CShort(randomGenerator.Next(5000, 10000))
+            TimeLimit = CShort(randomGenerator.Next(5000, 10000))
 
             ' Attacks are taken from the front of AttackOptions.
             attackCode = CShort(AttackOptions.Item(0))
@@ -595,34 +595,34 @@ Partial Public Class AnimationScript
             Controller.AttackKind = AttackKind.shootSpikes
 
             If attackCode = AIAttacks.shootSpikes Then
-                Stance = CByte(randomGenerator.Next(3, 10))
+                PhaseLimit = CByte(randomGenerator.Next(3, 10))
                 Distance = 45.0
             ElseIf attackCode = AIAttacks.eatHead Then
-                Stance = CByte(randomGenerator.Next(3, 7))
+                PhaseLimit = CByte(randomGenerator.Next(3, 7))
             ElseIf attackCode = AIAttacks.groundSpikes Then
-                Stance = CByte(randomGenerator.Next(1, 4))
+                PhaseLimit = CByte(randomGenerator.Next(1, 4))
 
                 Distance = 50.0
             ElseIf attackCode = AIAttacks.grabNThrow Then ''Agarrar y tirar
-                Stance = CByte(randomGenerator.Next(1, 4))
+                PhaseLimit = CByte(randomGenerator.Next(1, 4))
 
                 Controller.AttackKind = AttackKind.shootSpikes
 
                 Distance = 15.0
             ElseIf attackCode = AIAttacks.shootSpikesTarget Then
 
-                Stance = CByte(randomGenerator.Next(1, 3))
+                PhaseLimit = CByte(randomGenerator.Next(1, 3))
                 Controller.AttackKind = AttackKind.shootSpikes
                 Distance = 25.0
 
             ElseIf attackCode = AIAttacks.grabNMelee Then
-                Stance = CByte(randomGenerator.Next(2, 6))
+                PhaseLimit = CByte(randomGenerator.Next(2, 6))
                 Controller.AttackKind = AttackKind.groundSpikes
 
                 Distance = 25.0
 
             ElseIf attackCode = AIAttacks.melee Then
-                Stance = CByte(randomGenerator.Next(1, 3))
+                PhaseLimit = CByte(randomGenerator.Next(1, 3))
                 Controller.AttackKind = AttackKind.eatHead
                 Distance = 15.0
             End If

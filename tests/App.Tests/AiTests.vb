@@ -184,7 +184,7 @@ Public Class AiTests
             Assert.Equal(last, Field(ai, "CurrentAttack").ToString())
             ' In range, an attack whose last phase ends on the empty bag is kept; the next pass refills the bag and draws from it.
             ai.GetType().GetField("TargetDistance", Any).SetValue(ai, 0.0)
-            ai.GetType().GetField("Phase", Any).SetValue(ai, Field(ai, "Stance"))
+            ai.GetType().GetField("Phase", Any).SetValue(ai, Field(ai, "PhaseLimit"))
             Invoke(ai, "AdvanceAttack")
             Assert.Equal(last, Field(ai, "CurrentAttack").ToString())
             Invoke(ai, "UpdateAttack", victim)
@@ -238,7 +238,7 @@ Public Class AiTests
             For hit = 1 To 3
                 Assert.Equal(If(hit = 1, 0, victim.Handle), HandleOf(Field(ai, "Enemy")))
                 current.SetValue(ai, [Enum].Parse(current.FieldType, "melee"))
-                ai.GetType().GetField("Stance", Any).SetValue(ai, CByte(1))
+                ai.GetType().GetField("PhaseLimit", Any).SetValue(ai, CByte(1))
                 ai.GetType().GetField("Phase", Any).SetValue(ai, CByte(0))
                 ai.GetType().GetField("LastHit", Any).SetValue(ai, Now)
                 ai.GetType().GetField("Distance", Any).SetValue(ai, 15.0)
