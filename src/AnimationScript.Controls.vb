@@ -40,17 +40,17 @@ Partial Public Class AnimationScript
 
     Private Sub DrawMeter()
         If Not playerController Is Nothing Then
-            ' Refills at most once per second by aimSpeed * meterStep, capped at meterMax. No
+            ' Refills at most once per second by meterRate * meterStep, capped at meterMax. No
             ' refill while meterHeld is set.
-            If (Now.Subtract(_lastInputTime).TotalMilliseconds > 1000) Then
-                _lastInputTime = Now
+            If (Now.Subtract(_lastMeterRefill).TotalMilliseconds > 1000) Then
+                _lastMeterRefill = Now
                 If (Not meterHeld) Then
-                    jumpHeight += aimSpeed * meterStep
-                    If (jumpHeight > meterMax) Then jumpHeight = meterMax
+                    meterLevel += meterRate * meterStep
+                    If (meterLevel > meterMax) Then meterLevel = meterMax
                 End If
             End If
 
-            Dim ratio As Double = System.Math.Max(0.0, System.Math.Min(1.0, jumpHeight / meterMax))
+            Dim ratio As Double = System.Math.Max(0.0, System.Math.Min(1.0, meterLevel / meterMax))
 
             Static meterPos As Vector2 = New Vector2(0.1935F, 0.983F)
             Static meterSize As Vector2 = New Vector2(0.088F, 0.011F)
@@ -61,13 +61,13 @@ Partial Public Class AnimationScript
             ' 0.1495.
             ItemMenu.DrawRectangle(meterPos.X - ((meterSize.X - ((meterSize.X * ratio)))) * 0.5, meterPos.Y, meterSize.X * ratio, meterSize.Y, Color.Red)
 
-            ' Clears the flag so each alert costs only once. It takes aimSpeed * 10, floored at 0,
+            ' Clears the flag so each alert costs only once. It takes meterRate * 10, floored at 0,
             ' and restarts the refill second.
             If playerController.IsAlerted Then
                 playerController.IsAlerted = False
-                jumpHeight -= aimSpeed * 10
-                If jumpHeight < 0.0 Then jumpHeight = 0.0
-                _lastInputTime = Now
+                meterLevel -= meterRate * 10
+                If meterLevel < 0.0 Then meterLevel = 0.0
+                _lastMeterRefill = Now
                 playerController.LastImpactTime = Now.Subtract(New TimeSpan(0, 0, 10))
             End If
 
@@ -76,8 +76,8 @@ Partial Public Class AnimationScript
                 playerController.LastImpactTime = Now
 
                 ' The full-meter subtitle stays hidden for 3 s after a power change, since
-                ' CyclePower sets lastShotTime.
-                If (Now.Subtract(lastShotTime).TotalMilliseconds > 3000) Then
+                ' CyclePower sets lastPowerChangeTime.
+                If (Now.Subtract(lastPowerChangeTime).TotalMilliseconds > 3000) Then
                     UI.ShowSubtitle(AnimNames.MeterFullMessage, 10)
                 End If
 
@@ -204,16 +204,16 @@ Partial Public Class AnimationScript
         THelper.toggleControl(THelper.controls.INPUT_MELEE_ATTACK_LIGHT, False)    '// remove punching
 
         If Not playerController.ClampVerticalAim Then
-            ' Holding sprint keeps the sprint level. _isGodMode marks one pending drop to run, 300
+            ' Holding sprint keeps the sprint level. _sprintDropPending marks one pending drop to run, 300
             ' ms after release.
             If sprintHotkey.isPressed() Then
-                lastHealTime = Now
-                _isGodMode = True
+                lastSprintPressTime = Now
+                _sprintDropPending = True
             End If
-            If Now.Subtract(lastHealTime).TotalMilliseconds < 300 Then
+            If Now.Subtract(lastSprintPressTime).TotalMilliseconds < 300 Then
                 playerController.CurrentSprint = PedController.TSprintLevel.sprint
-            ElseIf _isGodMode Then
-                _isGodMode = False
+            ElseIf _sprintDropPending Then
+                _sprintDropPending = False
                 playerController.CurrentSprint = PedController.TSprintLevel.run
             ElseIf duckShoulderAlt1Hotkey.justPressed() Then
                 playerController.CurrentSprint = PedController.TSprintLevel.walk
@@ -267,12 +267,12 @@ Partial Public Class AnimationScript
     End Function
 
     Private Sub CyclePower()
-        ' Steps through the powers from currentMode to lastPower, wrapping back to currentMode.
+        ' Steps through the powers from firstPower to lastPower, wrapping back to firstPower.
         ' The choice is saved to the ini as an integer.
         playerController.AttackKind += 1
-        If playerController.AttackKind > lastPower Then playerController.AttackKind = currentMode
+        If playerController.AttackKind > lastPower Then playerController.AttackKind = firstPower
 
-        lastShotTime = Now
+        lastPowerChangeTime = Now
 
         UI.ShowSubtitle(AnimNames.PowerPrefix & GetPowerLabel())
 
@@ -318,7 +318,7 @@ Partial Public Class AnimationScript
                     radius = 0.25
                 End If
 
-                Dim direction As Vector3 = Vector3.Normalize(_spawnPosition - THelper.getPlayerCamPos())
+                Dim direction As Vector3 = Vector3.Normalize(_aimPoint - THelper.getPlayerCamPos())
                 Dim target As Entity = THelper.getTargetedEntity(Nothing, radius, True, True, True, ignoredHandles, True, THelper.getPlayerCamPos(), direction, True, True, True, 100)
 
                 playerController.Target = target
@@ -327,7 +327,7 @@ Partial Public Class AnimationScript
     End Sub
 
     Private Function GetAimDirection() As Vector3
-        Return Vector3.Normalize(_spawnPosition - THelper.getPlayerCamPos())
+        Return Vector3.Normalize(_aimPoint - THelper.getPlayerCamPos())
     End Function
 
     Private Function HasPlayer() As Boolean

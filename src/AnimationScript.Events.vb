@@ -11,11 +11,11 @@ Partial Public Class AnimationScript
         needsInit = True
         lastInitTime = Now
         ' CyclePower steps from the first power to the last.
-        currentMode = AttackKind.eatHead
+        firstPower = AttackKind.eatHead
         lastPower = AttackKind.groundSpikes
-        ' The hunger meter fills by aimSpeed * meterStep a second up to meterMax.
+        ' The hunger meter fills by meterRate * meterStep a second up to meterMax.
         meterMax = 100
-        aimSpeed = 1
+        meterRate = 1
         meterStep = 1
         ' LoadMatchingMods and LoadModByName need modRegistry, which only this branch builds.
         showDebugInfo = True
@@ -55,8 +55,8 @@ Partial Public Class AnimationScript
         Dim camPos As Vector3 = THelper.getPlayerCamPos()
         Dim camEnd As Vector3 = camPos + THelper.getPlayerCamDir() * 100
         Dim ray As RaycastResult = World.Raycast(camPos, camEnd, IntersectOptions.Everything, Game.Player.Character)
-        If ray.DitHitAnything Then _spawnPosition = ray.HitCoords Else _spawnPosition = camEnd
-        _targetPosition = _spawnPosition
+        If ray.DitHitAnything Then _aimPoint = ray.HitCoords Else _aimPoint = camEnd
+        _targetPosition = _aimPoint
         If ray.DitHitEntity Then _targetEntity = ray.HitEntity Else _targetEntity = Nothing
     End Sub
 
@@ -196,7 +196,7 @@ Partial Public Class AnimationScript
         _selectedMod = suit
 
         playerController = New PedController(suit.ped, True)
-        playerController.AttackKind = CType(configFile.ReadInt(AnimNames.SettingsSection, AnimNames.PowerKey, CInt(currentMode), True), AttackKind)
+        playerController.AttackKind = CType(configFile.ReadInt(AnimNames.SettingsSection, AnimNames.PowerKey, CInt(firstPower), True), AttackKind)
         activeMode = playerController.AttackKind
         THelper.HUD_selectedPower = CInt(activeMode)
         playerController.Initialize()

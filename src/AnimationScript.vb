@@ -84,17 +84,17 @@ Partial Public Class AnimationScript
     Private cameraMode As Byte
     Private meterHeld As Boolean
     Private meterStep As Double
-    Private _lastInputTime As DateTime
+    Private _lastMeterRefill As DateTime
     Private lastAnimTime As DateTime
     Private healthTick As Double
     Private meterMax As Double
-    Private aimSpeed As Double
-    Private jumpHeight As Double
-    Private lastShotTime As DateTime
+    Private meterRate As Double
+    Private meterLevel As Double
+    Private lastPowerChangeTime As DateTime
     Private headingOffset As Double
-    Private lastHealTime As DateTime
-    Dim _isGodMode As Boolean
-    Dim currentMode As AttackKind
+    Private lastSprintPressTime As DateTime
+    Dim _sprintDropPending As Boolean
+    Dim firstPower As AttackKind
     Dim lastPower As AttackKind
     Private availablePowers As List(Of TPowers)
     Shared Private activeMode As AttackKind = AttackKind.none
@@ -102,7 +102,7 @@ Partial Public Class AnimationScript
     Dim _lastCooldownTime As DateTime
     Dim _healthRatio As Double
     Dim _armorRatio As Double
-    Dim _spawnPosition As Vector3
+    Dim _aimPoint As Vector3
     Dim _screenOffset As Vector2
     Dim _highlightColor As Color
     Dim _shadowColor As Color
