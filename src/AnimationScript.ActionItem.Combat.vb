@@ -46,7 +46,7 @@ Partial Public Class AnimationScript
 
         Private Function FindTarget() As Entity
             Dim previousTarget As Entity
-            Dim isBusy As Boolean
+            Dim isReady As Boolean
             Dim result As Entity
 
             ' While an action code is set the target is frozen, so nothing below runs mid-action.
@@ -60,12 +60,12 @@ Partial Public Class AnimationScript
 
             previousTarget = CurrentTarget
             ' ActionCode is always 0 here because of the return above, so this equals CanAct().
-            isBusy = Controller.CanAct() AndAlso (Controller.ActionCode = 0)
+            isReady = Controller.CanAct() AndAlso (Controller.ActionCode = 0)
             result = Nothing
 
             RefreshTarget()
 
-            If Exists(CurrentTarget) AndAlso Not CurrentTarget.IsAlive AndAlso Not isBusy Then
+            If Exists(CurrentTarget) AndAlso Not CurrentTarget.IsAlive AndAlso Not isReady Then
                 CurrentTarget = Nothing
             End If
 
@@ -73,7 +73,7 @@ Partial Public Class AnimationScript
                (CurrentTarget.Position.DistanceTo(GameplayCamera.Position) > 200 OrElse
                Controller.Ped.Position.DistanceTo(GameplayCamera.Position) > 200) Then
                 '' Reiniciar el target actual si se va demasiado lejos
-                If Not hasEntityBeenDamagedByEnt(Controller.Ped, CurrentTarget, 1) AndAlso Not isBusy Then
+                If Not hasEntityBeenDamagedByEnt(Controller.Ped, CurrentTarget, 1) AndAlso Not isReady Then
                     ' Targets with a MaxHealth of 300 or more are kept even when far from the
                     ' camera.
                     If CurrentTarget.MaxHealth < 300 Then

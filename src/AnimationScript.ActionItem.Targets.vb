@@ -15,7 +15,7 @@ Partial Public Class AnimationScript
             grabNMelee = 6
         End Enum
 
-        Private LastAttackStart As Date
+        Private LastRefresh As Date
         Private LastChange As Date
 
         ''' <summary>
@@ -77,8 +77,8 @@ Partial Public Class AnimationScript
         Private Sub RefreshTarget()
             TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             ' Runs the whole refresh at most once per second.
-            If Now.Subtract(LastAttackStart).TotalMilliseconds >= 1000 Then
-                LastAttackStart = Now
+            If Now.Subtract(LastRefresh).TotalMilliseconds >= 1000 Then
+                LastRefresh = Now
 
                 If Exists(CurrentTarget) Then
                     ' A target is dropped only after ten seconds, only while the controller cannot
@@ -108,27 +108,27 @@ Partial Public Class AnimationScript
                 Dim entities = getEntitiesAround()
                 orderListByDistance(entities, GameplayCamera.Position, True)
 
-                Dim entityUpd As Entity = Nothing
+                Dim newTarget As Entity = Nothing
                 ' Defending GuardedPed comes first. Otherwise the first ally with an attacker
                 ' wins, and the controller's own ped is checked last.
                 If Exists(GuardedPed) Then
-                    entityUpd = FindTargetFor(GuardedPed)
+                    newTarget = FindTargetFor(GuardedPed)
                 Else
                     For Each ally In AllyPeds
-                        entityUpd = FindTargetFor(ally)
-                        If Exists(entityUpd) Then Exit For
+                        newTarget = FindTargetFor(ally)
+                        If Exists(newTarget) Then Exit For
                     Next
-                    If Not Exists(entityUpd) Then entityUpd = FindTargetFor(Controller.Ped)
+                    If Not Exists(newTarget) Then newTarget = FindTargetFor(Controller.Ped)
                 End If
 
 
                 ' As a last resort, attack another AI that is bound to or targeting
                 ' GuardedPed.
-                If Not Exists(entityUpd) Then
+                If Not Exists(newTarget) Then
                     If Exists(GuardedPed) Then
                         For Each otherAI In pendingActions
                             If entityIs(otherAI.HuntedPed, GuardedPed) OrElse entityIs(otherAI.CurrentTarget, GuardedPed) Then
-                                entityUpd = otherAI.Controller.Ped
+                                newTarget = otherAI.Controller.Ped
                                 Exit For
                             End If
                         Next
@@ -136,7 +136,7 @@ Partial Public Class AnimationScript
                 End If
 
                 ' This is assigned even when nothing was found, which clears the old target.
-                CurrentTarget = entityUpd
+                CurrentTarget = newTarget
             End If
         End Sub
 
@@ -195,30 +195,30 @@ Partial Public Class AnimationScript
                 End Try
             Next
 
-            For Each Indicator In candidates
+            For Each candidate In candidates
                 Try
-                    If Exists(Indicator) AndAlso Indicator.IsAlive AndAlso isPed(Indicator) AndAlso hasEntityBeenDamagedByEnt(victim, Indicator, 1) Then
+                    If Exists(candidate) AndAlso candidate.IsAlive AndAlso isPed(candidate) AndAlso hasEntityBeenDamagedByEnt(victim, candidate, 1) Then
                         ' Clears the damage record so the same hit does not select this attacker
                         ' again.
                         clearEntityLastDamageEntity(victim)
-                        Return CType(Indicator, Ped)
+                        Return CType(candidate, Ped)
                     End If
                 Catch
                 End Try
             Next
 
-            For Each Indicator In candidates
+            For Each candidate In candidates
                 Try
-                    If Exists(Indicator) AndAlso Indicator.IsAlive AndAlso isPed(Indicator) AndAlso victim.Handle = Game.Player.Character.Handle AndAlso Game.Player.WantedLevel > 0 AndAlso isCop(Indicator) Then
-                        Return CType(Indicator, Ped)
+                    If Exists(candidate) AndAlso candidate.IsAlive AndAlso isPed(candidate) AndAlso victim.Handle = Game.Player.Character.Handle AndAlso Game.Player.WantedLevel > 0 AndAlso isCop(candidate) Then
+                        Return CType(candidate, Ped)
                     End If
                 Catch
                 End Try
             Next
 
-            For Each Indicator In pursued
-                If Exists(Indicator) AndAlso Indicator.IsAlive Then
-                    Return CType(Indicator, Ped)
+            For Each candidate In pursued
+                If Exists(candidate) AndAlso candidate.IsAlive Then
+                    Return CType(candidate, Ped)
                 End If
             Next
 

@@ -35,8 +35,8 @@ Partial Public Class AnimationScript
         Private LastWeaponUse As Date
         Private LastHealth As Integer
         Private LookPoint As Vector3
-        Private spawnedEntities As New List(Of Entity)
-        Private lastSpawnTime As Date
+        Private candidateEntities As New List(Of Entity)
+        Private lastCandidateScan As Date
 
 
         ''' <summary>
@@ -53,23 +53,23 @@ Partial Public Class AnimationScript
         Private Function FindNearestTarget(position As Vector3, radius As Double, includePeds As Boolean, includeVehicles As Boolean) As Entity
             ' Each instance keeps its own candidate list, rebuilt at most once per 1000 ms from the
             ' position and radius of the call that rebuilds it.
-            If Now.Subtract(lastSpawnTime).TotalMilliseconds > 1000 Then
-                lastSpawnTime = Now
-                spawnedEntities.Clear()
+            If Now.Subtract(lastCandidateScan).TotalMilliseconds > 1000 Then
+                lastCandidateScan = Now
+                candidateEntities.Clear()
                 For Each ent As Entity In World.GetNearbyEntities(position, CSng(radius))
                     ' A failing entity is skipped without aborting the scan.
                     Try
                         If THelper.Exists(ent) AndAlso ent.Handle <> Controller.Ped.Handle AndAlso Not ent.IsAttachedTo(Controller.Ped) AndAlso ent.IsAlive Then
                             If Not (THelper.entityIs(ent, Controller.Blocker) OrElse THelper.entityIs(ent, Controller.CandidatePed)) Then
-                                spawnedEntities.Add(ent)
+                                candidateEntities.Add(ent)
                             End If
                         End If
                     Catch ex As Exception
                     End Try
                 Next
-                THelper.orderListByDistance(spawnedEntities, Controller.Ped.Position, True)
+                THelper.orderListByDistance(candidateEntities, Controller.Ped.Position, True)
             End If
-            For Each candidate As Entity In spawnedEntities
+            For Each candidate As Entity In candidateEntities
                 If (includePeds AndAlso THelper.isPed(candidate)) OrElse (includeVehicles AndAlso THelper.isVehicle(candidate)) Then
                     Dim pursuer As PedController = FindPursuerFor(candidate)
                     ' A candidate is passed over only when both its pursuer and this controller
