@@ -61,7 +61,6 @@ Partial Public Class AnimationScript
             previousTarget = CurrentTarget
             ' ActionCode is always 0 here because of the return above, so this equals CanAct().
             isReady = Controller.CanAct() AndAlso (Controller.ActionCode = 0)
-            result = Nothing
 
             RefreshTarget()
 
@@ -636,8 +635,6 @@ Partial Public Class AnimationScript
 
             If isVehicle(target) Then
                 Dim vehicle As Vehicle = DirectCast(target, Vehicle)
-
-                occupant = Nothing
 
                 ' Seat -1 is the driver's seat, so the driver and the passenger seats up to 14 are
                 ' checked.

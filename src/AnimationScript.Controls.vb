@@ -86,7 +86,7 @@ Partial Public Class AnimationScript
                         lastAnimTime = Now
                         If (Not THelper.anim_isPlayingPedAnim(Game.Player.Character, AnimNames.StrugglePlayingDict, AnimNames.StrugglePlayingName, 1)) Then
                             Dim flags As THelper.animFlags = CType(137, THelper.animFlags)
-                            If Game.Player.Character.IsInVehicle() Then flags = CType(flags + 16, THelper.animFlags)
+                            If Game.Player.Character.IsInVehicle() Then flags = CType(flags + THelper.animFlags.upperBody, THelper.animFlags)
                             THelper.anim_playPedAnim(Game.Player.Character, AnimNames.StruggleDict, AnimNames.StruggleName, 4.0, flags, False, 1, 0.5, True)
                         End If
                     End If
@@ -190,7 +190,7 @@ Partial Public Class AnimationScript
             playerController.LastDodgeTime = Now
         End If
 
-        Dim aimJustPressed As Boolean = CBool(aimHotkey.justPressed())
+        Dim aimJustPressed As Boolean = aimHotkey.justPressed()
         ' TryGrab while duckX is held, otherwise UpdateState, which learns whether this is the
         ' first frame.
         If aimJustPressed OrElse aimHotkey.isPressed() Then
@@ -319,9 +319,7 @@ Partial Public Class AnimationScript
                 End If
 
                 Dim direction As Vector3 = Vector3.Normalize(_aimPoint - THelper.getPlayerCamPos())
-                Dim target As Entity = THelper.getTargetedEntity(Nothing, radius, True, True, True, ignoredHandles, True, THelper.getPlayerCamPos(), direction, True, True, True, 100)
-
-                playerController.Target = target
+                playerController.Target = THelper.getTargetedEntity(Nothing, radius, True, True, True, ignoredHandles, True, THelper.getPlayerCamPos(), direction, True, True, True, 100)
             End If
         End If
     End Sub
