@@ -10,7 +10,7 @@ Partial Public Class AnimationScript
         Public GuardedPed As Ped
         Public HuntedPed As Ped
         Public AllyPeds As List(Of Ped)
-        Private LastSeen As Date
+        Private LastRunTask As Date
         Private IsStuck As Boolean
         Private CurrentTarget As Entity
         Private LastHit As Date
@@ -27,14 +27,14 @@ Partial Public Class AnimationScript
         Private Reach As Double
         Private IsDodging As Boolean
         Private TargetDistance As Double
-        Private LastAim As Date
+        Private LastTargetChange As Date
         Private AimPoint As Vector3
         Private MoveTarget As Vector3
         Private TargetSpeed As Double
         Private ChaseSpeed As Double
         Private IsLeaping As Boolean
 
-        Private LastFlee As Date
+        Private LastDirectPath As Date
         Private LastLook As Date
 
         Private Enemy As Ped
@@ -54,9 +54,9 @@ Partial Public Class AnimationScript
                 Return CurrentTarget
             End If
 
-            ' A living target is held for 10 seconds from LastAim, which is restamped only when
+            ' A living target is held for 10 seconds from LastTargetChange, which is restamped only when
             ' the returned target changes.
-            If Exists(CurrentTarget) AndAlso CurrentTarget.IsAlive AndAlso (Now.Subtract(LastAim).TotalMilliseconds < 10000) Then Return CurrentTarget
+            If Exists(CurrentTarget) AndAlso CurrentTarget.IsAlive AndAlso (Now.Subtract(LastTargetChange).TotalMilliseconds < 10000) Then Return CurrentTarget
 
             previousTarget = CurrentTarget
             ' ActionCode is always 0 here because of the return above, so this equals CanAct().
@@ -115,7 +115,7 @@ Partial Public Class AnimationScript
                 result = Nothing
             End If
 
-            If Not entityIs(result, previousTarget) Then LastAim = Now
+            If Not entityIs(result, previousTarget) Then LastTargetChange = Now
 
             Return result
         End Function
@@ -228,7 +228,7 @@ Partial Public Class AnimationScript
                                     )
 
                                     If Not clearRay.DitHitAnything OrElse entityIs(clearRay.HitEntity, target) Then
-                                        LastFlee = Now
+                                        LastDirectPath = Now
                                         Controller.Initialize()
                                         shouldRun = False
                                     End If
@@ -236,8 +236,8 @@ Partial Public Class AnimationScript
                             End If
 
                             ' The run task is reissued at most once a second.
-                            If shouldRun AndAlso Now.Subtract(LastSeen).TotalMilliseconds > 1000 Then
-                                LastSeen = Now
+                            If shouldRun AndAlso Now.Subtract(LastRunTask).TotalMilliseconds > 1000 Then
+                                LastRunTask = Now
 
                                 Controller.ResetChase()
                                 Controller.Ped.AlwaysKeepTask = False
@@ -260,10 +260,10 @@ Partial Public Class AnimationScript
                 End If
             End If
 
-            ' LastFlee is stamped only when a direct clear path was found, so this steering block
+            ' LastDirectPath is stamped only when a direct clear path was found, so this steering block
             ' runs for 500 ms after that. TargetSpeed 20 gives 22 beyond a gap of 15 and 19.8
             ' within it. The result is clamped to 10..50, so TargetSpeed 5 still yields 10.
-            If Now.Subtract(LastFlee).TotalMilliseconds < 500 Then
+            If Now.Subtract(LastDirectPath).TotalMilliseconds < 500 Then
                 If targetGap > 15 Then
                     ChaseSpeed = TargetSpeed * 1.1
                 Else
