@@ -41,7 +41,7 @@ Partial Public Class AnimationScript
         Private EnemyHits As Int16
 
         Private IsFleeing As Boolean
-        Private LastStepTime As Date
+        Private FleeStart As Date
         Private Attempts As Int32
 
         Private Function FindTarget() As Entity
@@ -360,7 +360,7 @@ Partial Public Class AnimationScript
             ' Fleeing ends after 5 seconds, or after 2.5 seconds once the target is no longer
             ' ragdolled.
             If IsFleeing Then
-                elapsed = Now.Subtract(LastStepTime).TotalMilliseconds
+                elapsed = Now.Subtract(FleeStart).TotalMilliseconds
 
                 If (elapsed > 5000) OrElse
                    (Not IsRagdolled(target) AndAlso elapsed > 2500) Then
@@ -377,7 +377,7 @@ Partial Public Class AnimationScript
                         If Exists(Controller.CandidatePed) Then Controller.ReleaseHostage()
 
                         IsFleeing = True
-                        LastStepTime = Now
+                        FleeStart = Now
 
                         Return
                     End If

@@ -17,7 +17,7 @@ Partial Public Class AnimationScript
         meterMax = 100
         meterRate = 1
         meterStep = 1
-        ' LoadMatchingMods and LoadModByName need modRegistry, which only this branch builds.
+        ' LoadMatchingMods and ApplyActionRequest need modRegistry, which only this branch builds.
         showDebugInfo = True
         AddHandler Tick, AddressOf OnTick
         AddHandler KeyDown, AddressOf OnKeyDown
@@ -60,7 +60,7 @@ Partial Public Class AnimationScript
         If ray.DitHitEntity Then _targetEntity = ray.HitEntity Else _targetEntity = Nothing
     End Sub
 
-    Private Function OpenMenu() As ItemMenu
+    Private Function FindOpenMenu() As ItemMenu
         For Each menu As ItemMenu In New ItemMenu() {MainMenu, OptionsMenu, modListMenu, modInfoMenu}
             If menu IsNot Nothing AndAlso menu.IsOpen Then Return menu
         Next
@@ -70,12 +70,12 @@ Partial Public Class AnimationScript
     Private Sub OnKeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
         ' Nothing before Initialize has built the menus.
         If MainMenu Is Nothing Then Exit Sub
-        Dim menu As ItemMenu = OpenMenu()
+        Dim menu As ItemMenu = FindOpenMenu()
         If e.KeyCode = toggleKey OrElse e.KeyCode = toggleKeyAlt Then
             If menu IsNot Nothing Then
-                DisposeMenus()
+                CloseMenus()
             Else
-                DisposeMenus()
+                CloseMenus()
                 MainMenu.OpenMenu()
             End If
         ElseIf menu IsNot Nothing Then
@@ -137,7 +137,7 @@ Partial Public Class AnimationScript
                 menu.SaveIndex()
                 MainMenu.OpenMenu()
             Case AnimNames.MainItem8Key
-                DisposeMenus()
+                CloseMenus()
             Case Else
                 Dim suit As SuitLibrary.Suit = TryCast(item.obj, SuitLibrary.Suit)
                 If suit Is Nothing Then Exit Select
@@ -204,7 +204,7 @@ Partial Public Class AnimationScript
     End Sub
 
     Private Sub OnAborted(ByVal sender As Object, ByVal e As EventArgs)
-        If MainMenu IsNot Nothing Then DisposeMenus()
+        If MainMenu IsNot Nothing Then CloseMenus()
         LoadSuit(Nothing)
         THelper.deactivateCam()
         For Each ai As ActionItem In New List(Of ActionItem)(pendingActions)

@@ -144,9 +144,9 @@ Partial Public Class AnimationScript
             LoadMatchingMods()
             ' Each action acts only when its own check key is set; these run every second whether
             ' or not a reload was requested.
-            LoadModByName(AnimNames.ActionFirst)
-            LoadModByName(AnimNames.ActionSecond)
-            LoadModByName(AnimNames.ActionThird)
+            ApplyActionRequest(AnimNames.ActionFirst)
+            ApplyActionRequest(AnimNames.ActionSecond)
+            ApplyActionRequest(AnimNames.ActionThird)
         End If
     End Sub
 
@@ -183,7 +183,7 @@ Partial Public Class AnimationScript
     ''' Applies a one-shot action request. The lowercased action name builds the section names; the
     ''' check key must be non-empty and the file key must hold a full path under the mod folder.
     ''' </summary>
-    Private Sub LoadModByName(ByVal actionName As String)
+    Private Sub ApplyActionRequest(ByVal actionName As String)
         Const calldepth As Int16 = Api.calldepthSub.Script_side
         If settingsFile.ReadString(AnimNames.ActionCheckPrefix & actionName.ToLower, AnimNames.ActionCheckKey, "", False) <> "" Then
             Dim theFile As String = settingsFile.ReadString(AnimNames.ActionFilePrefix & actionName.ToLower, AnimNames.ActionFileKey, "", True).ToLower
@@ -414,7 +414,7 @@ Partial Public Class AnimationScript
     ''' Saves each menu's current index. MainMenu is not checked for Nothing, so call this only
     ''' after Initialize has built it.
     ''' </summary>
-    Private Sub DisposeMenus()
+    Private Sub CloseMenus()
         If Not OptionsMenu Is Nothing Then OptionsMenu.SaveIndex()
         If Not modListMenu Is Nothing Then modListMenu.SaveIndex()
         If Not modInfoMenu Is Nothing Then modInfoMenu.SaveIndex()
