@@ -110,7 +110,7 @@ Partial Public Class AnimationScript
             Case AnimNames.MainItem6Key
                 Try
                     _menuConfig.UpdateLatestVersion()
-                    UI.ShowSubtitle(menuTitle & " / " & _menuConfig.latestVersion)
+                    UI.ShowSubtitle(modVersion & " / " & _menuConfig.latestVersion)
                 Catch ex As Exception
                     THelper.logMsg(_menuConfig._modTitle & " / " & ex.Message, True, True, False, "", 0)
                     THelper.showMessage(ex.Message, _menuConfig._modTitle, False, "", True)

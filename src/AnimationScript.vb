@@ -16,8 +16,8 @@ Partial Public Class AnimationScript
     Inherits Script
 
 #Region "Script variables"
-    Shared Private basePath As String = AnimNames.ModTitle
-    Shared Private menuTitle As String = AnimNames.ModVersion
+    Shared Private modTitle As String = AnimNames.ModTitle
+    Shared Private modVersion As String = AnimNames.ModVersion
     Shared Private defaultLabel As String = AnimNames.DefaultLabel
     Private subfolderName As String
     Private pendingFileKey As String
@@ -259,7 +259,7 @@ Partial Public Class AnimationScript
             _cameraHeight = configFile.ReadDouble(AnimNames.CameraHeightSection, AnimNames.CameraHeightKey, _cameraHeight, True)
             meterHeld = configFile.ReadBool(AnimNames.MeterHeldSection, AnimNames.MeterHeldKey, meterHeld, True)
             meterStep = configFile.ReadDouble(AnimNames.MeterStepSection, AnimNames.MeterStepKey, meterStep, True)
-            MainMenu = New ItemMenu(basePath & subfolderName, False)
+            MainMenu = New ItemMenu(modTitle & subfolderName, False)
             MainMenu.InsertItem(AnimNames.MainItemDebugKey, AnimNames.MainItemDebugText, isDebugMode, -1)
             If showDebugInfo = True Then
                 MainMenu.InsertItem(AnimNames.MainItemModsKey, AnimNames.MainItemModsText, "", -1)
@@ -279,7 +279,7 @@ Partial Public Class AnimationScript
                 modListMenu = New ItemMenu(AnimNames.ModListMenuTitle, False) 'top
                 modInfoMenu = New ItemMenu(AnimNames.ModInfoMenuTitle, False)
                 modRegistry = New SuitLibrary
-                modRegistry.LoadFolder(modFilesFolder() & AnimNames.SuitsSubfolder, AnimNames.SuitsPattern, basePath)
+                modRegistry.LoadFolder(modFilesFolder() & AnimNames.SuitsSubfolder, AnimNames.SuitsPattern, modTitle)
                 For Each suit In modRegistry.Suits
                     ' The shown number is the 1-based list position, e.g. the third suit shows "3"
                     ' followed by the separator and description; the item key uses the suit's own
@@ -298,7 +298,7 @@ Partial Public Class AnimationScript
             ' Must stay above the OptionsMenu inserts, which show each value as it is at the
             ' moment the item is added.
             autoHealEnabled = configFile.ReadBool(AnimNames.AutoHealSection, AnimNames.AutoHealKey, autoHealEnabled, True)
-            OptionsMenu = New ItemMenu(basePath & AnimNames.OptionsMenuSuffix, False)
+            OptionsMenu = New ItemMenu(modTitle & AnimNames.OptionsMenuSuffix, False)
             OptionsMenu.InsertItem(AnimNames.OptionItem1Key, AnimNames.OptionItem1Text, "", -1)
             OptionsMenu.InsertItem(AnimNames.OptionSoundKey, AnimNames.OptionSoundText, soundEnabled, -1)
             OptionsMenu.InsertItem(AnimNames.OptionAutoHealKey, AnimNames.OptionAutoHealText, autoHealEnabled, -1)
@@ -353,16 +353,16 @@ Partial Public Class AnimationScript
             infoDisplay.addInfo(AnimNames.InfoLine42)
 
             _menuConfig = New MediaPlayer.LicenseManager
-            _menuConfig._modTitle = basePath
+            _menuConfig._modTitle = modTitle
             _menuConfig._selectedLevel = 200
-            _menuConfig._modVersion = menuTitle
+            _menuConfig._modVersion = modVersion
             ' MainMenu is added last; submenus that were not built are skipped.
             _menuConfig.menuPages.Add(OptionsMenu)
             If Not modListMenu Is Nothing Then _menuConfig.menuPages.Add(modListMenu)
             If Not modInfoMenu Is Nothing Then _menuConfig.menuPages.Add(modInfoMenu)
             _menuConfig.menuPages.Add(MainMenu)
             _menuConfig.RunTrialFlow()
-            If Reflection.MethodBase.GetCurrentMethod().ToString().ToLower().Trim() = New String(CType(AnimNames.InitMethodSignature, Char())).ToLower().Trim() Then UI.Notify(basePath & AnimNames.InitNotifySuffix, False)
+            If Reflection.MethodBase.GetCurrentMethod().ToString().ToLower().Trim() = New String(CType(AnimNames.InitMethodSignature, Char())).ToLower().Trim() Then UI.Notify(modTitle & AnimNames.InitNotifySuffix, False)
 
             hotkeySystem = New THotkeySystem(AnimNames.HotkeySection)
             ' Several entries share one control and button, such as the three on INPUT_DUCK; each
