@@ -43,16 +43,16 @@ Partial Public Class AnimationScript
         Private Sub UpdateLungeAttack()
             TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
 
-            Dim direction As Vector3 = (Vector3.Normalize(Target2.Position - Ped.Position))
+            Dim direction As Vector3 = (Vector3.Normalize(AttackTarget.Position - Ped.Position))
             If ActiveLayerCount < 103 Then 'Horizontal stage
-                If Not IsNearTarget(Target2, 1.5) Then 'not touching
+                If Not IsNearTarget(AttackTarget, 1.5) Then 'not touching
                     If IsEngaged Then Ped.Velocity = direction * 5
                 Else
                     If IsEngaged Then
                         ' When in contact and the target has nearly stopped (speed below 5), the
                         ' chase ends and the creature is pushed down at 5 so it drops instead of
                         ' carrying on.
-                        If Target2.Velocity.Length < 5.0 Then 'Stopping
+                        If AttackTarget.Velocity.Length < 5.0 Then 'Stopping
                             IsEngaged = False
                             Ped.Velocity = Vector3.WorldDown * 5.0
                         End If
@@ -66,11 +66,11 @@ Partial Public Class AnimationScript
                         End If
                     End If
                 End If
-                If THelper.isPed(Target2) AndAlso CanUseOffset Then
+                If THelper.isPed(AttackTarget) AndAlso CanUseOffset Then
                     ' Pulls a ped target toward a point 0.5 ahead of and 0.5 above the creature,
                     ' at ten times the remaining offset each tick. A 0.4 m gap gives 4 m/s, so the
                     ' pull eases off as the target nears that point.
-                    Target2.Velocity = ((Ped.GetOffsetInWorldCoords(Vector3.RelativeFront * 0.5 + Vector3.RelativeTop * 0.5) - Target2.Position) * 10.0)
+                    AttackTarget.Velocity = ((Ped.GetOffsetInWorldCoords(Vector3.RelativeFront * 0.5 + Vector3.RelativeTop * 0.5) - AttackTarget.Position) * 10.0)
                 End If
             End If
 
@@ -92,7 +92,7 @@ Partial Public Class AnimationScript
                     ' Without the offset hold and still out of reach, the animation is nearly
                     ' frozen at speed 0.01 while the creature flies at 25. Contact, or the offset
                     ' hold, releases it at speed 1.6 into the kick.
-                    If Not CanUseOffset AndAlso Not IsNearTarget(Target2, 1.5) Then 'not touching
+                    If Not CanUseOffset AndAlso Not IsNearTarget(AttackTarget, 1.5) Then 'not touching
                         THelper.anim_setAnimSpeed(Ped, AnimNames.LungeDict5, AnimNames.LungeAnim5, 0.01)
                         Ped.Velocity = direction * 25
                     Else
@@ -103,23 +103,23 @@ Partial Public Class AnimationScript
             ElseIf ActiveLayerCount = 102 Then 'Kick
                 If Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.LungeDict7, AnimNames.LungeAnim7, 0.219019189476967) Then
                     THelper.anim_setAnimSpeed(Ped, AnimNames.LungeDict8, AnimNames.LungeAnim8, 1)
-                    If THelper.isPed(Target2) Then
-                        THelper.setPedToRagdoll(Target2, 1000, 1000, 0, True, True, False)
-                        THelper.playPainSound(Target2, THelper.TPainType.pain_long)
-                        ApplyDamage(Target2, 200)
-                        THelper.ptfx_triggerOnPedBone(Target2, 39317, AnimNames.LungePtfxAsset1, AnimNames.LungePtfxName1, New Vector3(0.0, 0.0, 0.0), New Vector3(0.0, 90.0, 0.0), 1.5, 1.0)
+                    If THelper.isPed(AttackTarget) Then
+                        THelper.setPedToRagdoll(AttackTarget, 1000, 1000, 0, True, True, False)
+                        THelper.playPainSound(AttackTarget, THelper.TPainType.pain_long)
+                        ApplyDamage(AttackTarget, 200)
+                        THelper.ptfx_triggerOnPedBone(AttackTarget, 39317, AnimNames.LungePtfxAsset1, AnimNames.LungePtfxName1, New Vector3(0.0, 0.0, 0.0), New Vector3(0.0, 90.0, 0.0), 1.5, 1.0)
                         ' The knockback is 25 times the frozen LastDirection, with the scale
                         ' floored at 1. A FallDamageScale of 0.5 still gives 25, while 2 gives 50.
-                        Dim keeper = New THelper.TKeepSpeed(Target2, LastDirection * 25.0 * System.Math.Max(1.0, FallDamageScale), 300, Bone.SKEL_ROOT, "")
+                        Dim keeper = New THelper.TKeepSpeed(AttackTarget, LastDirection * 25.0 * System.Math.Max(1.0, FallDamageScale), 300, Bone.SKEL_ROOT, "")
                     Else
-                        THelper.damageVehicleVisual(Target2, Ped.Position, 200, 200, 0, 1, 0.2)
-                        Dim model = Target2.Model
+                        THelper.damageVehicleVisual(AttackTarget, Ped.Position, 200, 200, 0, 1, 0.2)
+                        Dim model = AttackTarget.Model
                         ' Only helicopters and boats get extra handling here. Every other vehicle
                         ' just takes the velocity and force below.
                         If model.IsHelicopter Then
-                            THelper.setVehOutOfControl(Target2, False, True)
+                            THelper.setVehOutOfControl(AttackTarget, False, True)
                         ElseIf model.IsBoat Then
-                            Native.Function.Call(&H75DBEC174AEEAD10, Target2, False)
+                            Native.Function.Call(&H75DBEC174AEEAD10, AttackTarget, False)
                         End If
 
                         Dim forward As Vector3 = THelper.RotationToDirection(Ped.Rotation)
@@ -128,14 +128,14 @@ Partial Public Class AnimationScript
                         forward.Z = 0
                         ' The lunge lifts vehicles 2 up and throws them forward at 7 times the
                         ' floored scale. Ram and swipe put the scale on a downward slam instead.
-                        Target2.Velocity = (Vector3.WorldUp * 2.0 + forward * 7.0 * System.Math.Max(1.0, FallDamageScale))
-                        Target2.ApplyForce(Vector3.WorldUp * 2.0)
+                        AttackTarget.Velocity = (Vector3.WorldUp * 2.0 + forward * 7.0 * System.Math.Max(1.0, FallDamageScale))
+                        AttackTarget.ApplyForce(Vector3.WorldUp * 2.0)
                         THelper.ptfx_triggerOnEntity(Ped, AnimNames.LungePtfxAsset2, AnimNames.LungePtfxName2, Ped.GetOffsetFromWorldCoords(Ped.GetBoneCoord(Bone.SKEL_R_Hand)), Vector3.Zero, 2.0, 1.0)
-                        THelper.playSoundFromEntity(-1, AnimNames.LungeSound1, Target2, "")
-                        THelper.playSoundFromEntity(-1, AnimNames.LungeSound2, Target2, AnimNames.LungeSoundSet2)
+                        THelper.playSoundFromEntity(-1, AnimNames.LungeSound1, AttackTarget, "")
+                        THelper.playSoundFromEntity(-1, AnimNames.LungeSound2, AttackTarget, AnimNames.LungeSoundSet2)
                     End If
                     ' This sound plays for both ped and vehicle targets.
-                    THelper.playSoundFromEntity(-1, AnimNames.LungeSound3, Target2, AnimNames.LungeSoundSet3)
+                    THelper.playSoundFromEntity(-1, AnimNames.LungeSound3, AttackTarget, AnimNames.LungeSoundSet3)
                     ' Moving to 103 right after the hit means damage, ragdoll and sounds apply
                     ' once per attack.
                     ActiveLayerCount = 103
@@ -165,20 +165,20 @@ Partial Public Class AnimationScript
         Private Sub UpdateRamAttack()
             TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             ' Aiming 1 m below the target makes the 35 m/s charge drive downward into it.
-            Dim direction As Vector3 = (Vector3.Normalize(Target2.Position + Vector3.WorldDown * 1.0 - Ped.Position))
+            Dim direction As Vector3 = (Vector3.Normalize(AttackTarget.Position + Vector3.WorldDown * 1.0 - Ped.Position))
             If ActiveLayerCount < 103 Then 'Horizontal stage
-                If Not IsNearTarget(Target2, 1.5) Then 'not touching
+                If Not IsNearTarget(AttackTarget, 1.5) Then 'not touching
                     If IsEngaged Then Ped.Velocity = direction * 35
                 Else
                     If IsEngaged Then
-                        If Target2.Velocity.Length < 5.0 Then 'Stopping
+                        If AttackTarget.Velocity.Length < 5.0 Then 'Stopping
                             IsEngaged = False
                             Ped.Velocity = Vector3.WorldDown * 5.0
                         End If
                     End If
                 End If
-                If THelper.isPed(Target2) AndAlso CanUseOffset Then
-                    Target2.Velocity = ((Ped.GetOffsetInWorldCoords(Vector3.RelativeFront * 1.5 + Vector3.RelativeBottom * 0.5) - Target2.Position) * 10.0)
+                If THelper.isPed(AttackTarget) AndAlso CanUseOffset Then
+                    AttackTarget.Velocity = ((Ped.GetOffsetInWorldCoords(Vector3.RelativeFront * 1.5 + Vector3.RelativeBottom * 0.5) - AttackTarget.Position) * 10.0)
                 End If
             End If
             If IsEngaged Then
@@ -213,33 +213,33 @@ Partial Public Class AnimationScript
                 End If
             ElseIf ActiveLayerCount = 102 Then 'Kick
                 If Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.RamDict10, AnimNames.RamAnim10, 0.322267115116119) Then
-                    If THelper.isPed(Target2) Then
-                        THelper.setPedToRagdoll(Target2, 1000, 1000, 0, True, True, False)
-                        ApplyDamage(Target2, 350)
-                        THelper.playPainSound(Target2, THelper.TPainType.pain_long)
+                    If THelper.isPed(AttackTarget) Then
+                        THelper.setPedToRagdoll(AttackTarget, 1000, 1000, 0, True, True, False)
+                        ApplyDamage(AttackTarget, 350)
+                        THelper.playPainSound(AttackTarget, THelper.TPainType.pain_long)
                         ' Ped knockback is mostly downward: 10 down plus 5 along the last aim,
                         ' whatever FallDamageScale is.
-                        Dim keeper = New THelper.TKeepSpeed(Target2, (LastDirection * 5.0 + Vector3.WorldDown * 10.0), 300, Bone.SKEL_ROOT, "")
-                        THelper.ptfx_triggerOnPedBone(Target2, 39317, AnimNames.RamPtfxAsset1, AnimNames.RamPtfxName1, New Vector3(0.0, 0.0, 0.0), New Vector3(0.0, 90.0, 0.0), 1.5, 1.0)
+                        Dim keeper = New THelper.TKeepSpeed(AttackTarget, (LastDirection * 5.0 + Vector3.WorldDown * 10.0), 300, Bone.SKEL_ROOT, "")
+                        THelper.ptfx_triggerOnPedBone(AttackTarget, 39317, AnimNames.RamPtfxAsset1, AnimNames.RamPtfxName1, New Vector3(0.0, 0.0, 0.0), New Vector3(0.0, 90.0, 0.0), 1.5, 1.0)
                     Else
-                        THelper.damageVehicleVisual(Target2, Ped.Position, 200, 200, 0, 1, 0.2)
-                        Dim model = Target2.Model
+                        THelper.damageVehicleVisual(AttackTarget, Ped.Position, 200, 200, 0, 1, 0.2)
+                        Dim model = AttackTarget.Model
                         If model.IsHelicopter Then
-                            THelper.setVehOutOfControl(Target2, False, True)
+                            THelper.setVehOutOfControl(AttackTarget, False, True)
                         ElseIf model.IsBoat Then
-                            Native.Function.Call(&H75DBEC174AEEAD10, Target2, False)
+                            Native.Function.Call(&H75DBEC174AEEAD10, AttackTarget, False)
                         End If
                         Dim forward As Vector3 = THelper.RotationToDirection(Ped.Rotation)
                         forward.Z = 0
                         ' The downward part scales with the floored FallDamageScale, but the force
                         ' applied after it does not.
-                        Target2.Velocity = (Vector3.WorldDown * 15.0 * System.Math.Max(1.0, FallDamageScale) + forward * 7.0)
-                        Target2.ApplyForce(Vector3.WorldDown * 15.0)
+                        AttackTarget.Velocity = (Vector3.WorldDown * 15.0 * System.Math.Max(1.0, FallDamageScale) + forward * 7.0)
+                        AttackTarget.ApplyForce(Vector3.WorldDown * 15.0)
                         THelper.ptfx_triggerOnEntity(Ped, AnimNames.RamPtfxAsset2, AnimNames.RamPtfxName2, Ped.GetOffsetFromWorldCoords(Ped.GetBoneCoord(Bone.SKEL_R_Hand)), Vector3.Zero, 2.0, 1.0)
-                        THelper.playSoundFromEntity(-1, AnimNames.RamSound1, Target2, "")
-                        THelper.playSoundFromEntity(-1, AnimNames.RamSound2, Target2, AnimNames.RamSoundSet2)
+                        THelper.playSoundFromEntity(-1, AnimNames.RamSound1, AttackTarget, "")
+                        THelper.playSoundFromEntity(-1, AnimNames.RamSound2, AttackTarget, AnimNames.RamSoundSet2)
                     End If
-                    THelper.playSoundFromEntity(-1, AnimNames.RamSound3, Target2, AnimNames.RamSoundSet3)
+                    THelper.playSoundFromEntity(-1, AnimNames.RamSound3, AttackTarget, AnimNames.RamSoundSet3)
                     ActiveLayerCount = 103
                     LastHideTime = Now
                 End If
@@ -266,20 +266,20 @@ Partial Public Class AnimationScript
 
         Private Sub UpdateSwipeAttack()
             TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
-            Dim direction As Vector3 = (Vector3.Normalize(Target2.Position + Vector3.WorldDown * 1.0 - Ped.Position))
+            Dim direction As Vector3 = (Vector3.Normalize(AttackTarget.Position + Vector3.WorldDown * 1.0 - Ped.Position))
             If ActiveLayerCount < 103 Then 'Horizontal stage
-                If Not IsNearTarget(Target2, 1.5) Then 'not touching
+                If Not IsNearTarget(AttackTarget, 1.5) Then 'not touching
                     If IsEngaged Then Ped.Velocity = direction * 35
                 Else
                     If IsEngaged Then
-                        If Target2.Velocity.Length < 5.0 Then 'Stopping
+                        If AttackTarget.Velocity.Length < 5.0 Then 'Stopping
                             IsEngaged = False
                             Ped.Velocity = Vector3.WorldDown * 5.0
                         End If
                     End If
                 End If
-                If THelper.isPed(Target2) AndAlso CanUseOffset Then
-                    Target2.Velocity = ((Ped.GetOffsetInWorldCoords(Vector3.RelativeFront * 1.5 + Vector3.RelativeBottom * 0.5) - Target2.Position) * 10.0)
+                If THelper.isPed(AttackTarget) AndAlso CanUseOffset Then
+                    AttackTarget.Velocity = ((Ped.GetOffsetInWorldCoords(Vector3.RelativeFront * 1.5 + Vector3.RelativeBottom * 0.5) - AttackTarget.Position) * 10.0)
                 End If
             End If
             If IsEngaged Then
@@ -307,29 +307,29 @@ Partial Public Class AnimationScript
                 End If
             ElseIf ActiveLayerCount = 102 Then 'Kick
                 If Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.SwipeDict11, AnimNames.SwipeAnim11, 0.265270352363586) Then
-                    If THelper.isPed(Target2) Then
-                        THelper.setPedToRagdoll(Target2, 1000, 1000, 0, True, True, False)
-                        THelper.playPainSound(Target2, THelper.TPainType.pain_long)
-                        ApplyDamage(Target2, 350)
-                        Dim keeper = New THelper.TKeepSpeed(Target2, (LastDirection * 5.0 + Vector3.WorldDown * 10.0), 300, Bone.SKEL_ROOT, "")
-                        THelper.ptfx_triggerOnPedBone(Target2, 39317, AnimNames.SwipePtfxAsset1, AnimNames.SwipePtfxName1, New Vector3(0.0, 0.0, 0.0), New Vector3(0.0, 90.0, 0.0), 1.5, 1.0)
+                    If THelper.isPed(AttackTarget) Then
+                        THelper.setPedToRagdoll(AttackTarget, 1000, 1000, 0, True, True, False)
+                        THelper.playPainSound(AttackTarget, THelper.TPainType.pain_long)
+                        ApplyDamage(AttackTarget, 350)
+                        Dim keeper = New THelper.TKeepSpeed(AttackTarget, (LastDirection * 5.0 + Vector3.WorldDown * 10.0), 300, Bone.SKEL_ROOT, "")
+                        THelper.ptfx_triggerOnPedBone(AttackTarget, 39317, AnimNames.SwipePtfxAsset1, AnimNames.SwipePtfxName1, New Vector3(0.0, 0.0, 0.0), New Vector3(0.0, 90.0, 0.0), 1.5, 1.0)
                     Else
-                        THelper.damageVehicleVisual(Target2, Ped.Position, 200, 200, 0, 1, 0.2)
-                        Dim model = Target2.Model
+                        THelper.damageVehicleVisual(AttackTarget, Ped.Position, 200, 200, 0, 1, 0.2)
+                        Dim model = AttackTarget.Model
                         If model.IsHelicopter Then
-                            THelper.setVehOutOfControl(Target2, False, True)
+                            THelper.setVehOutOfControl(AttackTarget, False, True)
                         ElseIf model.IsBoat Then
-                            Native.Function.Call(&H75DBEC174AEEAD10, Target2, False)
+                            Native.Function.Call(&H75DBEC174AEEAD10, AttackTarget, False)
                         End If
                         Dim forward As Vector3 = THelper.RotationToDirection(Ped.Rotation)
                         forward.Z = 0
-                        Target2.Velocity = (Vector3.WorldDown * 15.0 * System.Math.Max(1.0, FallDamageScale) + forward * 7.0)
-                        Target2.ApplyForce(Vector3.WorldDown * 15.0)
+                        AttackTarget.Velocity = (Vector3.WorldDown * 15.0 * System.Math.Max(1.0, FallDamageScale) + forward * 7.0)
+                        AttackTarget.ApplyForce(Vector3.WorldDown * 15.0)
                         THelper.ptfx_triggerOnEntity(Ped, AnimNames.SwipePtfxAsset2, AnimNames.SwipePtfxName2, Ped.GetOffsetFromWorldCoords(Ped.GetBoneCoord(Bone.SKEL_R_Hand)), Vector3.Zero, 2.0, 1.0)
-                        THelper.playSoundFromEntity(-1, AnimNames.SwipeSound1, Target2, "")
-                        THelper.playSoundFromEntity(-1, AnimNames.SwipeSound2, Target2, AnimNames.SwipeSoundSet2)
+                        THelper.playSoundFromEntity(-1, AnimNames.SwipeSound1, AttackTarget, "")
+                        THelper.playSoundFromEntity(-1, AnimNames.SwipeSound2, AttackTarget, AnimNames.SwipeSoundSet2)
                     End If
-                    THelper.playSoundFromEntity(-1, AnimNames.SwipeSound3, Target2, AnimNames.SwipeSoundSet3)
+                    THelper.playSoundFromEntity(-1, AnimNames.SwipeSound3, AttackTarget, AnimNames.SwipeSoundSet3)
                     ActiveLayerCount = 103
                     LastHideTime = Now
                 End If

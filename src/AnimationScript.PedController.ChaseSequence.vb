@@ -11,20 +11,20 @@ Partial Public Class AnimationScript
     Partial Private Class PedController
 
         ''' <summary>
-        ''' Per-tick strike sequence; Ped and Target2 must exist. Steering applies only before stage
+        ''' Per-tick strike sequence; Ped and AttackTarget must exist. Steering applies only before stage
         ''' 103, so the ped stops homing once the hit lands.
         ''' </summary>
         Private Sub UpdateChaseSequence()
-            Dim mDirToTarget As Vector3 = Vector3.Normalize(Target2.Position - Ped.Position)
+            Dim mDirToTarget As Vector3 = Vector3.Normalize(AttackTarget.Position - Ped.Position)
             ' Only an upward component is removed and the vector is not renormalised, so the chase
             ' slows, e.g. direction (0.6, 0, 0.8) becomes (0.6, 0, 0) and 5 m/s drops to 3 m/s.
             If ClampVerticalAim AndAlso mDirToTarget.Z > 0 Then mDirToTarget.Z = 0
             If ActiveLayerCount < 103 Then
-                If Not IsNearTarget(Target2, 1.5) Then
+                If Not IsNearTarget(AttackTarget, 1.5) Then
                     If IsEngaged Then Ped.Velocity = mDirToTarget * 5
                 Else 'Close now
                     If IsEngaged Then
-                        If Target2.Velocity.Length < 5 Then
+                        If AttackTarget.Velocity.Length < 5 Then
                             IsEngaged = False
                             ' Close to a slow target (under 5 m/s): stop steering and push down at
                             ' 5 m/s so the ped drops instead of hovering.
@@ -33,9 +33,9 @@ Partial Public Class AnimationScript
                     End If
                 End If
                 Dim targetOffset As Vector3
-                If isPed(Target2) AndAlso CanUseOffset Then
-                    targetOffset = Ped.GetOffsetInWorldCoords(Vector3.RelativeFront * 0.5! + Vector3.RelativeTop * 0.5!) - Target2.Position
-                    If isEntInAir(Target2) Then targetOffset.Z = 0
+                If isPed(AttackTarget) AndAlso CanUseOffset Then
+                    targetOffset = Ped.GetOffsetInWorldCoords(Vector3.RelativeFront * 0.5! + Vector3.RelativeTop * 0.5!) - AttackTarget.Position
+                    If isEntInAir(AttackTarget) Then targetOffset.Z = 0
                 End If
             End If
             If IsEngaged Then
@@ -53,12 +53,12 @@ Partial Public Class AnimationScript
                     ' pending.
                     If Now.Subtract(LastHideTime).TotalMilliseconds < 150 AndAlso Not IsRestartPending Then
                         anim_setAnimSpeed(Ped, AnimNames.awu, AnimNames.awv, 0.01)
-                        Ped.Velocity = Target2.Velocity
+                        Ped.Velocity = AttackTarget.Velocity
                         Exit Sub
                     End If
                     ' Without an offset, stay in stage 101 with a slowed animation and dash at 25
                     ' m/s until within 1.5 m.
-                    If Not CanUseOffset AndAlso Not IsNearTarget(Target2, 1.5) Then
+                    If Not CanUseOffset AndAlso Not IsNearTarget(AttackTarget, 1.5) Then
                         anim_setAnimSpeed(Ped, AnimNames.ឃᙉ, AnimNames.ចᙉ, 0.1)
                         Ped.Velocity = mDirToTarget * 25
                         Exit Sub
@@ -74,33 +74,33 @@ Partial Public Class AnimationScript
                     ' at 25 m/s normally but 5 m/s here, with FallDamageScale below 1 treated as
                     ' 1.
                     If IsRestartPending Then multField = 0.2
-                    If isPed(Target2) Then
-                        setPedToRagdoll(Target2, 1000, 1000, 0, True, True, False)
-                        THelper.playPainSound(Target2, TPainType.pain_long)
-                        ApplyDamage(Target2, 200)
-                        ptfx_triggerOnPedBone(Target2, 39317, AnimNames.នᙉ, AnimNames.ផᙉ, New Vector3(0, 0, 0), New Vector3(0, 90, 0), 1.5, 1)
-                        Dim mTKeepSpeed As New TKeepSpeed(Target2, LastDirection * 25 * multField * System.Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
+                    If isPed(AttackTarget) Then
+                        setPedToRagdoll(AttackTarget, 1000, 1000, 0, True, True, False)
+                        THelper.playPainSound(AttackTarget, TPainType.pain_long)
+                        ApplyDamage(AttackTarget, 200)
+                        ptfx_triggerOnPedBone(AttackTarget, 39317, AnimNames.នᙉ, AnimNames.ផᙉ, New Vector3(0, 0, 0), New Vector3(0, 90, 0), 1.5, 1)
+                        Dim mTKeepSpeed As New TKeepSpeed(AttackTarget, LastDirection * 25 * multField * System.Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
                     Else
-                        damageVehicleVisual(Target2, Ped.Position, 200, 200, 0, 1, 0.2)
-                        If Target2.Model.IsHelicopter Then
+                        damageVehicleVisual(AttackTarget, Ped.Position, 200, 200, 0, 1, 0.2)
+                        If AttackTarget.Model.IsHelicopter Then
                             ' Helicopters are set out of control and boats unanchored so the push
                             ' below can move them.
-                            setVehOutOfControl(Target2, False, True)
-                        ElseIf Target2.Model.IsBoat Then
-                            Native.Function.Call(Hash.SET_BOAT_ANCHOR, Target2, False)
+                            setVehOutOfControl(AttackTarget, False, True)
+                        ElseIf AttackTarget.Model.IsBoat Then
+                            Native.Function.Call(Hash.SET_BOAT_ANCHOR, AttackTarget, False)
                         End If
                         Dim unitHor As Vector3 = RotationToDirection(Ped.Rotation)
                         unitHor.Z = 0
                         ' For a level ped this gives 7 m/s forward and 2 m/s up, scaled by
                         ' FallDamageScale when above 1; Z is dropped without renormalising, so a
                         ' pitched ped pushes less horizontally.
-                        Target2.Velocity = (Vector3.WorldUp * 2 + unitHor * 7 * System.Math.Max(1, FallDamageScale)) * multField
-                        Target2.ApplyForce(Vector3.WorldUp * 2 * multField)
+                        AttackTarget.Velocity = (Vector3.WorldUp * 2 + unitHor * 7 * System.Math.Max(1, FallDamageScale)) * multField
+                        AttackTarget.ApplyForce(Vector3.WorldUp * 2 * multField)
                         ptfx_triggerOnEntity(Ped, AnimNames.ភᙉ, AnimNames.ឳᙉ, Ped.GetOffsetFromWorldCoords(Ped.GetBoneCoord(Bone.SKEL_R_Hand)), New Vector3(0, 0, 0), 2, 1)
-                        playSoundFromEntity(-1, AnimNames.លᙉ, Target2, "")
-                        playSoundFromEntity(-1, AnimNames.ឝᙉ, Target2, AnimNames.សᙉ)
+                        playSoundFromEntity(-1, AnimNames.លᙉ, AttackTarget, "")
+                        playSoundFromEntity(-1, AnimNames.ឝᙉ, AttackTarget, AnimNames.សᙉ)
                     End If
-                    playSoundFromEntity(-1, AnimNames.ឡᙉ, Target2, AnimNames.ឣᙉ)
+                    playSoundFromEntity(-1, AnimNames.ឡᙉ, AttackTarget, AnimNames.ឣᙉ)
                     ' Advancing the stage here makes the damage, sounds and effects fire once per
                     ' strike.
                     ActiveLayerCount = 103
@@ -130,23 +130,23 @@ Partial Public Class AnimationScript
         ''' thresholds; changes to one usually belong in both.
         ''' </summary>
         Private Sub UpdateChaseSequenceAlt()
-            Dim mDirToTarget As Vector3 = Vector3.Normalize(Target2.Position - Ped.Position)
+            Dim mDirToTarget As Vector3 = Vector3.Normalize(AttackTarget.Position - Ped.Position)
             If ClampVerticalAim AndAlso mDirToTarget.Z > 0 Then mDirToTarget.Z = 0
             If ActiveLayerCount < 103 Then
-                If Not IsNearTarget(Target2, 1.5) Then
+                If Not IsNearTarget(AttackTarget, 1.5) Then
                     If IsEngaged Then Ped.Velocity = mDirToTarget * 5
                 Else 'Close now
                     If IsEngaged Then
-                        If Target2.Velocity.Length < 5 Then
+                        If AttackTarget.Velocity.Length < 5 Then
                             IsEngaged = False
                             Ped.Velocity = Vector3.WorldDown * 5
                         End If
                     End If
                 End If
                 Dim targetOffset As Vector3
-                If isPed(Target2) AndAlso CanUseOffset Then
-                    targetOffset = Ped.GetOffsetInWorldCoords(Vector3.RelativeFront * 0.5! + Vector3.RelativeTop * 0.5!) - Target2.Position
-                    If isEntInAir(Target2) Then targetOffset.Z = 0
+                If isPed(AttackTarget) AndAlso CanUseOffset Then
+                    targetOffset = Ped.GetOffsetInWorldCoords(Vector3.RelativeFront * 0.5! + Vector3.RelativeTop * 0.5!) - AttackTarget.Position
+                    If isEntInAir(AttackTarget) Then targetOffset.Z = 0
                 End If
             End If
             If IsEngaged Then
@@ -161,10 +161,10 @@ Partial Public Class AnimationScript
                 Else
                     If Now.Subtract(LastHideTime).TotalMilliseconds < 150 AndAlso Not IsRestartPending Then
                         anim_setAnimSpeed(Ped, AnimNames.axi, AnimNames.axk, 0.01)
-                        Ped.Velocity = Target2.Velocity
+                        Ped.Velocity = AttackTarget.Velocity
                         Exit Sub
                     End If
-                    If Not CanUseOffset AndAlso Not IsNearTarget(Target2, 1.5) Then
+                    If Not CanUseOffset AndAlso Not IsNearTarget(AttackTarget, 1.5) Then
                         anim_setAnimSpeed(Ped, AnimNames.axm, AnimNames.axo, 0.1)
                         Ped.Velocity = mDirToTarget * 25
                         Exit Sub
@@ -177,28 +177,28 @@ Partial Public Class AnimationScript
                     anim_setAnimSpeed(Ped, AnimNames.axx, AnimNames.axz, 1)
                     Dim multField As Double = 1
                     If IsRestartPending Then multField = 0.2
-                    If isPed(Target2) Then
-                        setPedToRagdoll(Target2, 1000, 1000, 0, True, True, False)
-                        THelper.playPainSound(Target2, TPainType.pain_long)
-                        ApplyDamage(Target2, 200)
-                        ptfx_triggerOnPedBone(Target2, 39317, AnimNames.ayb, AnimNames.ayd, New Vector3(0, 0, 0), New Vector3(0, 90, 0), 1.5, 1)
-                        Dim mTKeepSpeed As New TKeepSpeed(Target2, LastDirection * 25 * multField * System.Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
+                    If isPed(AttackTarget) Then
+                        setPedToRagdoll(AttackTarget, 1000, 1000, 0, True, True, False)
+                        THelper.playPainSound(AttackTarget, TPainType.pain_long)
+                        ApplyDamage(AttackTarget, 200)
+                        ptfx_triggerOnPedBone(AttackTarget, 39317, AnimNames.ayb, AnimNames.ayd, New Vector3(0, 0, 0), New Vector3(0, 90, 0), 1.5, 1)
+                        Dim mTKeepSpeed As New TKeepSpeed(AttackTarget, LastDirection * 25 * multField * System.Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
                     Else
-                        damageVehicleVisual(Target2, Ped.Position, 200, 200, 0, 1, 0.2)
-                        If Target2.Model.IsHelicopter Then
-                            setVehOutOfControl(Target2, False, True)
-                        ElseIf Target2.Model.IsBoat Then
-                            Native.Function.Call(Hash.SET_BOAT_ANCHOR, Target2, False)
+                        damageVehicleVisual(AttackTarget, Ped.Position, 200, 200, 0, 1, 0.2)
+                        If AttackTarget.Model.IsHelicopter Then
+                            setVehOutOfControl(AttackTarget, False, True)
+                        ElseIf AttackTarget.Model.IsBoat Then
+                            Native.Function.Call(Hash.SET_BOAT_ANCHOR, AttackTarget, False)
                         End If
                         Dim unitHor As Vector3 = RotationToDirection(Ped.Rotation)
                         unitHor.Z = 0
-                        Target2.Velocity = (Vector3.WorldUp * 2 + unitHor * 7 * System.Math.Max(1, FallDamageScale)) * multField
-                        Target2.ApplyForce(Vector3.WorldUp * 2 * multField)
+                        AttackTarget.Velocity = (Vector3.WorldUp * 2 + unitHor * 7 * System.Math.Max(1, FallDamageScale)) * multField
+                        AttackTarget.ApplyForce(Vector3.WorldUp * 2 * multField)
                         ptfx_triggerOnEntity(Ped, AnimNames.ayf, AnimNames.ayh, Ped.GetOffsetFromWorldCoords(Ped.GetBoneCoord(Bone.SKEL_R_Hand)), New Vector3(0, 0, 0), 2, 1)
-                        playSoundFromEntity(-1, AnimNames.ayj, Target2, "")
-                        playSoundFromEntity(-1, AnimNames.ayl, Target2, AnimNames.ayn)
+                        playSoundFromEntity(-1, AnimNames.ayj, AttackTarget, "")
+                        playSoundFromEntity(-1, AnimNames.ayl, AttackTarget, AnimNames.ayn)
                     End If
-                    playSoundFromEntity(-1, AnimNames.ayp, Target2, AnimNames.ayr)
+                    playSoundFromEntity(-1, AnimNames.ayp, AttackTarget, AnimNames.ayr)
                     ActiveLayerCount = 103
                 End If
             ElseIf ActiveLayerCount = 103 Then

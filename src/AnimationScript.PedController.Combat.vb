@@ -208,9 +208,9 @@ Partial Public Class AnimationScript
             If ActiveLayerCount = 0 Then
                 If THelper.Exists(Target) Then
                     ActiveLayerCount = 1
-                    Target2 = Target
+                    AttackTarget = Target
                     ReleaseCaptive()
-                    If THelper.isPed(Target2) OrElse THelper.isVehicle(Target2) Then
+                    If THelper.isPed(AttackTarget) OrElse THelper.isVehicle(AttackTarget) Then
                         If RetryCount = 3 Then
                             ' Next(2, 6) yields 2 to 5. A RetryCount other than 1, 2 or 3 matches
                             ' no branch and keeps the previous AttackVariant.
@@ -225,17 +225,17 @@ Partial Public Class AnimationScript
                         ' Only peds and vehicles are attacked; anything else returns to idle,
                         ' after ReleaseCaptive has already run.
                         ActiveLayerCount = 0
-                        Target2 = Nothing
+                        AttackTarget = Nothing
                         Exit Sub
                     End If
                     StopAnims()
                     IsApproaching = False
-                    ApplyDirection(Vector3.Normalize(Target2.Position - Ped.Position), True)
+                    ApplyDirection(Vector3.Normalize(AttackTarget.Position - Ped.Position), True)
                     ' Reference point the chase uses to decide whether the target has moved.
-                    LastTargetPosition = Target2.Position
+                    LastTargetPosition = AttackTarget.Position
                     IsEngaged = True
                     IsCombatActive = True
-                    LastDirection = Vector3.Normalize(Target2.Position - Ped.Position)
+                    LastDirection = Vector3.Normalize(AttackTarget.Position - Ped.Position)
                     ApplyDirection(LastDirection, True)
                     ' 70% of attacks move toward the target on foot while it stays in sight; the
                     ' rest go straight to a chase.
@@ -252,7 +252,7 @@ Partial Public Class AnimationScript
                 If ActiveLayerCount = 1 Then
                     ' Targets within 6 with a clear line, or near within 1.5, are struck at once
                     ' without a chase.
-                    If HasClearLineOfSight(Target2) AndAlso (Ped.Position.DistanceTo(Target2.Position) < 6 OrElse IsNearTarget(Target2, 1.5)) Then
+                    If HasClearLineOfSight(AttackTarget) AndAlso (Ped.Position.DistanceTo(AttackTarget.Position) < 6 OrElse IsNearTarget(AttackTarget, 1.5)) Then
                         ActiveLayerCount = 101
                         PlayPainSound(0.85)
                         CanUseOffset = False
@@ -262,17 +262,17 @@ Partial Public Class AnimationScript
                         CanUseOffset = True
                     End If
                 ElseIf ActiveLayerCount = 2 Then
-                    If THelper.isPed(Target2) Then
+                    If THelper.isPed(AttackTarget) Then
                         ActiveLayerCount = 3
                     Else
                         ActiveLayerCount = 51
                     End If
                 ElseIf ActiveLayerCount = 3 Then
                     ' Peds more than 30 away go through TryCapture and state 4 instead of a chase.
-                    If THelper.isPed(Target2) AndAlso Ped.Position.DistanceTo(Target2.Position) > 30 Then
-                        TryCapture(Target2, True)
+                    If THelper.isPed(AttackTarget) AndAlso Ped.Position.DistanceTo(AttackTarget.Position) > 30 Then
+                        TryCapture(AttackTarget, True)
                         ActiveLayerCount = 4
-                    ElseIf IsHolding AndAlso HasClearLineOfSight(Target2) Then
+                    ElseIf IsHolding AndAlso HasClearLineOfSight(AttackTarget) Then
                         ActiveLayerCount = 6
                     Else
                         ActiveLayerCount = 5
@@ -306,20 +306,20 @@ Partial Public Class AnimationScript
                     ArcHeight = 5
                     ' State 51 is reached only for non-ped targets, which start the chase already
                     ' following.
-                    BeginChase(ActiveLayerCount = 51, Target2)
+                    BeginChase(ActiveLayerCount = 51, AttackTarget)
                     IsApproaching = True
                     AnimName = ""
                     ActiveLayerCount = 6
                 ElseIf ActiveLayerCount = 6 Then
                     If IsHolding Then
-                        If Not TryMoveTowardTarget(Target2.Position) Then
+                        If Not TryMoveTowardTarget(AttackTarget.Position) Then
                             StopChaseAnimations()
                             ResetChase()
                             Exit Sub
                         End If
                         ' The distance check below still runs this tick, so a close target can
                         ' still move to 101 after sight is lost.
-                        If Not HasClearLineOfSight(Target2) Then
+                        If Not HasClearLineOfSight(AttackTarget) Then
                             IsHolding = False
                             ResetChase()
                             ActiveLayerCount = 5
@@ -328,7 +328,7 @@ Partial Public Class AnimationScript
                         StopChaseAnimations()
                         Exit Sub
                     End If
-                    If Target2.Position.DistanceTo(Ped.Position) < 2 OrElse IsNearTarget(Target2, 1.5) Then
+                    If AttackTarget.Position.DistanceTo(Ped.Position) < 2 OrElse IsNearTarget(AttackTarget, 1.5) Then
                         ActiveLayerCount = 101
                         PlayPainSound(0.85)
                         ResetChase()
@@ -342,7 +342,7 @@ Partial Public Class AnimationScript
                         ' Only at 101: a ped whose head is more than 0.1 below the ped, or any
                         ' other target more than 1 below, switches a variant other than 4 or 5 to
                         ' a random 4 or 5.
-                        If (AttackVariant < 4 OrElse AttackVariant > 5) AndAlso ((THelper.isPed(Target2) AndAlso CType(Target2, GTA.Ped).GetBoneCoord(Bone.IK_Head).Z < Ped.Position.Z - 0.1) OrElse (Not THelper.isPed(Target2) AndAlso Target2.Position.Z + 1 < Ped.Position.Z)) Then
+                        If (AttackVariant < 4 OrElse AttackVariant > 5) AndAlso ((THelper.isPed(AttackTarget) AndAlso CType(AttackTarget, GTA.Ped).GetBoneCoord(Bone.IK_Head).Z < Ped.Position.Z - 0.1) OrElse (Not THelper.isPed(AttackTarget) AndAlso AttackTarget.Position.Z + 1 < Ped.Position.Z)) Then
                             AttackVariant = CByte(AnimationScript.randomGenerator.Next(4, 6))
                         End If
                     End If

@@ -208,7 +208,7 @@ Partial Public Class AnimationScript
 
         Private ActiveLayerCount As Byte
         Private LastHideTime As Date
-        Private Target2 As Entity
+        Private AttackTarget As Entity
         Private AttackVariant As Byte
 
         Private CanUseOffset As Boolean
