@@ -34,7 +34,7 @@ Partial Public Class AnimationScript
             NearbyEntities = New List(Of Entity)
             ThreatList = New List(Of Entity)
             ActiveRopes = New List(Of Rope)
-            ActiveRopes2 = New List(Of Rope)
+            CaptureRopes = New List(Of Rope)
             GrabRecords = New List(Of GrabRecord)
             FallRecords = New List(Of CaptureRecord)
             AnimQueue = New List(Of String)

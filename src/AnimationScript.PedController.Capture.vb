@@ -19,7 +19,7 @@ Partial Public Class AnimationScript
         Private IsRoping As Boolean
         Public Blocker As GTA.Entity
         Private LastPartnerTime As Date
-        Private ActiveRopes2 As List(Of GTA.Rope)
+        Private CaptureRopes As List(Of GTA.Rope)
         Private IdleSince As Date
         Private IsReleasePending As Boolean
         Private AnimPlayer As THelper.TAnimPlayer
@@ -240,8 +240,8 @@ Partial Public Class AnimationScript
                         ' both attach offsets are zero.
                         rp = THelper.createRope(DecoyVehicleB.Position.Around(0.25F) + GTA.Math.Vector3.WorldUp * CSng(randomGenerator.NextDouble()) * 0.1F, LastKnownTarget.Position.Around(0.3F) + GTA.Math.Vector3.WorldUp * CSng(randomGenerator.NextDouble()) * 0.1F, 1.3, 0, False)
                         GetChaseState().AttachRope(rp, DecoyVehicleB, LastKnownTarget, 1, 0, ropeOffset, ropeOffset, Nothing, Nothing)
-                        ' Tracked so that ClearRopes2 can detach and delete it.
-                        ActiveRopes2.Add(rp)
+                        ' Tracked so that ClearCaptureRopes can detach and delete it.
+                        CaptureRopes.Add(rp)
 
                     End If
                 End If
@@ -356,7 +356,7 @@ Partial Public Class AnimationScript
                     THelper.playPainSound(DirectCast(Blocker, GTA.Ped), THelper.TPainType.pain_long)
                 End If
 
-                ClearRopes2()
+                ClearCaptureRopes()
 
                 ' A queued retry fires once, forced, after the captive is set.
                 If IsRetrying Then
@@ -461,7 +461,7 @@ Partial Public Class AnimationScript
             If IsInterrupted > 0 Then
                 IsInterrupted = 0
 
-                ClearRopes2()
+                ClearCaptureRopes()
 
                 THelper.anim_stopPedAnim(Ped, eAnimDictionaries._mp_character.pb_cop0, eAnimClips._mp_character.pb_cop0_on_loop, 2)
                 THelper.anim_stopPedAnim(Ped, eAnimDictionaries._mp_character.pb_cop0_2, eAnimClips._mp_character.pb_cop0_2_on_loop, 2)
@@ -484,23 +484,23 @@ Partial Public Class AnimationScript
 
         End Sub
 
-        Private Sub ClearRopes2()
+        Private Sub ClearCaptureRopes()
 
             ' Every rope is detached from both ends before any is deleted. The list is then
             ' cleared so the next capture starts empty.
-            For Each r As GTA.Rope In ActiveRopes2
+            For Each r As GTA.Rope In CaptureRopes
 
                 r.DetachEntity(LastKnownTarget)
                 r.DetachEntity(DecoyVehicleB)
 
             Next
 
-            For Each r As GTA.Rope In ActiveRopes2
+            For Each r As GTA.Rope In CaptureRopes
 
                 r.Delete()
 
             Next
-            ActiveRopes2.Clear()
+            CaptureRopes.Clear()
 
         End Sub
 
@@ -538,7 +538,7 @@ Partial Public Class AnimationScript
 
 #Region "forcedUnCuff"
 
-        Private Sub Initialize2()
+        Private Sub StartShootSpikes()
 
             ' Runs only while FallLevel is 0, and sets it to 1 first, so repeated calls do nothing
             ' until it returns to 0.

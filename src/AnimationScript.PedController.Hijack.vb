@@ -263,7 +263,7 @@ Partial Public Class AnimationScript
                         TryCapture(Target, True)
                         IsRetrying = True
                         Failed = False
-                        AttachMode2 = 0
+                        HijackIntroStage = 0
                         Return False
                     End If
 
@@ -279,9 +279,9 @@ Partial Public Class AnimationScript
                     ' Dati preliminari del bersaglio
                     CandidatePed = CType(tgtz, Ped)
                     Dim bInfo As CaptureRecord = GetOrCreateRecord(CandidatePed)
-                    ' AttachMode2 becomes 1 only for a non-trigger grab of a ped whose IdlePose is
+                    ' HijackIntroStage becomes 1 only for a non-trigger grab of a ped whose IdlePose is
                     ' 0.
-                    If Not bFromTrigger AndAlso bInfo.IdlePose = 0 Then AttachMode2 = 1
+                    If Not bFromTrigger AndAlso bInfo.IdlePose = 0 Then HijackIntroStage = 1
 
                     ' Procedura attacco bersaglio
                     ReleaseCaptive()

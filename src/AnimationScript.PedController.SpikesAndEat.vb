@@ -112,7 +112,7 @@ Partial Public Class AnimationScript
                 If AttackKind = AnimationScript.AttackKind.eatHead Then
                     TryHijack(False)
                 ElseIf AttackKind = AnimationScript.AttackKind.shootSpikes Then
-                    Initialize2()
+                    StartShootSpikes()
                 ElseIf AttackKind = AnimationScript.AttackKind.groundSpikes Then
                     StartGroundSpikes()
                 End If

@@ -16,7 +16,7 @@ Partial Public Class AnimationScript
         '===============================================================
 
         '===============================================================
-        Private Sub Tick2()
+        Private Sub UpdateSprint()
             If IsEnteringVehicle Then
 
             ElseIf ForceReset Then

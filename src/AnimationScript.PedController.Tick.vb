@@ -42,17 +42,17 @@ Partial Public Class AnimationScript
                 'Mirim
                 If SelectionState = 1 Then
                     'Vstup
-                    If AttachMode2 = 1 Then
+                    If HijackIntroStage = 1 Then
                         If Not anim_isPlayingPedAnim(Ped, AnimNames.bgq, AnimNames.bgs, 1) Then
                             anim_playPedAnim(Ped, AnimNames.bgu, AnimNames.bgw, 8, animFlags.UpperBodyOnly Or animFlags.AllowRotation, False, 1, 0.11170519143343, True)
                         Else
-                            AttachMode2 = 2
+                            HijackIntroStage = 2
                             PlayFallbackPhrase()
 
                             LastRescueCheck = Now
                         End If
 
-                    ElseIf AttachMode2 = 2 Then
+                    ElseIf HijackIntroStage = 2 Then
                         ' The pose is frozen at a fixed time by zeroing the speed, and held until
                         ' the voice timer below runs out.
                         If Not anim_isPlayingPedAnim(Ped, AnimNames.bgy, AnimNames.bha, 0.239704996347427) Then
@@ -70,13 +70,13 @@ Partial Public Class AnimationScript
                         If elapsed.TotalMilliseconds > VoiceFrames * 0.9 Then
                             anim_stopPedAnim(Ped, AnimNames.bhj, AnimNames.bhl, 2.0)
 
-                            AttachMode2 = 0
+                            HijackIntroStage = 0
                         End If
                     End If
 
-                    ' AttachMode2 0 is reached either directly or after the held pose ends. Either
+                    ' HijackIntroStage 0 is reached either directly or after the held pose ends. Either
                     ' way, the second entry animation then moves the sequence to state 2.
-                    If AttachMode2 = 0 Then
+                    If HijackIntroStage = 0 Then
                         If Not anim_isPlayingPedAnim(Ped, AnimNames.bhn, AnimNames.ᥑᙊ, 1) Then
                             anim_playPedAnim(Ped, AnimNames.ᥓᙊ, AnimNames.ᥕᙊ, 8, animFlags.unk2_air, False, 1, 0.418998509645462, True)
                         Else

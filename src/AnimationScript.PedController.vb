@@ -329,7 +329,7 @@ Partial Public Class AnimationScript
         Private LastVictim As Ped
         Private LastRescueTime As Date
         Private Failed As Boolean
-        Private AttachMode2 As Byte
+        Private HijackIntroStage As Byte
         Private LastRescueCheck As Date
         Public IsAlerted As Boolean
         Private IsSilenced As Boolean
@@ -494,7 +494,7 @@ Partial Public Class AnimationScript
 
             UpdateRecovery()
             ProcessBoneHits()
-            Tick2()
+            UpdateSprint()
             UpdateHitTimers()
             UpdateLaunch()
             UpdateFall()
