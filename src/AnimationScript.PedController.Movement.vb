@@ -439,11 +439,11 @@ Partial Public Class AnimationScript
             ' The bank target is four times the heading change since the previous call (the short
             ' way round, so crossing north is a small change), clamped to ±45 and scaled by speed up
             ' to 50. A 5° turn at Speed 50 gives 20°, and a negative Speed inverts the bank.
-            Dim g As Double = System.Math.Max(-45, System.Math.Min(45, ((Gravity - curhead + 540) Mod 360 - 180) * 4)) * fwd
+            Dim g As Double = System.Math.Max(-45, System.Math.Min(45, ((LastHeading - curhead + 540) Mod 360 - 180) * 4)) * fwd
             ' Eases the bank 10% per call toward the target so the roll does not snap.
-            FallSpeed2 += (g - FallSpeed2) * 0.1
-            rs.Y = FallSpeed2
-            Gravity = curhead
+            BankAngle += (g - BankAngle) * 0.1
+            rs.Y = BankAngle
+            LastHeading = curhead
 
 
             StepTarget = rs + StepOrigin
@@ -455,8 +455,8 @@ Partial Public Class AnimationScript
 
 
             Dim direc As Vector3 = RotationToDirection(StepTarget)
-            WindForce += (direc - WindForce) * 0.2
-            Dim dir As Vector3 = WindForce 'User direction
+            SmoothedDirection += (direc - SmoothedDirection) * 0.2
+            Dim dir As Vector3 = SmoothedDirection 'User direction
             ' Pitch is applied only in IgnoreStuckCheck mode; otherwise the heading stays level.
             If Not IgnoreStuckCheck Then
                 dir.Z = 0

@@ -431,7 +431,7 @@ Partial Public Class AnimationScript
         Public Sub UpdateState(Optional pForce As Boolean = False)
             If Not Controller.IsTargetFree() Then Exit Sub
             ' With ActionCode 0, the vehicle search runs here and refreshes LinkedEntity and
-            ' CameraPosition2 first.
+            ' SearchPoint first.
             If ActionCode = 0 AndAlso Not FindNearbyVehicle() Then Exit Sub
 
             LastCrouchTime = Now
@@ -469,7 +469,7 @@ Partial Public Class AnimationScript
             ' The aim point lies at least 35 units ahead, farther at higher speed, and 60 up plus
             ' any upward speed: at 50 units per second rising at 10 it is 50 ahead and 70 up.
             aimPoint = Ped.Position + (lookDirection * System.Math.Max(35.0F, Ped.Velocity.Length())) + (GTA.Math.Vector3.WorldUp * (60.0F + System.Math.Max(0.0F, Ped.Velocity.Z)))
-            CameraPosition2 = aimPoint
+            SearchPoint = aimPoint
 
             moveDirection = GTA.Math.Vector3.Normalize(Ped.Velocity + THelper.RotationToDirection(Ped.Rotation))
             If IgnoreStuckCheck Then
@@ -521,8 +521,8 @@ Partial Public Class AnimationScript
                     sweepAngle += 5
                 Loop Until sweepAngle > 65
 
-                ' With no hit, CameraPosition2 keeps the aim point.
-                If hitPoint <> Vector3.Zero Then CameraPosition2 = hitPoint
+                ' With no hit, SearchPoint keeps the aim point.
+                If hitPoint <> Vector3.Zero Then SearchPoint = hitPoint
             End If
 
             ' LastCameraPoint is only updated when IgnoreStuckCheck is set.

@@ -146,9 +146,9 @@ Partial Public Class AnimationScript
         Private Inertia As Double
         Private Drag As Double
 
-        Private WindForce As Vector3
-        Private Gravity As Double
-        Private FallSpeed2 As Double
+        Private SmoothedDirection As Vector3
+        Private LastHeading As Double
+        Private BankAngle As Double
         Private LastFallStart As Date
         Private FallFrames As Short
         Private ImpactForce As Double
@@ -268,7 +268,7 @@ Partial Public Class AnimationScript
         Public ActionCode As Byte
         Private LastStanceTime As Date
         Public LastCameraPoint As Vector3
-        Private CameraPosition2 As Vector3
+        Private SearchPoint As Vector3
         Private LinkedEntity As Entity
         Private IsLooking As Boolean
         Private LookAnimDict As String
