@@ -266,8 +266,8 @@ Partial Public Class AnimationScript
                 AltVehicle = World.CreateVehicle(mdl, getCreationPos(100, 15, True))
                 Script.Wait(0)
             End If
-            Dim complete1 As Boolean = Exists(AltVehicle)
-            If complete1 Then
+            Dim hasAltVehicle As Boolean = Exists(AltVehicle)
+            If hasAltVehicle Then
                 ' In a single-line If, both statements after Then are conditional, so Explode runs
                 ' only while the vehicle is still visible, which means once per vehicle; later
                 ' calls only reapply Alpha.
@@ -280,8 +280,8 @@ Partial Public Class AnimationScript
                 DecoyVehicleB = World.CreateVehicle(mdl, getCreationPos(100, 15, True))
                 Script.Wait(0)
             End If
-            Dim complete2 As Boolean = Exists(DecoyVehicleB)
-            If complete2 Then
+            Dim hasDecoyVehicleB As Boolean = Exists(DecoyVehicleB)
+            If hasDecoyVehicleB Then
                 If DecoyVehicleB.IsVisible Then DecoyVehicleB.IsVisible = False : DecoyVehicleB.Explode()
                 DecoyVehicleB.Alpha = 0
             End If
@@ -291,8 +291,8 @@ Partial Public Class AnimationScript
                 AnchorProp = World.CreateProp(mdl, getCreationPos(100, 15, True), False, False)
                 Script.Wait(0)
             End If
-            Dim complete3 As Boolean = Exists(AnchorProp)
-            If complete3 Then
+            Dim hasAnchorProp As Boolean = Exists(AnchorProp)
+            If hasAnchorProp Then
                 If AnchorProp.IsVisible Then AnchorProp.IsVisible = False
                 AnchorProp.Alpha = 0
             End If
@@ -302,12 +302,12 @@ Partial Public Class AnimationScript
                 DecoyPropB = World.CreateProp(mdl, getCreationPos(100, 15, True), False, False)
                 Script.Wait(0)
             End If
-            Dim complete4 As Boolean = Exists(DecoyPropB)
-            If complete4 Then
+            Dim hasDecoyPropB As Boolean = Exists(DecoyPropB)
+            If hasDecoyPropB Then
                 If DecoyPropB.IsVisible Then DecoyPropB.IsVisible = False
                 DecoyPropB.Alpha = 0
             End If
-            Return complete1 AndAlso complete2 AndAlso complete3 AndAlso complete4
+            Return hasAltVehicle AndAlso hasDecoyVehicleB AndAlso hasAnchorProp AndAlso hasDecoyPropB
         End Function
 
         ''' <summary>

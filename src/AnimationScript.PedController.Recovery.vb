@@ -269,9 +269,9 @@ HandleDamage:   Ped.ClearBloodDamage()
 
                     For Each listedBone In BoneList
                         If AnimationScript.randomGenerator.NextDouble < 0.5 Then
-                            Dim hb2 As New AnimationScript.PedController.BoneEffect(listedBone, Ped)
-                            hb2._scale = 0.5
-                            BoneEffects.Add(hb2)
+                            Dim extraEffect As New AnimationScript.PedController.BoneEffect(listedBone, Ped)
+                            extraEffect._scale = 0.5
+                            BoneEffects.Add(extraEffect)
                         End If
 
                     Next
@@ -332,7 +332,7 @@ HandleDamage:   Ped.ClearBloodDamage()
             If ForceReset Then Exit Sub
             If CanStartAction() Then Exit Sub
 
-            Dim ray2 As RaycastResult = World.Raycast(Ped.Position, Ped.Position + Vector3.WorldDown * 30, IntersectOptions.Everything, Ped)
+            Dim groundRay As RaycastResult = World.Raycast(Ped.Position, Ped.Position + Vector3.WorldDown * 30, IntersectOptions.Everything, Ped)
 
             ' "sudden" covers airborne, falling, or vertical speed above 1. "funnyStateDown" is a
             ' drop faster than 2.
@@ -345,8 +345,8 @@ HandleDamage:   Ped.ClearBloodDamage()
 
             If sudden = True OrElse funnyStateDown = True Then
 
-                If ray2.DitHitAnything Then
-                    Dim nearGround As Boolean = Ped.Position.Z - ray2.HitCoords.Z < slideRad
+                If groundRay.DitHitAnything Then
+                    Dim nearGround As Boolean = Ped.Position.Z - groundRay.HitCoords.Z < slideRad
                     If nearGround Then
 
 

@@ -66,12 +66,12 @@ Partial Public Class AnimationScript
 
 
                         'fall check
-                        Dim ray1 As RaycastResult = World.Raycast(Ped.Position, Ped.GetOffsetInWorldCoords(Vector3.RelativeFront * 2) + Vector3.WorldDown * 3, IntersectOptions.Map)
-                        If ray1.DitHitAnything Then
+                        Dim groundRay As RaycastResult = World.Raycast(Ped.Position, Ped.GetOffsetInWorldCoords(Vector3.RelativeFront * 2) + Vector3.WorldDown * 3, IntersectOptions.Map)
+                        If groundRay.DitHitAnything Then
                             ' Z becomes the drop from 0.9 below the ped to the ground ahead. With
                             ' the ped at 10 and the ground hit at 8.6, Z = -(9.1 - 8.6) = -0.5,
                             ' which steers the run downhill.
-                            pNewDir.Z = -((Ped.Position.Z - 0.9) - ray1.HitCoords.Z)
+                            pNewDir.Z = -((Ped.Position.Z - 0.9) - groundRay.HitCoords.Z)
                             LastWalkTime = Now
                         Else
                             pNow = Now
@@ -559,9 +559,9 @@ Partial Public Class AnimationScript
             Private Function FindHitEntity() As Entity
                 ' The capsule runs from slightly ahead, 0.5 times intensity, to 1 behind, with
                 ' radius 0.2. Attached entities, including peds already grabbed, are skipped.
-                Dim ray1 As RaycastResult = World.RaycastCapsule(position + direction * 0.5 * _intensity, position - direction, 0.2, IntersectOptions.Everything, Nothing)
-                If ray1.DitHitEntity AndAlso Not entityIs(ray1.HitEntity, owner.Ped) AndAlso Not ray1.HitEntity.IsAttached AndAlso ray1.HitEntity.IsVisible Then
-                    Return ray1.HitEntity
+                Dim capsuleHit As RaycastResult = World.RaycastCapsule(position + direction * 0.5 * _intensity, position - direction, 0.2, IntersectOptions.Everything, Nothing)
+                If capsuleHit.DitHitEntity AndAlso Not entityIs(capsuleHit.HitEntity, owner.Ped) AndAlso Not capsuleHit.HitEntity.IsAttached AndAlso capsuleHit.HitEntity.IsVisible Then
+                    Return capsuleHit.HitEntity
                 Else
                     Return Nothing
                 End If
