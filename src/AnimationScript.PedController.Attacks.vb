@@ -44,7 +44,7 @@ Partial Public Class AnimationScript
             TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
 
             Dim direction As Vector3 = (Vector3.Normalize(AttackTarget.Position - Ped.Position))
-            If ActiveLayerCount < 103 Then 'Horizontal stage
+            If AttackStage < 103 Then 'Horizontal stage
                 If Not IsNearTarget(AttackTarget, 1.5) Then 'not touching
                     If IsEngaged Then Ped.Velocity = direction * 5
                 Else
@@ -81,7 +81,7 @@ Partial Public Class AnimationScript
                 ApplyDirection(direction, True)
             End If
 
-            If ActiveLayerCount = 101 Then 'Move to target
+            If AttackStage = 101 Then 'Move to target
                 ' IsCombatActive forces one restart of the approach animation and is then cleared,
                 ' so the next tick can move on to steering.
                 If IsCombatActive OrElse Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.LungeDict3, AnimNames.LungeAnim3, 1) Then
@@ -97,10 +97,10 @@ Partial Public Class AnimationScript
                         Ped.Velocity = direction * 25
                     Else
                         THelper.anim_setAnimSpeed(Ped, AnimNames.LungeDict6, AnimNames.LungeAnim6, 1.6)
-                        ActiveLayerCount = 102
+                        AttackStage = 102
                     End If
                 End If
-            ElseIf ActiveLayerCount = 102 Then 'Kick
+            ElseIf AttackStage = 102 Then 'Kick
                 If Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.LungeDict7, AnimNames.LungeAnim7, 0.219019189476967) Then
                     THelper.anim_setAnimSpeed(Ped, AnimNames.LungeDict8, AnimNames.LungeAnim8, 1)
                     If THelper.isPed(AttackTarget) Then
@@ -138,24 +138,24 @@ Partial Public Class AnimationScript
                     THelper.playSoundFromEntity(-1, AnimNames.LungeSound3, AttackTarget, AnimNames.LungeSoundSet3)
                     ' Moving to 103 right after the hit means damage, ragdoll and sounds apply
                     ' once per attack.
-                    ActiveLayerCount = 103
+                    AttackStage = 103
                 End If
-            ElseIf ActiveLayerCount = 103 Then 'Fall on ground
+            ElseIf AttackStage = 103 Then 'Fall on ground
                 If Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.LungeDict9, AnimNames.LungeAnim9, 0.2314) Then
-                    ActiveLayerCount = 104
+                    AttackStage = 104
                     THelper.anim_setAnimSpeed(Ped, AnimNames.LungeDict10, AnimNames.LungeAnim10, 0.01)
                 End If
-            ElseIf ActiveLayerCount = 104 Then 'Fall
+            ElseIf AttackStage = 104 Then 'Fall
                 If Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.LungeDict11, AnimNames.LungeAnim11, 1) Then
                     THelper.anim_playPedAnim(Ped, AnimNames.LungeDict12, AnimNames.LungeAnim12, 3, THelper.animFlags.unk2_air, False, 1, 0.220895454287529, True)
                 Else
-                    ActiveLayerCount = 105
+                    AttackStage = 105
                     THelper.anim_setAnimSpeed(Ped, AnimNames.LungeDict13, AnimNames.LungeAnim13, 0.1)
                     THelper.anim_setAnimTime(Ped, AnimNames.LungeDict14, AnimNames.LungeAnim14, 0.220895454287529)
                     ' Starts the 100 ms hold before the lunge ends in stage 105.
                     LastHideTime = Now
                 End If
-            ElseIf ActiveLayerCount = 105 Then
+            ElseIf AttackStage = 105 Then
                 If Now.Subtract(LastHideTime).TotalMilliseconds > 100 Then
                     StopChaseAnimations()
                 End If
@@ -166,7 +166,7 @@ Partial Public Class AnimationScript
             TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             ' Aiming 1 m below the target makes the 35 m/s charge drive downward into it.
             Dim direction As Vector3 = (Vector3.Normalize(AttackTarget.Position + Vector3.WorldDown * 1.0 - Ped.Position))
-            If ActiveLayerCount < 103 Then 'Horizontal stage
+            If AttackStage < 103 Then 'Horizontal stage
                 If Not IsNearTarget(AttackTarget, 1.5) Then 'not touching
                     If IsEngaged Then Ped.Velocity = direction * 35
                 Else
@@ -185,7 +185,7 @@ Partial Public Class AnimationScript
                 LastDirection = direction
                 ApplyDirection(direction, True)
             End If
-            If ActiveLayerCount = 101 Then 'Move to target
+            If AttackStage = 101 Then 'Move to target
                 Dim blendSpeed As Double = 10
                 Dim attackSpeed As Double = 1.65
                 ' Without IsApproaching, the ram blends in slower (8 instead of 10) and swings
@@ -205,13 +205,13 @@ Partial Public Class AnimationScript
                     If Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.RamDict5, AnimNames.RamAnim5, 1) Then
                         THelper.anim_playPedAnim(Ped, AnimNames.RamDict6, AnimNames.RamAnim6, 8, THelper.animFlags.unk2_air, False, 1, 0.264237374067307, True)
                     Else
-                        ActiveLayerCount = 102
+                        AttackStage = 102
                         THelper.anim_setAnimSpeed(Ped, AnimNames.RamDict7, AnimNames.RamAnim7, 0.9)
                         THelper.anim_setAnimTime(Ped, AnimNames.RamDict8, AnimNames.RamAnim8, 0.264237374067307)
                         THelper.anim_setAnimSpeed(Ped, AnimNames.RamDict9, AnimNames.RamAnim9, attackSpeed)
                     End If
                 End If
-            ElseIf ActiveLayerCount = 102 Then 'Kick
+            ElseIf AttackStage = 102 Then 'Kick
                 If Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.RamDict10, AnimNames.RamAnim10, 0.322267115116119) Then
                     If THelper.isPed(AttackTarget) Then
                         THelper.setPedToRagdoll(AttackTarget, 1000, 1000, 0, True, True, False)
@@ -240,23 +240,23 @@ Partial Public Class AnimationScript
                         THelper.playSoundFromEntity(-1, AnimNames.RamSound2, AttackTarget, AnimNames.RamSoundSet2)
                     End If
                     THelper.playSoundFromEntity(-1, AnimNames.RamSound3, AttackTarget, AnimNames.RamSoundSet3)
-                    ActiveLayerCount = 103
+                    AttackStage = 103
                     LastHideTime = Now
                 End If
-            ElseIf ActiveLayerCount = 103 Then 'Fall on ground
+            ElseIf AttackStage = 103 Then 'Fall on ground
                 If Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.RamDict11, AnimNames.RamAnim11, 0.399742960929871) Then
-                    ActiveLayerCount = 104
+                    AttackStage = 104
                     ' Slowed to 0.1, the ram clip creeps for 200 ms in stage 104 before it resumes
                     ' at full speed.
                     THelper.anim_setAnimSpeed(Ped, AnimNames.RamDict12, AnimNames.RamAnim12, 0.1)
                     LastHideTime = Now
                 End If
-            ElseIf ActiveLayerCount = 104 Then 'Fall
+            ElseIf AttackStage = 104 Then 'Fall
                 If Now.Subtract(LastHideTime).TotalMilliseconds > 200 Then
                     THelper.anim_setAnimSpeed(Ped, AnimNames.RamDict13, AnimNames.RamAnim13, 1)
-                    ActiveLayerCount = 105
+                    AttackStage = 105
                 End If
-            ElseIf ActiveLayerCount = 105 Then
+            ElseIf AttackStage = 105 Then
                 ' The ram ends once its clip fails the 0.44 check.
                 If Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.RamDict14, AnimNames.RamAnim14, 0.44) Then
                     StopChaseAnimations()
@@ -267,7 +267,7 @@ Partial Public Class AnimationScript
         Private Sub UpdateSwipeAttack()
             TraceLog.DebugTrace.CurrentPhase = Global.Phase.Idle
             Dim direction As Vector3 = (Vector3.Normalize(AttackTarget.Position + Vector3.WorldDown * 1.0 - Ped.Position))
-            If ActiveLayerCount < 103 Then 'Horizontal stage
+            If AttackStage < 103 Then 'Horizontal stage
                 If Not IsNearTarget(AttackTarget, 1.5) Then 'not touching
                     If IsEngaged Then Ped.Velocity = direction * 35
                 Else
@@ -286,7 +286,7 @@ Partial Public Class AnimationScript
                 LastDirection = direction
                 ApplyDirection(direction, True)
             End If
-            If ActiveLayerCount = 101 Then 'Move to target
+            If AttackStage = 101 Then 'Move to target
                 If IsCombatActive OrElse Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.SwipeDict1, AnimNames.SwipeAnim1, 1) Then
                     IsCombatActive = False
                     THelper.anim_playPedAnim(Ped, AnimNames.SwipeDict2, AnimNames.SwipeAnim2, 10, THelper.animFlags.AF_UPPERBODY Or THelper.animFlags.AF_SECONDARY, False, 1, 0.192837461829185, True)
@@ -300,12 +300,12 @@ Partial Public Class AnimationScript
                         ' clip is re-pinned at 0.1928 and sped to 1.2 for the swipe.
                         THelper.anim_setAnimSpeed(Ped, AnimNames.SwipeDict7, AnimNames.SwipeAnim7, 0.5)
                         THelper.anim_setAnimTime(Ped, AnimNames.SwipeDict8, AnimNames.SwipeAnim8, 0.601411998271942)
-                        ActiveLayerCount = 102
+                        AttackStage = 102
                         THelper.anim_setAnimTime(Ped, AnimNames.SwipeDict9, AnimNames.SwipeAnim9, 0.192837461829185)
                         THelper.anim_setAnimSpeed(Ped, AnimNames.SwipeDict10, AnimNames.SwipeAnim10, 1.2)
                     End If
                 End If
-            ElseIf ActiveLayerCount = 102 Then 'Kick
+            ElseIf AttackStage = 102 Then 'Kick
                 If Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.SwipeDict11, AnimNames.SwipeAnim11, 0.265270352363586) Then
                     If THelper.isPed(AttackTarget) Then
                         THelper.setPedToRagdoll(AttackTarget, 1000, 1000, 0, True, True, False)
@@ -330,23 +330,23 @@ Partial Public Class AnimationScript
                         THelper.playSoundFromEntity(-1, AnimNames.SwipeSound2, AttackTarget, AnimNames.SwipeSoundSet2)
                     End If
                     THelper.playSoundFromEntity(-1, AnimNames.SwipeSound3, AttackTarget, AnimNames.SwipeSoundSet3)
-                    ActiveLayerCount = 103
+                    AttackStage = 103
                     LastHideTime = Now
                 End If
-            ElseIf ActiveLayerCount = 103 Then 'Fall on ground
+            ElseIf AttackStage = 103 Then 'Fall on ground
                 If Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.SwipeDict12, AnimNames.SwipeAnim12, 0.313270449638367) Then
-                    ActiveLayerCount = 104
+                    AttackStage = 104
                     THelper.anim_setAnimSpeed(Ped, AnimNames.SwipeDict13, AnimNames.SwipeAnim13, 0.1)
                     LastHideTime = Now
                 End If
-            ElseIf ActiveLayerCount = 104 Then 'Fall
+            ElseIf AttackStage = 104 Then 'Fall
                 ' A 200 ms pause at slow speed, then the clip resumes at normal speed until the
                 ' 0.32 check in stage 105 stops the attack.
                 If Now.Subtract(LastHideTime).TotalMilliseconds > 200 Then
                     THelper.anim_setAnimSpeed(Ped, AnimNames.SwipeDict14, AnimNames.SwipeAnim14, 1)
-                    ActiveLayerCount = 105
+                    AttackStage = 105
                 End If
-            ElseIf ActiveLayerCount = 105 Then
+            ElseIf AttackStage = 105 Then
                 If Not THelper.anim_isPlayingPedAnim(Ped, AnimNames.SwipeDict15, AnimNames.SwipeAnim15, 0.32) Then
                     StopChaseAnimations()
                 End If

@@ -19,7 +19,7 @@ Partial Public Class AnimationScript
             ' Only an upward component is removed and the vector is not renormalised, so the chase
             ' slows, e.g. direction (0.6, 0, 0.8) becomes (0.6, 0, 0) and 5 m/s drops to 3 m/s.
             If ClampVerticalAim AndAlso mDirToTarget.Z > 0 Then mDirToTarget.Z = 0
-            If ActiveLayerCount < 103 Then
+            If AttackStage < 103 Then
                 If Not IsNearTarget(AttackTarget, 1.5) Then
                     If IsEngaged Then Ped.Velocity = mDirToTarget * 5
                 Else 'Close now
@@ -42,7 +42,7 @@ Partial Public Class AnimationScript
                 LastDirection = mDirToTarget
                 ApplyDirection(mDirToTarget, True)
             End If
-            If ActiveLayerCount = 101 Then
+            If AttackStage = 101 Then
                 If IsCombatActive OrElse Not anim_isPlayingPedAnim(Ped, AnimNames.ᝩᙉ, AnimNames.ᝫᙉ, 1) Then
                     IsCombatActive = False
                     anim_playPedAnim(Ped, AnimNames.aws, AnimNames.ᝯᙉ, 8, animFlags.unk2_air, False, 1, 0.157719194889069, True)
@@ -64,9 +64,9 @@ Partial Public Class AnimationScript
                         Exit Sub
                     End If
                     anim_setAnimSpeed(Ped, AnimNames.ជᙉ, AnimNames.ញᙉ, 1.6)
-                    ActiveLayerCount = 102
+                    AttackStage = 102
                 End If
-            ElseIf ActiveLayerCount = 102 Then
+            ElseIf AttackStage = 102 Then
                 If Not anim_isPlayingPedAnim(Ped, AnimNames.ឋᙉ, AnimNames.ឍᙉ, 0.205719113349915) Then
                     anim_setAnimSpeed(Ped, AnimNames.តᙉ, AnimNames.ទᙉ, 1)
                     Dim multField As Double = 1
@@ -103,16 +103,16 @@ Partial Public Class AnimationScript
                     playSoundFromEntity(-1, AnimNames.ឡᙉ, AttackTarget, AnimNames.ឣᙉ)
                     ' Advancing the stage here makes the damage, sounds and effects fire once per
                     ' strike.
-                    ActiveLayerCount = 103
+                    AttackStage = 103
                 End If
-            ElseIf ActiveLayerCount = 103 Then
+            ElseIf AttackStage = 103 Then
                 ' After the follow-through the animation is held almost still at speed 0.01 until
                 ' the stage-104 timer ends it.
                 If Not anim_isPlayingPedAnim(Ped, AnimNames.ឥᙉ, AnimNames.ឧᙉ, 0.257719069719315) Then
-                    ActiveLayerCount = 104
+                    AttackStage = 104
                     anim_setAnimSpeed(Ped, AnimNames.ឩᙉ, AnimNames.ឫᙉ, 0.01)
                 End If
-            ElseIf ActiveLayerCount = 104 Then
+            ElseIf AttackStage = 104 Then
                 ' LastHideTime still holds the wind-up start set in stage 101 and is not reset on
                 ' entering 104, so this 100 ms is counted from the wind-up, not from the freeze.
                 If Now.Subtract(LastHideTime).TotalMilliseconds > 100 Then
@@ -132,7 +132,7 @@ Partial Public Class AnimationScript
         Private Sub UpdateChaseSequenceAlt()
             Dim mDirToTarget As Vector3 = Vector3.Normalize(AttackTarget.Position - Ped.Position)
             If ClampVerticalAim AndAlso mDirToTarget.Z > 0 Then mDirToTarget.Z = 0
-            If ActiveLayerCount < 103 Then
+            If AttackStage < 103 Then
                 If Not IsNearTarget(AttackTarget, 1.5) Then
                     If IsEngaged Then Ped.Velocity = mDirToTarget * 5
                 Else 'Close now
@@ -153,7 +153,7 @@ Partial Public Class AnimationScript
                 LastDirection = mDirToTarget
                 ApplyDirection(mDirToTarget, True)
             End If
-            If ActiveLayerCount = 101 Then
+            If AttackStage = 101 Then
                 If IsCombatActive OrElse Not anim_isPlayingPedAnim(Ped, AnimNames.axa, AnimNames.axc, 1) Then
                     IsCombatActive = False
                     anim_playPedAnim(Ped, AnimNames.axe, AnimNames.axg, 8, animFlags.unk2_air, False, 1, 0.263825327157974, True)
@@ -170,9 +170,9 @@ Partial Public Class AnimationScript
                         Exit Sub
                     End If
                     anim_setAnimSpeed(Ped, AnimNames.axq, AnimNames.axs, 1.6)
-                    ActiveLayerCount = 102
+                    AttackStage = 102
                 End If
-            ElseIf ActiveLayerCount = 102 Then
+            ElseIf AttackStage = 102 Then
                 If Not anim_isPlayingPedAnim(Ped, AnimNames.ៗᙉ, AnimNames.axv, 0.311825424432755) Then
                     anim_setAnimSpeed(Ped, AnimNames.axx, AnimNames.axz, 1)
                     Dim multField As Double = 1
@@ -199,14 +199,14 @@ Partial Public Class AnimationScript
                         playSoundFromEntity(-1, AnimNames.ayl, AttackTarget, AnimNames.ayn)
                     End If
                     playSoundFromEntity(-1, AnimNames.ayp, AttackTarget, AnimNames.ayr)
-                    ActiveLayerCount = 103
+                    AttackStage = 103
                 End If
-            ElseIf ActiveLayerCount = 103 Then
+            ElseIf AttackStage = 103 Then
                 If Not anim_isPlayingPedAnim(Ped, AnimNames.ayt, AnimNames.ᠵᙉ, 0.39582559466362) Then
-                    ActiveLayerCount = 104
+                    AttackStage = 104
                     anim_setAnimSpeed(Ped, AnimNames.ayw, AnimNames.ayy, 0.01)
                 End If
-            ElseIf ActiveLayerCount = 104 Then
+            ElseIf AttackStage = 104 Then
                 If Now.Subtract(LastHideTime).TotalMilliseconds > 100 Then
                     StopChaseAnimations()
                 End If
@@ -220,8 +220,8 @@ Partial Public Class AnimationScript
         Private Sub StopChaseAnimations()
             ' The guard makes repeat calls harmless; every strike layer is stopped and the chase
             ' reset only once per sequence.
-            If ActiveLayerCount > 0 Then
-                ActiveLayerCount = 0
+            If AttackStage > 0 Then
+                AttackStage = 0
                 anim_stopPedAnim(Ped, AnimNames.azh, AnimNames.azj, 2)
                 anim_stopPedAnim(Ped, AnimNames.azl, AnimNames.azn, 2)
                 anim_stopPedAnim(Ped, AnimNames.azp, AnimNames.ᠳᙉ, 2)

@@ -204,10 +204,10 @@ Partial Public Class AnimationScript
         End Sub
 
         Private Sub AcquireTarget()
-            ' ActiveLayerCount 0 means idle; a target is taken only while idle.
-            If ActiveLayerCount = 0 Then
+            ' AttackStage 0 means idle; a target is taken only while idle.
+            If AttackStage = 0 Then
                 If THelper.Exists(Target) Then
-                    ActiveLayerCount = 1
+                    AttackStage = 1
                     AttackTarget = Target
                     ReleaseCaptive()
                     If THelper.isPed(AttackTarget) OrElse THelper.isVehicle(AttackTarget) Then
@@ -224,7 +224,7 @@ Partial Public Class AnimationScript
                     Else
                         ' Only peds and vehicles are attacked; anything else returns to idle,
                         ' after ReleaseCaptive has already run.
-                        ActiveLayerCount = 0
+                        AttackStage = 0
                         AttackTarget = Nothing
                         Exit Sub
                     End If
@@ -248,42 +248,42 @@ Partial Public Class AnimationScript
         Private Sub UpdateCombat()
             If Ped.IsInMeleeCombat Then
                 Ped.Task.ClearAllImmediately()
-            ElseIf ActiveLayerCount > 0 Then
-                If ActiveLayerCount = 1 Then
+            ElseIf AttackStage > 0 Then
+                If AttackStage = 1 Then
                     ' Targets within 6 with a clear line, or near within 1.5, are struck at once
                     ' without a chase.
                     If HasClearLineOfSight(AttackTarget) AndAlso (Ped.Position.DistanceTo(AttackTarget.Position) < 6 OrElse IsNearTarget(AttackTarget, 1.5)) Then
-                        ActiveLayerCount = 101
+                        AttackStage = 101
                         PlayPainSound(0.85)
                         CanUseOffset = False
                         LastHideTime = Now
                     Else
-                        ActiveLayerCount = 2
+                        AttackStage = 2
                         CanUseOffset = True
                     End If
-                ElseIf ActiveLayerCount = 2 Then
+                ElseIf AttackStage = 2 Then
                     If THelper.isPed(AttackTarget) Then
-                        ActiveLayerCount = 3
+                        AttackStage = 3
                     Else
-                        ActiveLayerCount = 51
+                        AttackStage = 51
                     End If
-                ElseIf ActiveLayerCount = 3 Then
+                ElseIf AttackStage = 3 Then
                     ' Peds more than 30 away go through TryCapture and state 4 instead of a chase.
                     If THelper.isPed(AttackTarget) AndAlso Ped.Position.DistanceTo(AttackTarget.Position) > 30 Then
                         TryCapture(AttackTarget, True)
-                        ActiveLayerCount = 4
+                        AttackStage = 4
                     ElseIf IsHolding AndAlso HasClearLineOfSight(AttackTarget) Then
-                        ActiveLayerCount = 6
+                        AttackStage = 6
                     Else
-                        ActiveLayerCount = 5
+                        AttackStage = 5
                     End If
-                ElseIf ActiveLayerCount = 4 Then
+                ElseIf AttackStage = 4 Then
                     If IsInterrupted = 0 AndAlso Not THelper.Exists(Blocker) Then
                         StopChaseAnimations()
                         Exit Sub
                     End If
                     If (THelper.Exists(LastKnownTarget) AndAlso LastKnownTarget.Position.DistanceTo(Ped.Position) < 5) OrElse THelper.Exists(Blocker) Then
-                        ActiveLayerCount = 101
+                        AttackStage = 101
                         PlayPainSound(0.85)
                         ' Read before ResetCapture and ReleaseCaptive run, so the entity is still
                         ' known when it is thrown after them.
@@ -300,17 +300,17 @@ Partial Public Class AnimationScript
                         If THelper.Exists(released) Then released.Velocity = (Ped.GetOffsetInWorldCoords(Vector3.RelativeFront * 1.5F + Vector3.RelativeTop * 0.65F) - released.Position) * 10
                         LastHideTime = Now
                     End If
-                ElseIf ActiveLayerCount = 5 OrElse ActiveLayerCount = 51 Then
+                ElseIf AttackStage = 5 OrElse AttackStage = 51 Then
                     ' BeginChase uses ArcHeight as a minimum lift and resets it to 0, so it has to
                     ' be set before each call.
                     ArcHeight = 5
                     ' State 51 is reached only for non-ped targets, which start the chase already
                     ' following.
-                    BeginChase(ActiveLayerCount = 51, AttackTarget)
+                    BeginChase(AttackStage = 51, AttackTarget)
                     IsApproaching = True
                     AnimName = ""
-                    ActiveLayerCount = 6
-                ElseIf ActiveLayerCount = 6 Then
+                    AttackStage = 6
+                ElseIf AttackStage = 6 Then
                     If IsHolding Then
                         If Not TryMoveTowardTarget(AttackTarget.Position) Then
                             StopChaseAnimations()
@@ -322,14 +322,14 @@ Partial Public Class AnimationScript
                         If Not HasClearLineOfSight(AttackTarget) Then
                             IsHolding = False
                             ResetChase()
-                            ActiveLayerCount = 5
+                            AttackStage = 5
                         End If
                     ElseIf IsChaseAborted Then
                         StopChaseAnimations()
                         Exit Sub
                     End If
                     If AttackTarget.Position.DistanceTo(Ped.Position) < 2 OrElse IsNearTarget(AttackTarget, 1.5) Then
-                        ActiveLayerCount = 101
+                        AttackStage = 101
                         PlayPainSound(0.85)
                         ResetChase()
                         StopAnimation()
@@ -337,8 +337,8 @@ Partial Public Class AnimationScript
                     End If
                 End If
 
-                If ActiveLayerCount > 100 Then
-                    If ActiveLayerCount = 101 Then
+                If AttackStage > 100 Then
+                    If AttackStage = 101 Then
                         ' Only at 101: a ped whose head is more than 0.1 below the ped, or any
                         ' other target more than 1 below, switches a variant other than 4 or 5 to
                         ' a random 4 or 5.

@@ -513,7 +513,7 @@ Partial Public Class AnimationScript
 
                 ' The first three clips keep playing under ClampVerticalAim unless layers are
                 ' active or ForceReset is set.
-                If Not ClampVerticalAim OrElse ActiveLayerCount > 0 OrElse ForceReset Then
+                If Not ClampVerticalAim OrElse AttackStage > 0 OrElse ForceReset Then
                     THelper.anim_stopPedAnim(Ped, AnimNames.ReleaseDict1, AnimNames.ReleaseClip1, blendOut)
                     THelper.anim_stopPedAnim(Ped, AnimNames.ReleaseDict2, AnimNames.ReleaseClip2, blendOut)
                     THelper.anim_stopPedAnim(Ped, AnimNames.ReleaseDict3, AnimNames.ReleaseClip3, blendOut)

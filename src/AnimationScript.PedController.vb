@@ -206,7 +206,7 @@ Partial Public Class AnimationScript
         Private AnimLocked As Byte
         Private LastThreatTime As Date
 
-        Private ActiveLayerCount As Byte
+        Private AttackStage As Byte
         Private LastHideTime As Date
         Private AttackTarget As Entity
         Private AttackVariant As Byte
