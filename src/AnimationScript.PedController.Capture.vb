@@ -28,9 +28,9 @@ Partial Public Class AnimationScript
         ''' FindRecord returns Nothing when no record in this list matches.
         ''' </summary>
         Private FallRecords As List(Of CaptureRecord)
-        Private FallLevel As Byte
-        Private LastFallRecordTime As Date
-        Private OriginEntity As GTA.Entity
+        Private ShootStage As Byte
+        Private LastShootStageTime As Date
+        Private ShootTarget As GTA.Entity
         Public CandidatePed As GTA.Ped
 
 #Region "Handle Cuffing"
@@ -540,17 +540,17 @@ Partial Public Class AnimationScript
 
         Private Sub StartShootSpikes()
 
-            ' Runs only while FallLevel is 0, and sets it to 1 first, so repeated calls do nothing
+            ' Runs only while ShootStage is 0, and sets it to 1 first, so repeated calls do nothing
             ' until it returns to 0.
-            If FallLevel = 0 Then
+            If ShootStage = 0 Then
 
-                FallLevel = 1
+                ShootStage = 1
 
                 ReleaseCaptive()
                 ReleaseHostage()
 
-                OriginEntity = Target
-                LastFallRecordTime = Now
+                ShootTarget = Target
+                LastShootStageTime = Now
 
             End If
 

@@ -11,23 +11,23 @@ Partial Public Class AnimationScript
         '######################################################
 
         Private Sub UpdateStage()
-            ' Stage machine driven by FallLevel: 0 idle, 1 crouch and wind-up, 2 hold, 3 release
+            ' Stage machine driven by ShootStage: 0 idle, 1 crouch and wind-up, 2 hold, 3 release
             ' and throw, 4 pause, 5 recover. Records in GrabRecords are updated below on every
             ' call, even at level 0.
-            If FallLevel > 0 Then
+            If ShootStage > 0 Then
 
                 If Not ClampVerticalAim Then
                     ' Pushes the ped down at 2 units per second on every tick of a stage unless
                     ' ClampVerticalAim is set.
                     Ped.Velocity = Vector3.WorldDown * 2
                 End If
-                If Exists(OriginEntity) Then
-                    ApplyDirection(Vector3.Normalize(OriginEntity.Position - Ped.Position), True)
+                If Exists(ShootTarget) Then
+                    ApplyDirection(Vector3.Normalize(ShootTarget.Position - Ped.Position), True)
                 End If
-                ' Watchdog: each stage change refreshes LastFallRecordTime, so any stage that
+                ' Watchdog: each stage change refreshes LastShootStageTime, so any stage that
                 ' stalls for more than 2 s aborts the sequence without stopping records already
                 ' fired.
-                If Now.Subtract(LastFallRecordTime).TotalMilliseconds > 2000 Then
+                If Now.Subtract(LastShootStageTime).TotalMilliseconds > 2000 Then
                     ResetStages(False)
                     Exit Sub
                 End If
@@ -44,7 +44,7 @@ Partial Public Class AnimationScript
                     End If
                 End If
 
-                If FallLevel = 1 Then
+                If ShootStage = 1 Then
                     ' First tick starts the crouch. Once it plays, it is slowed to half speed and
                     ' the wind-up is layered on.
                     If Not anim_isPlayingPedAnim(Ped, AnimNames.CrouchCheckDict, AnimNames.CrouchCheckClip, 1) Then
@@ -57,24 +57,24 @@ Partial Public Class AnimationScript
 
                             ' The wind-up is frozen at speed 0 on the same phase it was started
                             ' at, so the pose holds until the release.
-                            FallLevel = 2
+                            ShootStage = 2
                             anim_setAnimSpeed(Ped, AnimNames.WindUpSpeedDict, AnimNames.WindUpSpeedClip, 0)
                             anim_setAnimTime(Ped, AnimNames.WindUpTimeDict, AnimNames.WindUpTimeClip, 0.865455687046051)
                             play3DSound(modFilesFolder() & AnimNames.WindUpSoundFile, Ped, False, 1, 75, False, False)
-                            LastFallRecordTime = Now
+                            LastShootStageTime = Now
                         End If
                     End If
-                ElseIf FallLevel = 2 Then
+                ElseIf ShootStage = 2 Then
                     ' Stage 2 ends as soon as the hold animation stops matching at the given
                     ' phase.
                     If Not anim_isPlayingPedAnim(Ped, AnimNames.HoldCheckDict, AnimNames.HoldCheckClip, 0.407103151082993) Then
-                        FallLevel = 3
-                        LastFallRecordTime = Now
+                        ShootStage = 3
+                        LastShootStageTime = Now
                     End If
-                ElseIf FallLevel = 3 Then
+                ElseIf ShootStage = 3 Then
                     ' The release animation is only restarted during the first 300 ms of stage 3.
                     ' After that the else branch runs even if it never started.
-                    If Not anim_isPlayingPedAnim(Ped, AnimNames.ReleaseCheckDict, AnimNames.ReleaseCheckClip, 1) AndAlso Now.Subtract(LastFallRecordTime).TotalMilliseconds < 300 Then
+                    If Not anim_isPlayingPedAnim(Ped, AnimNames.ReleaseCheckDict, AnimNames.ReleaseCheckClip, 1) AndAlso Now.Subtract(LastShootStageTime).TotalMilliseconds < 300 Then
                         anim_stopPedAnim(Ped, AnimNames.ReleaseStopDict, AnimNames.ReleaseStopClip, 10)
                         anim_playPedAnim(Ped, AnimNames.ReleasePlayDict, AnimNames.ReleasePlayClip, 8, animFlags.FlagReuseLast, False, 1, 0.345790296792984, True)
                     Else
@@ -84,7 +84,7 @@ Partial Public Class AnimationScript
                             anim_playPedAnim(Ped, AnimNames.ThrowPlayDict, AnimNames.ThrowPlayClip, 8, animFlags.unk2_air, False, 1, 0.221706628799438, True)
                         Else
 
-                            FallLevel = 4
+                            ShootStage = 4
                             anim_setAnimSpeed(Ped, AnimNames.ThrowSpeedDict, AnimNames.ThrowSpeedClip, 0)
                             anim_setAnimTime(Ped, AnimNames.ThrowTimeDict, AnimNames.ThrowTimeClip, 0.221706628799438)
                             anim_setAnimSpeed(Ped, AnimNames.ThrowSlowDict, AnimNames.ThrowSlowClip, 0.1)
@@ -95,17 +95,17 @@ Partial Public Class AnimationScript
                             ' bound of Next is exclusive.
                             Dim h As Double = randomGenerator.Next(0, 361)
                             Dim projectiles As New List(Of Entity)
-                            If Exists(OriginEntity) Then
+                            If Exists(ShootTarget) Then
                                 Dim thandl As Vector3 = Ped.GetBoneCoord(Bone.SKEL_Spine2)
-                                Dim thazimuth As Vector3 = OriginEntity.Position
-                                ' Only this first shot carries OriginEntity as its target. The
+                                Dim thazimuth As Vector3 = ShootTarget.Position
+                                ' Only this first shot carries ShootTarget as its target. The
                                 ' vehicle-bone shots pass Nothing.
-                                Dim totproj As GrabRecord = New GrabRecord(thandl, Ped, Vector3.Normalize(OriginEntity.Position - thandl), OriginEntity) : If totproj.IsFiring Then GrabRecords.Add(totproj)
-                                If isVehicle(OriginEntity) Then
-                                    totproj = New GrabRecord(thandl, Ped, Vector3.Normalize(CType(OriginEntity, Vehicle).GetBoneCoord(AnimNames.VehicleBoneA) - thandl), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
-                                    totproj = New GrabRecord(thandl, Ped, Vector3.Normalize(CType(OriginEntity, Vehicle).GetBoneCoord(AnimNames.VehicleBoneB) - thandl), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
-                                    totproj = New GrabRecord(thandl, Ped, Vector3.Normalize(CType(OriginEntity, Vehicle).GetBoneCoord(AnimNames.VehicleBoneC) - thandl), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
-                                    totproj = New GrabRecord(thandl, Ped, Vector3.Normalize(CType(OriginEntity, Vehicle).GetBoneCoord(AnimNames.VehicleBoneD) - thandl), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
+                                Dim totproj As GrabRecord = New GrabRecord(thandl, Ped, Vector3.Normalize(ShootTarget.Position - thandl), ShootTarget) : If totproj.IsFiring Then GrabRecords.Add(totproj)
+                                If isVehicle(ShootTarget) Then
+                                    totproj = New GrabRecord(thandl, Ped, Vector3.Normalize(CType(ShootTarget, Vehicle).GetBoneCoord(AnimNames.VehicleBoneA) - thandl), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
+                                    totproj = New GrabRecord(thandl, Ped, Vector3.Normalize(CType(ShootTarget, Vehicle).GetBoneCoord(AnimNames.VehicleBoneB) - thandl), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
+                                    totproj = New GrabRecord(thandl, Ped, Vector3.Normalize(CType(ShootTarget, Vehicle).GetBoneCoord(AnimNames.VehicleBoneC) - thandl), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
+                                    totproj = New GrabRecord(thandl, Ped, Vector3.Normalize(CType(ShootTarget, Vehicle).GetBoneCoord(AnimNames.VehicleBoneD) - thandl), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
                                 End If
                                 ' Count is 15 times FallDamageScale clamped to 0.4..1, so 6 to 15
                                 ' throws. A scale of 0.6 gives 9.
@@ -114,7 +114,7 @@ Partial Public Class AnimationScript
                                     ' For a ped target the spine is re-read each throw. Otherwise
                                     ' the position captured before the loop is used for every
                                     ' throw.
-                                    If isPed(OriginEntity) Then thazimuth = CType(OriginEntity, Ped).GetBoneCoord(Bone.SKEL_Spine2)
+                                    If isPed(ShootTarget) Then thazimuth = CType(ShootTarget, Ped).GetBoneCoord(Bone.SKEL_Spine2)
                                     Dim starter As Vector3 = thandl.Around(0.2F) + Vector3.WorldUp * CSng(randomGenerator.NextDouble()) * 0.2F
                                     ' Aim scatters within the Around radius of the target and
                                     ' skews upward, because the up term can reach 1 while the down
@@ -191,16 +191,16 @@ Partial Public Class AnimationScript
                                 grab.Fire()
                             Next
                             ' Starts the 500 ms stage-4 pause and refreshes the watchdog.
-                            LastFallRecordTime = Now
+                            LastShootStageTime = Now
                         End If
                     End If
-                ElseIf FallLevel = 4 Then
-                    If Now.Subtract(LastFallRecordTime).TotalMilliseconds > 500 Then
-                        FallLevel = 5
-                        LastFallRecordTime = Now
+                ElseIf ShootStage = 4 Then
+                    If Now.Subtract(LastShootStageTime).TotalMilliseconds > 500 Then
+                        ShootStage = 5
+                        LastShootStageTime = Now
                         anim_setAnimSpeed(Ped, AnimNames.RecoverSpeedDict, AnimNames.RecoverSpeedClip, 0.5)
                     End If
-                ElseIf FallLevel = 5 Then
+                ElseIf ShootStage = 5 Then
                     If Not anim_isPlayingPedAnim(Ped, AnimNames.RecoverCheckDict, AnimNames.RecoverCheckClip, 0.424870730638504) Then
                         ResetStages(False)
                     End If
@@ -226,8 +226,8 @@ Partial Public Class AnimationScript
         ''' records. The internal resets pass False, so fired records keep running.
         ''' </summary>
         Private Sub ResetStages(bByTarget As Boolean)
-            If FallLevel > 0 Then
-                FallLevel = 0
+            If ShootStage > 0 Then
+                ShootStage = 0
                 anim_stopPedAnim(Ped, AnimNames.ResetDictA, AnimNames.ResetClipA, 2)
                 anim_stopPedAnim(Ped, AnimNames.ResetDictB, AnimNames.ResetClipB, 3)
                 anim_stopPedAnim(Ped, AnimNames.ResetDictC, AnimNames.ResetClipC, 2)
