@@ -36,7 +36,7 @@ Partial Public Class AnimationScript
             ActiveRopes = New List(Of Rope)
             CaptureRopes = New List(Of Rope)
             GrabRecords = New List(Of GrabRecord)
-            FallRecords = New List(Of CaptureRecord)
+            CaptureRecords = New List(Of CaptureRecord)
             AnimQueue = New List(Of String)
             SoundQueue = New List(Of String)
 

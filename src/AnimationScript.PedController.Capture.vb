@@ -27,7 +27,7 @@ Partial Public Class AnimationScript
         ''' <summary>
         ''' FindRecord returns Nothing when no record in this list matches.
         ''' </summary>
-        Private FallRecords As List(Of CaptureRecord)
+        Private CaptureRecords As List(Of CaptureRecord)
         Private ShootStage As Byte
         Private LastShootStageTime As Date
         Private ShootTarget As GTA.Entity
@@ -506,7 +506,7 @@ Partial Public Class AnimationScript
 
         Private Function FindRecord(pedToFind As GTA.Ped) As CaptureRecord
 
-            For Each eSc As CaptureRecord In FallRecords
+            For Each eSc As CaptureRecord In CaptureRecords
 
                 If THelper.entityIs(eSc.Ped, pedToFind) Then
                     Return eSc
@@ -527,7 +527,7 @@ Partial Public Class AnimationScript
                 resEm.Ped = pedToFind
                 resEm.IdlePose = 0
 
-                FallRecords.Add(resEm)
+                CaptureRecords.Add(resEm)
 
             End If
 

@@ -246,11 +246,11 @@ Partial Public Class AnimationScript
         End Sub
 
         ''' <summary>
-        ''' Returns True only when a ped was grabbed. It acts only while SelectionState is 0 and
-        ''' sets it to 1, so later calls return False until SelectionState is reset to 0.
+        ''' Returns True only when a ped was grabbed. It acts only while HijackStage is 0 and
+        ''' sets it to 1, so later calls return False until HijackStage is reset to 0.
         ''' </summary>
         Public Function TryHijack(bFromTrigger As Boolean) As Boolean
-            If SelectionState = 0 Then
+            If HijackStage = 0 Then
                 Dim tgtz As Entity = CandidatePed
                 Dim isLookingForNewTargets As Boolean = True
 
@@ -274,7 +274,7 @@ Partial Public Class AnimationScript
 
                 If Exists(tgtz) AndAlso isPed(tgtz) Then
 
-                    SelectionState = 1
+                    HijackStage = 1
 
                     ' Dati preliminari del bersaglio
                     CandidatePed = CType(tgtz, Ped)

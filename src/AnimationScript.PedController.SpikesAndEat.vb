@@ -18,7 +18,7 @@ Partial Public Class AnimationScript
             ' Returns True while anything is in progress: a target chosen in the last 200 ms, any
             ' nonzero state byte, or push, stage or animation activity in the controller. Callers
             ' treat True as busy and bail out.
-            Return Now.Subtract(LastTargetTime).TotalMilliseconds < 200.0 OrElse ActionCode > 0 OrElse SelectionState > 0 OrElse IsInterrupted > 0 OrElse AttackStage > 0 OrElse AnimationMode > 0 OrElse VoiceLevel > 0 OrElse Controller.IsPushOrLaunchActive() OrElse Controller.HasValidStage() OrElse Controller.IsAnimating() OrElse ShootStage > 0 OrElse AttackStage > 0 OrElse AnimPhase > 0 OrElse AlertLevel > 0
+            Return Now.Subtract(LastTargetTime).TotalMilliseconds < 200.0 OrElse ActionCode > 0 OrElse HijackStage > 0 OrElse IsInterrupted > 0 OrElse AttackStage > 0 OrElse AnimationMode > 0 OrElse VoiceLevel > 0 OrElse Controller.IsPushOrLaunchActive() OrElse Controller.HasValidStage() OrElse Controller.IsAnimating() OrElse ShootStage > 0 OrElse AttackStage > 0 OrElse AnimPhase > 0 OrElse AlertLevel > 0
         End Function
 
         Public Sub SetDirection(ByVal pDir As Vector3)

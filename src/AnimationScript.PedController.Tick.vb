@@ -29,7 +29,7 @@ Partial Public Class AnimationScript
                 If IsRecentlyImpacted() AndAlso FallDamageScale > 1.0 Then FallDamageScale -= 0.0002
             End If
 
-            If SelectionState > 0 Then
+            If HijackStage > 0 Then
                 If Not Exists(CandidatePed) Then
                     AbortCapture()
 
@@ -40,7 +40,7 @@ Partial Public Class AnimationScript
                 If Not CandidatePed.IsAttached() Then AttachVictim(CandidatePed)
 
                 'Mirim
-                If SelectionState = 1 Then
+                If HijackStage = 1 Then
                     'Vstup
                     If HijackIntroStage = 1 Then
                         If Not anim_isPlayingPedAnim(Ped, AnimNames.bgq, AnimNames.bgs, 1) Then
@@ -80,12 +80,12 @@ Partial Public Class AnimationScript
                         If Not anim_isPlayingPedAnim(Ped, AnimNames.bhn, AnimNames.ᥑᙊ, 1) Then
                             anim_playPedAnim(Ped, AnimNames.ᥓᙊ, AnimNames.ᥕᙊ, 8, animFlags.unk2_air, False, 1, 0.418998509645462, True)
                         Else
-                            SelectionState = 2
+                            HijackStage = 2
                             LastRescueTime = Now
                         End If
                     End If
 
-                ElseIf SelectionState = 2 Then
+                ElseIf HijackStage = 2 Then
 
                     Dim currentTime = Now
                     Dim elapsed = currentTime.Subtract(LastRescueTime)
@@ -93,7 +93,7 @@ Partial Public Class AnimationScript
                     ' The hit lands 250 ms after the entry animation reaches state 2, and only
                     ' once, because the state moves to 3 first.
                     If elapsed.TotalMilliseconds > 250 Then
-                        SelectionState = 3
+                        HijackStage = 3
 
                         ApplyDamage(CandidatePed, 500)
 
@@ -178,15 +178,15 @@ Partial Public Class AnimationScript
                         IsSilenced = True
                         LastSilenceTime = Now
                     End If
-                ElseIf SelectionState = 3 Then
+                ElseIf HijackStage = 3 Then
                     If Not anim_isPlayingPedAnim(Ped, AnimNames.ᥭᙊ, AnimNames.bhq, 1) Then
                         anim_playPedAnim(Ped, AnimNames.ᥱᙊ, AnimNames.ᙵᙋ, 8, animFlags.UpperBodyOnly Or animFlags.AllowRotation, False, 1, 0, True)
                     Else
-                        SelectionState = 4
+                        HijackStage = 4
 
                         anim_setAnimSpeed(Ped, AnimNames.ᙃᙋ, AnimNames.ᙅᙋ, 0.8)
                     End If
-                ElseIf SelectionState = 4 Then
+                ElseIf HijackStage = 4 Then
 
                     ' With SprintLevel 1 the animation is cut at 0.04 instead of 0.43, and the
                     ' sequence loops back to state 1 rather than aborting.
@@ -203,7 +203,7 @@ Partial Public Class AnimationScript
                             anim_stopPedAnim(Ped, AnimNames.ᙋᙋ, AnimNames.ᙍᙋ, 2.0)
                             anim_stopPedAnim(Ped, AnimNames.ᙏᙋ, AnimNames.ᙑᙋ, 2.0)
 
-                            SelectionState = 1
+                            HijackStage = 1
 
                             Return
                         End If
@@ -233,8 +233,8 @@ Partial Public Class AnimationScript
 
         Private Sub AbortCapture()
             'Konec mireni
-            If SelectionState > 0 Then
-                SelectionState = 0
+            If HijackStage > 0 Then
+                HijackStage = 0
 
                 anim_stopPedAnim(Ped, AnimNames.ᙓᙋ, AnimNames.ᙕᙋ, 2.0)
                 anim_stopPedAnim(Ped, AnimNames.ᙗᙋ, AnimNames.ᙳᙋ, 2.0)

@@ -325,7 +325,7 @@ Partial Public Class AnimationScript
         ''' Shared by every controller instance, not per ped.
         ''' </summary>
         Private Shared SharedProps As New List(Of Prop)
-        Private SelectionState As Byte
+        Private HijackStage As Byte
         Private LastVictim As Ped
         Private LastRescueTime As Date
         Private Failed As Boolean
