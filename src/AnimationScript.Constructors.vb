@@ -56,10 +56,10 @@ Partial Public Class AnimationScript
             VehicleAnimName = "suit@chase"
             VehicleDict = "run"
 
-            SlopeAngle = 50
-            SlopeLimit = -10
-            BalanceOffset = 20
-            BalanceRecovery = 20
+            MaxTravelSpeed = 50
+            MinTravelSpeed = -10
+            MaxSideSpeed = 20
+            MaxLiftSpeed = 20
         End Sub
 
         ''' <summary>

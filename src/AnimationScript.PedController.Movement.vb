@@ -303,42 +303,42 @@ Partial Public Class AnimationScript
             End If
 
             If CanRecover Then
-                HealthRatio += 1 * Momentum
+                TravelSpeed += 1 * Momentum
 
                 ' Residual backward speed decays 2% per call while pushing forward instead of
                 ' flipping at once.
-                If HealthRatio < 0 Then HealthRatio *= 0.98
-                If HealthRatio > SlopeAngle Then HealthRatio = SlopeAngle
+                If TravelSpeed < 0 Then TravelSpeed *= 0.98
+                If TravelSpeed > MaxTravelSpeed Then TravelSpeed = MaxTravelSpeed
 
             ElseIf CanJump Then
-                HealthRatio -= 1 * Momentum
+                TravelSpeed -= 1 * Momentum
 
-                ' Forward speed left over is damped by 10% per call; SlopeLimit acts as the lower
+                ' Forward speed left over is damped by 10% per call; MinTravelSpeed acts as the lower
                 ' bound.
-                If HealthRatio > 0 Then HealthRatio *= 0.9
-                If HealthRatio < SlopeLimit Then HealthRatio = SlopeLimit
+                If TravelSpeed > 0 Then TravelSpeed *= 0.9
+                If TravelSpeed < MinTravelSpeed Then TravelSpeed = MinTravelSpeed
 
             End If
 
 
             If CanSprint Then
-                StumbleThreshold += 2 * Inertia
-                If StumbleThreshold > BalanceOffset Then StumbleThreshold = BalanceOffset
+                SideSpeed += 2 * Inertia
+                If SideSpeed > MaxSideSpeed Then SideSpeed = MaxSideSpeed
             ElseIf CanAttack Then
-                StumbleThreshold -= 2 * Inertia
-                If StumbleThreshold < BalanceOffset * -1 Then StumbleThreshold = BalanceOffset * -1
+                SideSpeed -= 2 * Inertia
+                If SideSpeed < MaxSideSpeed * -1 Then SideSpeed = MaxSideSpeed * -1
             Else
-                StumbleThreshold *= 0.95
+                SideSpeed *= 0.95
             End If
 
             If CanCrouch Then
-                FallThreshold += 2 * Drag
-                If FallThreshold > BalanceRecovery Then FallThreshold = BalanceRecovery
+                LiftSpeed += 2 * Drag
+                If LiftSpeed > MaxLiftSpeed Then LiftSpeed = MaxLiftSpeed
             ElseIf CanAim Then
-                FallThreshold -= 2 * Drag
-                If FallThreshold < BalanceRecovery * -1 Then FallThreshold = BalanceRecovery * -1
+                LiftSpeed -= 2 * Drag
+                If LiftSpeed < MaxLiftSpeed * -1 Then LiftSpeed = MaxLiftSpeed * -1
             Else
-                FallThreshold *= 0.95
+                LiftSpeed *= 0.95
             End If
 
             Dim fwodir As Vector3 = RotationToDirection(Ped.Rotation)
@@ -356,11 +356,11 @@ Partial Public Class AnimationScript
             If CheckRecoveryNeeded() Then Return
 
             ' Unit vector pointing to the ped's left in world space, used for the sideways drift
-            ' from StumbleThreshold.
+            ' from SideSpeed.
             Dim invdirr As Vector3 = Vector3.Normalize(Ped.GetOffsetInWorldCoords(Vector3.RelativeLeft) - Ped.GetOffsetInWorldCoords(Vector3.Zero))
 
             Dim dirr As Vector3 = ForceVector
-            Dim dirdur As Double = HealthRatio
+            Dim dirdur As Double = TravelSpeed
             ' ImpactPoint and LastHealth are one-shot overrides for direction and speed. Zero
             ' means none, and each is cleared as soon as it is read.
             If ImpactPoint <> Vector3.Zero Then
@@ -381,7 +381,7 @@ Partial Public Class AnimationScript
 
             Dim bak As RaycastResult = World.RaycastCapsule(Ped.Position, Ped.Position + Vector3.WorldDown, 0.2, IntersectOptions.Map)
             ' Within one unit of the map, the vertical part of travel may only follow the forward
-            ' or backward sense, and FallThreshold may not push downward.
+            ' or backward sense, and LiftSpeed may not push downward.
             If bak.DitHitAnything Then
 
                 Dim moveDir As Vector3
@@ -391,12 +391,12 @@ Partial Public Class AnimationScript
                     If PreviousVelocity.Z > 0 Then PreviousVelocity.Z = 0
                 End If
 
-                If FallThreshold < 0 Then FallThreshold = 0
+                If LiftSpeed < 0 Then LiftSpeed = 0
             End If
 
             ' Direction is scaled by speed, plus vertical and sideways terms at a tenth of their
             ' value.
-            Dim calcveloc As Vector3 = PreviousVelocity * dirdur + Vector3.WorldUp * (FallThreshold) * 0.1 + (invdirr * StumbleThreshold) * 0.1
+            Dim calcveloc As Vector3 = PreviousVelocity * dirdur + Vector3.WorldUp * (LiftSpeed) * 0.1 + (invdirr * SideSpeed) * 0.1
             ' Passed at least 200. This is called again below because blending in GroundNormal
             ' changes the length.
             Native.Function.Call(CType(&HE46A3FCBDE2A1B1L, Hash), Ped, System.Math.Max(200, calcveloc.Length))
@@ -505,7 +505,7 @@ Partial Public Class AnimationScript
                     LastHealth = 50 + entVel
                 Else
                     ' Within 1 unit, the stored speed is zeroed to stop.
-                    HealthRatio = 0
+                    TravelSpeed = 0
                 End If
             End If
 
@@ -514,7 +514,7 @@ Partial Public Class AnimationScript
             ' Backdated one second so elapsed-time checks against it already see 1000 ms passed.
             Me.LastStandTime = Microsoft.VisualBasic.DateAndTime.Now.Subtract(New TimeSpan(0, 0, 1))
             Ped.Velocity = Vector3.Zero
-            HealthRatio = 0
+            TravelSpeed = 0
 
         End Sub
         Private Sub StabilizeOnGround()

@@ -84,10 +84,10 @@ Partial Public Class AnimationScript
         Public ImpactPoint As Vector3
         Private PreviousVelocity As Vector3
         Private IsGrounded As Boolean
-        Public HealthRatio As Double
+        Public TravelSpeed As Double
         Private LastHealth As Double
-        Public StumbleThreshold As Double
-        Public FallThreshold As Double
+        Public SideSpeed As Double
+        Public LiftSpeed As Double
         Public LastStandTime As Date
         Public LastGrabTime As Date
         Public LastJumpTime As Date
@@ -138,10 +138,10 @@ Partial Public Class AnimationScript
         Private StepTarget As Vector3
         Public GroundNormal As Vector3
         Private IsOnSlope As Boolean
-        Private SlopeAngle As Double
-        Private SlopeLimit As Double
-        Private BalanceOffset As Double
-        Private BalanceRecovery As Double
+        Private MaxTravelSpeed As Double
+        Private MinTravelSpeed As Double
+        Private MaxSideSpeed As Double
+        Private MaxLiftSpeed As Double
         Private Momentum As Double
         Private Inertia As Double
         Private Drag As Double
