@@ -361,18 +361,18 @@ Partial Public Class AnimationScript
 
             Dim dirr As Vector3 = ForceVector
             Dim dirdur As Double = TravelSpeed
-            ' ImpactPoint and LastHealth are one-shot overrides for direction and speed. Zero
+            ' PendingDirection and LastHealth are one-shot overrides for direction and speed. Zero
             ' means none, and each is cleared as soon as it is read.
-            If ImpactPoint <> Vector3.Zero Then
-                dirr = ImpactPoint
-                ImpactPoint = Vector3.Zero
-                PreviousVelocity = dirr
+            If PendingDirection <> Vector3.Zero Then
+                dirr = PendingDirection
+                PendingDirection = Vector3.Zero
+                TravelDirection = dirr
             End If
             ' While looking behind in this mode, the previous travel direction is kept rather than
             ' following input.
             If IgnoreStuckCheck AndAlso getLookingBehind(200) Then
             Else
-                PreviousVelocity = dirr
+                TravelDirection = dirr
             End If
             If LastHealth <> 0 Then
                 dirdur = LastHealth
@@ -386,9 +386,9 @@ Partial Public Class AnimationScript
 
                 Dim moveDir As Vector3
                 If isEntMovingFwd(Ped, moveDir) Then
-                    If PreviousVelocity.Z < 0 Then PreviousVelocity.Z = 0
+                    If TravelDirection.Z < 0 Then TravelDirection.Z = 0
                 Else
-                    If PreviousVelocity.Z > 0 Then PreviousVelocity.Z = 0
+                    If TravelDirection.Z > 0 Then TravelDirection.Z = 0
                 End If
 
                 If LiftSpeed < 0 Then LiftSpeed = 0
@@ -396,7 +396,7 @@ Partial Public Class AnimationScript
 
             ' Direction is scaled by speed, plus vertical and sideways terms at a tenth of their
             ' value.
-            Dim calcveloc As Vector3 = PreviousVelocity * dirdur + Vector3.WorldUp * (LiftSpeed) * 0.1 + (invdirr * SideSpeed) * 0.1
+            Dim calcveloc As Vector3 = TravelDirection * dirdur + Vector3.WorldUp * (LiftSpeed) * 0.1 + (invdirr * SideSpeed) * 0.1
             ' Passed at least 200. This is called again below because blending in GroundNormal
             ' changes the length.
             Native.Function.Call(CType(&HE46A3FCBDE2A1B1L, Hash), Ped, System.Math.Max(200, calcveloc.Length))
@@ -417,7 +417,7 @@ Partial Public Class AnimationScript
             End If
 
             If CameraPosition <> Vector3.Zero Then
-                PreviousVelocity = RotationToDirection(CameraPosition)
+                TravelDirection = RotationToDirection(CameraPosition)
 
                 Dim nwn As DateTime = Microsoft.VisualBasic.DateAndTime.Now
                 Dim ts As TimeSpan = nwn.Subtract(LastRecoveryTime)
@@ -432,8 +432,8 @@ Partial Public Class AnimationScript
             StepOrigin += (LastCameraPosition - StepOrigin) * 0.5
             LastCameraPosition = Vector3.Zero
 
-            Dim rs As Vector3 = directionToRotation(PreviousVelocity, 0)
-            Dim curhead As Double = directionToHeading(PreviousVelocity)
+            Dim rs As Vector3 = directionToRotation(TravelDirection, 0)
+            Dim curhead As Double = directionToHeading(TravelDirection)
             Dim fwd As Double = System.Math.Min(1, Speed / 50)
             If IgnoreStuckCheck AndAlso getLookingBehind(200) Then fwd = 0
             ' The bank target is four times the heading change since the previous call (the short
@@ -472,9 +472,9 @@ Partial Public Class AnimationScript
             End If
 
             ' While NeedsReset is set, the direction is handed to UpdateMovement as a one-shot
-            ' ImpactPoint instead of rotating the ped now.
+            ' PendingDirection instead of rotating the ped now.
             If NeedsReset Then
-                ImpactPoint = direction
+                PendingDirection = direction
             Else
                 setEntRotation(Ped, directionToRotation(direction, 0), 0, True)
             End If
@@ -495,7 +495,7 @@ Partial Public Class AnimationScript
                         If frcst.HitCoords.DistanceTo(pPos) > 2.0 Then targetPos = frcst.HitCoords + Vector3.WorldUp * 3
                     End If
 
-                    ImpactPoint = Vector3.Normalize(targetPos - Ped.Position)
+                    PendingDirection = Vector3.Normalize(targetPos - Ped.Position)
                     Dim entVel As Double = 0
                     If Exists(pTargetEnt) Then
                         entVel = pTargetEnt.Velocity.Length

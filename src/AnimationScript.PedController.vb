@@ -81,8 +81,8 @@ Partial Public Class AnimationScript
         Private EndPosition As Vector3
         Public NeedsReset As Boolean
         Public ForceVector As Vector3
-        Public ImpactPoint As Vector3
-        Private PreviousVelocity As Vector3
+        Public PendingDirection As Vector3
+        Private TravelDirection As Vector3
         Private IsGrounded As Boolean
         Public TravelSpeed As Double
         Private LastHealth As Double
