@@ -96,16 +96,16 @@ Partial Public Class AnimationScript
                             Dim h As Double = randomGenerator.Next(0, 361)
                             Dim projectiles As New List(Of Entity)
                             If Exists(ShootTarget) Then
-                                Dim thandl As Vector3 = Ped.GetBoneCoord(Bone.SKEL_Spine2)
-                                Dim thazimuth As Vector3 = ShootTarget.Position
+                                Dim shotOrigin As Vector3 = Ped.GetBoneCoord(Bone.SKEL_Spine2)
+                                Dim aimPoint As Vector3 = ShootTarget.Position
                                 ' Only this first shot carries ShootTarget as its target. The
                                 ' vehicle-bone shots pass Nothing.
-                                Dim totproj As GrabRecord = New GrabRecord(thandl, Ped, Vector3.Normalize(ShootTarget.Position - thandl), ShootTarget) : If totproj.IsFiring Then GrabRecords.Add(totproj)
+                                Dim totproj As GrabRecord = New GrabRecord(shotOrigin, Ped, Vector3.Normalize(ShootTarget.Position - shotOrigin), ShootTarget) : If totproj.IsFiring Then GrabRecords.Add(totproj)
                                 If isVehicle(ShootTarget) Then
-                                    totproj = New GrabRecord(thandl, Ped, Vector3.Normalize(CType(ShootTarget, Vehicle).GetBoneCoord(AnimNames.VehicleBoneA) - thandl), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
-                                    totproj = New GrabRecord(thandl, Ped, Vector3.Normalize(CType(ShootTarget, Vehicle).GetBoneCoord(AnimNames.VehicleBoneB) - thandl), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
-                                    totproj = New GrabRecord(thandl, Ped, Vector3.Normalize(CType(ShootTarget, Vehicle).GetBoneCoord(AnimNames.VehicleBoneC) - thandl), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
-                                    totproj = New GrabRecord(thandl, Ped, Vector3.Normalize(CType(ShootTarget, Vehicle).GetBoneCoord(AnimNames.VehicleBoneD) - thandl), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
+                                    totproj = New GrabRecord(shotOrigin, Ped, Vector3.Normalize(CType(ShootTarget, Vehicle).GetBoneCoord(AnimNames.VehicleBoneA) - shotOrigin), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
+                                    totproj = New GrabRecord(shotOrigin, Ped, Vector3.Normalize(CType(ShootTarget, Vehicle).GetBoneCoord(AnimNames.VehicleBoneB) - shotOrigin), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
+                                    totproj = New GrabRecord(shotOrigin, Ped, Vector3.Normalize(CType(ShootTarget, Vehicle).GetBoneCoord(AnimNames.VehicleBoneC) - shotOrigin), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
+                                    totproj = New GrabRecord(shotOrigin, Ped, Vector3.Normalize(CType(ShootTarget, Vehicle).GetBoneCoord(AnimNames.VehicleBoneD) - shotOrigin), Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
                                 End If
                                 ' Count is 15 times FallDamageScale clamped to 0.4..1, so 6 to 15
                                 ' throws. A scale of 0.6 gives 9.
@@ -114,12 +114,12 @@ Partial Public Class AnimationScript
                                     ' For a ped target the spine is re-read each throw. Otherwise
                                     ' the position captured before the loop is used for every
                                     ' throw.
-                                    If isPed(ShootTarget) Then thazimuth = CType(ShootTarget, Ped).GetBoneCoord(Bone.SKEL_Spine2)
-                                    Dim starter As Vector3 = thandl.Around(0.2F) + Vector3.WorldUp * CSng(randomGenerator.NextDouble()) * 0.2F
+                                    If isPed(ShootTarget) Then aimPoint = CType(ShootTarget, Ped).GetBoneCoord(Bone.SKEL_Spine2)
+                                    Dim starter As Vector3 = shotOrigin.Around(0.2F) + Vector3.WorldUp * CSng(randomGenerator.NextDouble()) * 0.2F
                                     ' Aim scatters within the Around radius of the target and
                                     ' skews upward, because the up term can reach 1 while the down
                                     ' term is at most 0.5.
-                                    Dim vel As Vector3 = Vector3.Normalize(thazimuth.Around(2) + Vector3.WorldUp * CSng(randomGenerator.NextDouble()) + Vector3.WorldDown * CSng(randomGenerator.NextDouble()) * 0.5F - starter)
+                                    Dim vel As Vector3 = Vector3.Normalize(aimPoint.Around(2) + Vector3.WorldUp * CSng(randomGenerator.NextDouble()) + Vector3.WorldDown * CSng(randomGenerator.NextDouble()) * 0.5F - starter)
                                     totproj = New GrabRecord(starter, Ped, vel, Nothing) : If totproj.IsFiring Then GrabRecords.Add(totproj)
                                 Next
                             Else
@@ -130,9 +130,8 @@ Partial Public Class AnimationScript
                                 Dim nearbyPeds As Ped() = World.GetNearbyPeds(Ped.Position, 40) : For Each nearPed As Ped In nearbyPeds
                                     Try
                                         If Exists(nearPed) AndAlso Not entityIs(nearPed, Ped) AndAlso (nearPed.IsInCombatAgainst(Ped) OrElse isCop(nearPed)) Then
-                                            Dim thandl As Vector3 = Ped.GetBoneCoord(Bone.SKEL_Spine2)
-                                            Dim thazimuth As Vector3 = thandl + HeadingToDirection(h)
-                                            Dim totproj As GrabRecord = New GrabRecord(thandl, Ped, Vector3.Normalize(nearPed.Position - thandl), nearPed) : If totproj.IsFiring Then GrabRecords.Add(totproj)
+                                            Dim shotOrigin As Vector3 = Ped.GetBoneCoord(Bone.SKEL_Spine2)
+                                            Dim totproj As GrabRecord = New GrabRecord(shotOrigin, Ped, Vector3.Normalize(nearPed.Position - shotOrigin), nearPed) : If totproj.IsFiring Then GrabRecords.Add(totproj)
                                         End If
                                     Catch
                                     End Try
