@@ -375,7 +375,7 @@ Partial Public Class AnimationScript
         ''' of Ped.
         ''' </summary>
         Private Sub UpdateCaptive()
-            Dim cle As GTA.Entity
+            Dim anchor As GTA.Entity
 
             If THelper.Exists(Blocker) Then
 
@@ -383,8 +383,8 @@ Partial Public Class AnimationScript
 
                 If THelper.isPed(Blocker) Then
 
-                    cle = DecoyVehicleB
-                    If AnimPhase > 0 AndAlso IsHidden Then cle = AltVehicle
+                    anchor = DecoyVehicleB
+                    If AnimPhase > 0 AndAlso IsHidden Then anchor = AltVehicle
 
                     If Not Blocker.IsAlive OrElse AnimPhase > 0 OrElse Blocker.MaxHealth > 300 Then
 
@@ -398,10 +398,10 @@ Partial Public Class AnimationScript
                             End If
 
                         Else
-                            If Not Blocker.IsAttachedTo(cle) Then
+                            If Not Blocker.IsAttachedTo(anchor) Then
 
                                 If AnimPhase > 0 Then
-                                    THelper.attachEntToEntPhysically(Blocker, cle, THelper.getPedBoneIndex(DirectCast(Blocker, GTA.Ped), 24818), 0, New GTA.Math.Vector3(0.2F, 0, 0), GTA.Math.Vector3.Zero, GTA.Math.Vector3.Zero, True, 0, False, False, False, 0)
+                                    THelper.attachEntToEntPhysically(Blocker, anchor, THelper.getPedBoneIndex(DirectCast(Blocker, GTA.Ped), 24818), 0, New GTA.Math.Vector3(0.2F, 0, 0), GTA.Math.Vector3.Zero, GTA.Math.Vector3.Zero, True, 0, False, False, False, 0)
                                 Else
                                     AttachVictim(DirectCast(Blocker, GTA.Ped))
                                 End If

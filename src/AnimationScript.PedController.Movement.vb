@@ -201,16 +201,16 @@ Partial Public Class AnimationScript
                         If mult Then
 
                             ' Decal size grows with impact weight; weight 0.5 gives 1.5 to 4.5.
-                            Dim rcool As Double = AnimWeight * 3 + randomGenerator.NextDouble * 3
-                            Dim ptfos As Double = AnimWeight + randomGenerator.NextDouble
+                            Dim decalSize As Double = AnimWeight * 3 + randomGenerator.NextDouble * 3
+                            Dim fxScale As Double = AnimWeight + randomGenerator.NextDouble
                             Dim ls As New List(Of TDecalTypes)
                             ls.Add(TDecalTypes.bang_concrete_bang)
                             ls.Add(TDecalTypes.bang_concrete_bang2)
-                            addDecal(hit, ls(randomGenerator.Next(0, ls.Count)), rcool, rcool, 20, 1, 0.1, 0.1, 0.1)
+                            addDecal(hit, ls(randomGenerator.Next(0, ls.Count)), decalSize, decalSize, 20, 1, 0.1, 0.1, 0.1)
 
 
-                            ptfx_triggerOnEntity(Ped, AnimNames.LeftFootFxAsset, AnimNames.LeftFootFxName, Ped.GetOffsetFromWorldCoords(Ped.GetBoneCoord(Bone.IK_L_Foot)), Vector3.Zero, ptfos, 1)
-                            ptfx_triggerOnEntity(Ped, AnimNames.RightFootFxAsset, AnimNames.RightFootFxName, Ped.GetOffsetFromWorldCoords(Ped.GetBoneCoord(Bone.IK_R_Foot)), Vector3.Zero, ptfos, 1)
+                            ptfx_triggerOnEntity(Ped, AnimNames.LeftFootFxAsset, AnimNames.LeftFootFxName, Ped.GetOffsetFromWorldCoords(Ped.GetBoneCoord(Bone.IK_L_Foot)), Vector3.Zero, fxScale, 1)
+                            ptfx_triggerOnEntity(Ped, AnimNames.RightFootFxAsset, AnimNames.RightFootFxName, Ped.GetOffsetFromWorldCoords(Ped.GetBoneCoord(Bone.IK_R_Foot)), Vector3.Zero, fxScale, 1)
 
                             If IgnoreStuckCheck Then GameplayCamera.Shake(CameraShake.MediumExplosion, 0.05)
                         End If
@@ -379,10 +379,10 @@ Partial Public Class AnimationScript
                 LastHealth = 0
             End If
 
-            Dim bak As RaycastResult = World.RaycastCapsule(Ped.Position, Ped.Position + Vector3.WorldDown, 0.2, IntersectOptions.Map)
+            Dim groundProbe As RaycastResult = World.RaycastCapsule(Ped.Position, Ped.Position + Vector3.WorldDown, 0.2, IntersectOptions.Map)
             ' Within one unit of the map, the vertical part of travel may only follow the forward
             ' or backward sense, and LiftSpeed may not push downward.
-            If bak.DitHitAnything Then
+            If groundProbe.DitHitAnything Then
 
                 Dim moveDir As Vector3
                 If isEntMovingFwd(Ped, moveDir) Then

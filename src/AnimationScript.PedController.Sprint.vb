@@ -535,9 +535,9 @@ Partial Public Class AnimationScript
                             Else
                                 ' Peds are grabbed only while owner.Barrier exists.
                                 If Exists(owner.Barrier) Then
-                                    Dim larger = New AttachedPedRagdoll(CType(pEnt, Ped), Me)
-                                    larger.Strength = _intensity
-                                    hitTargets.Add(larger)
+                                    Dim caught = New AttachedPedRagdoll(CType(pEnt, Ped), Me)
+                                    caught.Strength = _intensity
+                                    hitTargets.Add(caught)
                                 End If
                             End If
                         End If
