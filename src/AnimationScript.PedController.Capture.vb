@@ -506,10 +506,10 @@ Partial Public Class AnimationScript
 
         Private Function FindRecord(pedToFind As GTA.Ped) As CaptureRecord
 
-            For Each eSc As CaptureRecord In CaptureRecords
+            For Each record As CaptureRecord In CaptureRecords
 
-                If THelper.entityIs(eSc.Ped, pedToFind) Then
-                    Return eSc
+                If THelper.entityIs(record.Ped, pedToFind) Then
+                    Return record
                 End If
 
             Next
@@ -520,18 +520,18 @@ Partial Public Class AnimationScript
 
         Private Function GetOrCreateRecord(pedToFind As GTA.Ped) As CaptureRecord
 
-            Dim resEm As CaptureRecord = FindRecord(pedToFind)
+            Dim record As CaptureRecord = FindRecord(pedToFind)
 
-            If resEm Is Nothing Then
-                resEm = New CaptureRecord
-                resEm.Ped = pedToFind
-                resEm.IdlePose = 0
+            If record Is Nothing Then
+                record = New CaptureRecord
+                record.Ped = pedToFind
+                record.IdlePose = 0
 
-                CaptureRecords.Add(resEm)
+                CaptureRecords.Add(record)
 
             End If
 
-            Return resEm
+            Return record
         End Function
 
 #End Region

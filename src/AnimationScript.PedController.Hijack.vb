@@ -250,15 +250,15 @@ Partial Public Class AnimationScript
         ''' </summary>
         Public Function TryHijack(bFromTrigger As Boolean) As Boolean
             If HijackStage = 0 Then
-                Dim tgtz As Entity = CandidatePed
+                Dim grabTarget As Entity = CandidatePed
                 Dim isLookingForNewTargets As Boolean = True
 
                 ' Candidate order: CandidatePed, then Blocker, then Target. A ped Target is handed
                 ' to TryCapture and the call returns False without grabbing.
-                If Not Exists(tgtz) Then
-                    tgtz = Blocker
+                If Not Exists(grabTarget) Then
+                    grabTarget = Blocker
 
-                    If Not Exists(tgtz) AndAlso Exists(Target) AndAlso isPed(Target) Then
+                    If Not Exists(grabTarget) AndAlso Exists(Target) AndAlso isPed(Target) Then
                         TryCapture(Target, True)
                         IsRetrying = True
                         Failed = False
@@ -266,17 +266,17 @@ Partial Public Class AnimationScript
                         Return False
                     End If
 
-                    If Exists(tgtz) Then ' Abbiamo già un nostro bersaglio attivato dai precedenti Return di queste funzioni
+                    If Exists(grabTarget) Then ' Abbiamo già un nostro bersaglio attivato dai precedenti Return di queste funzioni
                         isLookingForNewTargets = False
                     End If
                 End If
 
-                If Exists(tgtz) AndAlso isPed(tgtz) Then
+                If Exists(grabTarget) AndAlso isPed(grabTarget) Then
 
                     HijackStage = 1
 
                     ' Dati preliminari del bersaglio
-                    CandidatePed = CType(tgtz, Ped)
+                    CandidatePed = CType(grabTarget, Ped)
                     Dim bInfo As CaptureRecord = GetOrCreateRecord(CandidatePed)
                     ' HijackIntroStage becomes 1 only for a non-trigger grab of a ped whose IdlePose is
                     ' 0.

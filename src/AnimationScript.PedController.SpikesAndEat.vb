@@ -399,7 +399,7 @@ Partial Public Class AnimationScript
             Dim direction As Vector3 = Vector3.Normalize(Ped.GetBoneCoord(Bone.IK_R_Hand) - Ped.GetBoneCoord(Bone.SKEL_L_UpperArm))
             Dim forceDir As Vector3 = direction
             direction.Z = 0.0F
-            If CompanionState = 3 Then direction.Z = CSng(System.Math.Max(-0.1, CDbl(direction.Z)))
+            If CompanionState = 3 Then direction.Z = CSng(System.Math.Max(-0.1, direction.Z))
             Dim victim As GTA.Ped = CType(Blocker, GTA.Ped)
             ' Falls back to CandidatePed when Blocker does not exist.
             If Not THelper.Exists(victim) Then victim = CandidatePed
@@ -462,7 +462,7 @@ Partial Public Class AnimationScript
                     End Try
                 Next
             End If
-            If CompanionState = 3 Then forceDir.Z = CSng(System.Math.Max(-0.1, CDbl(forceDir.Z)))
+            If CompanionState = 3 Then forceDir.Z = CSng(System.Math.Max(-0.1, forceDir.Z))
             ' Force is applied every call, even outside the hit window. forceOffset stays the zero
             ' vector, and style 3 limits downward Z to -0.1.
             THelper.applyForceToEnt(victim, forceDir * 100.0F, forceOffset, victim.GetBoneIndex(Bone.IK_L_Foot), False, False, False, False, False)
