@@ -69,17 +69,17 @@ Partial Public Class AnimationScript
             ElseIf AttackStage = 102 Then
                 If Not anim_isPlayingPedAnim(Ped, AnimNames.ឋᙉ, AnimNames.ឍᙉ, 0.205719113349915) Then
                     anim_setAnimSpeed(Ped, AnimNames.តᙉ, AnimNames.ទᙉ, 1)
-                    Dim multField As Double = 1
+                    Dim knockbackScale As Double = 1
                     ' Knock-back is cut to a fifth when a restart is pending, e.g. a ped is pushed
                     ' at 25 m/s normally but 5 m/s here, with FallDamageScale below 1 treated as
                     ' 1.
-                    If IsRestartPending Then multField = 0.2
+                    If IsRestartPending Then knockbackScale = 0.2
                     If isPed(AttackTarget) Then
                         setPedToRagdoll(AttackTarget, 1000, 1000, 0, True, True, False)
                         THelper.playPainSound(AttackTarget, TPainType.pain_long)
                         ApplyDamage(AttackTarget, 200)
                         ptfx_triggerOnPedBone(AttackTarget, 39317, AnimNames.នᙉ, AnimNames.ផᙉ, New Vector3(0, 0, 0), New Vector3(0, 90, 0), 1.5, 1)
-                        Dim mTKeepSpeed As New TKeepSpeed(AttackTarget, LastDirection * 25 * multField * System.Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
+                        Dim mTKeepSpeed As New TKeepSpeed(AttackTarget, LastDirection * 25 * knockbackScale * System.Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
                     Else
                         damageVehicleVisual(AttackTarget, Ped.Position, 200, 200, 0, 1, 0.2)
                         If AttackTarget.Model.IsHelicopter Then
@@ -94,8 +94,8 @@ Partial Public Class AnimationScript
                         ' For a level ped this gives 7 m/s forward and 2 m/s up, scaled by
                         ' FallDamageScale when above 1; Z is dropped without renormalising, so a
                         ' pitched ped pushes less horizontally.
-                        AttackTarget.Velocity = (Vector3.WorldUp * 2 + unitHor * 7 * System.Math.Max(1, FallDamageScale)) * multField
-                        AttackTarget.ApplyForce(Vector3.WorldUp * 2 * multField)
+                        AttackTarget.Velocity = (Vector3.WorldUp * 2 + unitHor * 7 * System.Math.Max(1, FallDamageScale)) * knockbackScale
+                        AttackTarget.ApplyForce(Vector3.WorldUp * 2 * knockbackScale)
                         ptfx_triggerOnEntity(Ped, AnimNames.ភᙉ, AnimNames.ឳᙉ, Ped.GetOffsetFromWorldCoords(Ped.GetBoneCoord(Bone.SKEL_R_Hand)), New Vector3(0, 0, 0), 2, 1)
                         playSoundFromEntity(-1, AnimNames.លᙉ, AttackTarget, "")
                         playSoundFromEntity(-1, AnimNames.ឝᙉ, AttackTarget, AnimNames.សᙉ)
@@ -175,14 +175,14 @@ Partial Public Class AnimationScript
             ElseIf AttackStage = 102 Then
                 If Not anim_isPlayingPedAnim(Ped, AnimNames.ៗᙉ, AnimNames.axv, 0.311825424432755) Then
                     anim_setAnimSpeed(Ped, AnimNames.axx, AnimNames.axz, 1)
-                    Dim multField As Double = 1
-                    If IsRestartPending Then multField = 0.2
+                    Dim knockbackScale As Double = 1
+                    If IsRestartPending Then knockbackScale = 0.2
                     If isPed(AttackTarget) Then
                         setPedToRagdoll(AttackTarget, 1000, 1000, 0, True, True, False)
                         THelper.playPainSound(AttackTarget, TPainType.pain_long)
                         ApplyDamage(AttackTarget, 200)
                         ptfx_triggerOnPedBone(AttackTarget, 39317, AnimNames.ayb, AnimNames.ayd, New Vector3(0, 0, 0), New Vector3(0, 90, 0), 1.5, 1)
-                        Dim mTKeepSpeed As New TKeepSpeed(AttackTarget, LastDirection * 25 * multField * System.Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
+                        Dim mTKeepSpeed As New TKeepSpeed(AttackTarget, LastDirection * 25 * knockbackScale * System.Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
                     Else
                         damageVehicleVisual(AttackTarget, Ped.Position, 200, 200, 0, 1, 0.2)
                         If AttackTarget.Model.IsHelicopter Then
@@ -192,8 +192,8 @@ Partial Public Class AnimationScript
                         End If
                         Dim unitHor As Vector3 = RotationToDirection(Ped.Rotation)
                         unitHor.Z = 0
-                        AttackTarget.Velocity = (Vector3.WorldUp * 2 + unitHor * 7 * System.Math.Max(1, FallDamageScale)) * multField
-                        AttackTarget.ApplyForce(Vector3.WorldUp * 2 * multField)
+                        AttackTarget.Velocity = (Vector3.WorldUp * 2 + unitHor * 7 * System.Math.Max(1, FallDamageScale)) * knockbackScale
+                        AttackTarget.ApplyForce(Vector3.WorldUp * 2 * knockbackScale)
                         ptfx_triggerOnEntity(Ped, AnimNames.ayf, AnimNames.ayh, Ped.GetOffsetFromWorldCoords(Ped.GetBoneCoord(Bone.SKEL_R_Hand)), New Vector3(0, 0, 0), 2, 1)
                         playSoundFromEntity(-1, AnimNames.ayj, AttackTarget, "")
                         playSoundFromEntity(-1, AnimNames.ayl, AttackTarget, AnimNames.ayn)
