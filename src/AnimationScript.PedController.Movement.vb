@@ -125,9 +125,9 @@ Partial Public Class AnimationScript
         Private Function GetForwardOffset() As Vector3
 
             Dim veh As Vector3 = Vector3.Zero
-            ' Three units ahead in the horizontal plane, only while CanRecover is set; zero
+            ' Three units ahead in the horizontal plane, only while IsForwardHeld is set; zero
             ' otherwise.
-            If CanRecover Then
+            If IsForwardHeld Then
                 veh = RotationToDirection(Ped.Rotation) * 3
                 veh.Z = 0
             End If
@@ -266,7 +266,7 @@ Partial Public Class AnimationScript
         End Sub
         Private Sub UpdateMovement()
 
-            If CanRecover = False AndAlso CanJump = False Then
+            If IsForwardHeld = False AndAlso IsBackHeld = False Then
 
                 Momentum = 0
             Else
@@ -278,7 +278,7 @@ Partial Public Class AnimationScript
                 End If
             End If
 
-            If CanSprint = False AndAlso CanAttack = False Then
+            If IsLeftHeld = False AndAlso IsRightHeld = False Then
 
                 Inertia = 0
             Else
@@ -290,7 +290,7 @@ Partial Public Class AnimationScript
                 End If
             End If
 
-            If CanCrouch = False AndAlso CanAim = False Then
+            If IsUpHeld = False AndAlso IsDownHeld = False Then
 
                 Drag = 0
             Else
@@ -302,7 +302,7 @@ Partial Public Class AnimationScript
                 End If
             End If
 
-            If CanRecover Then
+            If IsForwardHeld Then
                 TravelSpeed += 1 * Momentum
 
                 ' Residual backward speed decays 2% per call while pushing forward instead of
@@ -310,7 +310,7 @@ Partial Public Class AnimationScript
                 If TravelSpeed < 0 Then TravelSpeed *= 0.98
                 If TravelSpeed > MaxTravelSpeed Then TravelSpeed = MaxTravelSpeed
 
-            ElseIf CanJump Then
+            ElseIf IsBackHeld Then
                 TravelSpeed -= 1 * Momentum
 
                 ' Forward speed left over is damped by 10% per call; MinTravelSpeed acts as the lower
@@ -321,20 +321,20 @@ Partial Public Class AnimationScript
             End If
 
 
-            If CanSprint Then
+            If IsLeftHeld Then
                 SideSpeed += 2 * Inertia
                 If SideSpeed > MaxSideSpeed Then SideSpeed = MaxSideSpeed
-            ElseIf CanAttack Then
+            ElseIf IsRightHeld Then
                 SideSpeed -= 2 * Inertia
                 If SideSpeed < MaxSideSpeed * -1 Then SideSpeed = MaxSideSpeed * -1
             Else
                 SideSpeed *= 0.95
             End If
 
-            If CanCrouch Then
+            If IsUpHeld Then
                 LiftSpeed += 2 * Drag
                 If LiftSpeed > MaxLiftSpeed Then LiftSpeed = MaxLiftSpeed
-            ElseIf CanAim Then
+            ElseIf IsDownHeld Then
                 LiftSpeed -= 2 * Drag
                 If LiftSpeed < MaxLiftSpeed * -1 Then LiftSpeed = MaxLiftSpeed * -1
             Else

@@ -29,7 +29,7 @@ Partial Public Class AnimationScript
 
             ' Only the first "=" assigns. The rest are comparisons, so IsFleeing is true only when
             ' every listed flag is clear and the controller target is free.
-            IsFleeing = IsRunning = False AndAlso ClampVerticalAim = False AndAlso CanRecover = False AndAlso CanJump = False AndAlso CanSprint = False AndAlso CanAttack = False AndAlso IsFalling() = False AndAlso CanAct() = False AndAlso IsAiming = False AndAlso CheckRecoveryNeeded() = False AndAlso CoverState = 0 AndAlso ForceReset = False AndAlso Controller.IsTargetFree() = True
+            IsFleeing = IsRunning = False AndAlso ClampVerticalAim = False AndAlso IsForwardHeld = False AndAlso IsBackHeld = False AndAlso IsLeftHeld = False AndAlso IsRightHeld = False AndAlso IsFalling() = False AndAlso CanAct() = False AndAlso IsAiming = False AndAlso CheckRecoveryNeeded() = False AndAlso CoverState = 0 AndAlso ForceReset = False AndAlso Controller.IsTargetFree() = True
             ' A recent impact with FallDamageScale under 0.5 drops any crouch pose before the
             ' stumble grace period is even checked.
             If IsRecentlyImpacted() AndAlso FallDamageScale < 0.5 Then StopAnims() : Exit Sub
@@ -302,12 +302,12 @@ HandleDamage:   Ped.ClearBloodDamage()
         Private Sub UpdateHitTimers()
 
             ' Each flag is true for 200 ms after its timestamp and is recalculated on every call.
-            CanRecover = (Now.Subtract(LastStandTime).TotalMilliseconds < 200)
-            CanJump = (Now.Subtract(LastGrabTime).TotalMilliseconds < 200)
-            CanSprint = Now.Subtract(LastJumpTime).TotalMilliseconds < 200
-            CanAttack = Now.Subtract(LastLandTime).TotalMilliseconds < 200
-            CanCrouch = Now.Subtract(LastThrowTime).TotalMilliseconds < 200
-            CanAim = Now.Subtract(LastDodgeTime).TotalMilliseconds < 200
+            IsForwardHeld = (Now.Subtract(LastStandTime).TotalMilliseconds < 200)
+            IsBackHeld = (Now.Subtract(LastGrabTime).TotalMilliseconds < 200)
+            IsLeftHeld = Now.Subtract(LastJumpTime).TotalMilliseconds < 200
+            IsRightHeld = Now.Subtract(LastLandTime).TotalMilliseconds < 200
+            IsUpHeld = Now.Subtract(LastThrowTime).TotalMilliseconds < 200
+            IsDownHeld = Now.Subtract(LastDodgeTime).TotalMilliseconds < 200
 
             If NeedsReset Then
                 ' Reset handling waits until 200 ms after the last launch tick.
@@ -469,12 +469,12 @@ HandleDamage:   Ped.ClearBloodDamage()
                 RotationBlend = 1
 
                 ' Each tick adds 1 downward and 0.1% horizontal drag. An X of 10 becomes 9.99, or
-                ' 8.991 when CanJump is also set.
+                ' 8.991 when IsBackHeld is also set.
                 AbortDirection.Z -= 1
                 AbortDirection.X *= 0.999
                 AbortDirection.Y *= 0.999
 
-                If CanJump = True Then
+                If IsBackHeld = True Then
                     AbortDirection.X *= 0.9
                     AbortDirection.Y *= 0.9
                 End If

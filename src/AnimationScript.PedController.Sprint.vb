@@ -39,7 +39,7 @@ Partial Public Class AnimationScript
                 Dim dif As TimeSpan = pNow.Subtract(LastRunTime)
                 ' Within 200 ms of LastRunTime, the walk-back animation plays in place of the
                 ' sprint logic.
-                If dif.TotalMilliseconds < 200 AndAlso CanJump AndAlso NeedsReset = False AndAlso Not CheckRecoveryNeeded() Then
+                If dif.TotalMilliseconds < 200 AndAlso IsBackHeld AndAlso NeedsReset = False AndAlso Not CheckRecoveryNeeded() Then
                     IsWalkingBack = True
                     If Not anim_isPlayingPedAnim(Ped, AnimNames.WalkBackCheckDict, AnimNames.WalkBackCheckAnim, 1) Then
                         anim_playPedAnim(Ped, AnimNames.WalkBackDict, AnimNames.WalkBackAnim, 8, animFlags.unk2_air, False, 1, 0, True)
@@ -51,8 +51,8 @@ Partial Public Class AnimationScript
 
                     If CurrentSprint <> TSprintLevel.walk Then
                         ' AndAlso binds tighter than OrElse, so this ends the sprint when all four
-                        ' Can flags are False, or when a reset or recovery is needed.
-                        If CanRecover = False AndAlso CanJump = False AndAlso CanSprint = False AndAlso CanAttack = False OrElse NeedsReset OrElse CheckRecoveryNeeded() Then
+                        ' direction flags are False, or when a reset or recovery is needed.
+                        If IsForwardHeld = False AndAlso IsBackHeld = False AndAlso IsLeftHeld = False AndAlso IsRightHeld = False OrElse NeedsReset OrElse CheckRecoveryNeeded() Then
                             EndSprint()
                             Return
                         End If

@@ -41,7 +41,7 @@ Partial Public Class AnimationScript
             '======================================
             ' CHECK THINGS THAT WE DONT NEED TO SEE IF WE HAVE OR NOT
             '======================================
-            If Not (ForceReset OrElse CanRecover OrElse CanJump OrElse CanSprint OrElse CanAttack OrElse ActionCode <> 0 OrElse AnimationMode <> 0) Then Exit Sub
+            If Not (ForceReset OrElse IsForwardHeld OrElse IsBackHeld OrElse IsLeftHeld OrElse IsRightHeld OrElse ActionCode <> 0 OrElse AnimationMode <> 0) Then Exit Sub
 
             Dim currentRotation As Vector3 = Ped.Rotation
             ' check if we have grabbed a ledge
@@ -95,14 +95,14 @@ Partial Public Class AnimationScript
                 rightVector = GTA.Math.Vector3.Normalize(Ped.GetOffsetInWorldCoords(GTA.Math.Vector3.RelativeRight) - Ped.Position)
                 ' Up wins over down and left over right; a diagonal input sums two unit vectors,
                 ' giving a length of about 1.41.
-                If CanRecover Then
+                If IsForwardHeld Then
                     moveOffset = GTA.Math.Vector3.WorldUp
-                ElseIf CanJump Then
+                ElseIf IsBackHeld Then
                     moveOffset = GTA.Math.Vector3.WorldDown
                 End If
-                If CanSprint Then
+                If IsLeftHeld Then
                     moveOffset += rightVector * -1.0F
-                ElseIf CanAttack Then
+                ElseIf IsRightHeld Then
                     moveOffset += rightVector
                 End If
                 lowerHit = Vector3.Zero
@@ -165,8 +165,8 @@ Partial Public Class AnimationScript
                     ' scanned.
                     If ForceReset Then
                         StopHugging(False)
-                        If CanRecover Then
-                            If CanCrouch OrElse THelper.Exists(Blocker) OrElse Not Controller.IsTargetFree() Then
+                        If IsForwardHeld Then
+                            If IsUpHeld OrElse THelper.Exists(Blocker) OrElse Not Controller.IsTargetFree() Then
                                 AbortOrigin = Vector3.WorldUp * 1.0F
                                 AbortDistance = 0.5
                                 StartLaunch(True)
@@ -180,8 +180,8 @@ Partial Public Class AnimationScript
                 ' Same release handling when no wall point exists at all.
                 If ForceReset Then
                     StopHugging(False)
-                    If CanRecover Then
-                        If CanCrouch OrElse THelper.Exists(Blocker) OrElse Not Controller.IsTargetFree() Then
+                    If IsForwardHeld Then
+                        If IsUpHeld OrElse THelper.Exists(Blocker) OrElse Not Controller.IsTargetFree() Then
                             AbortOrigin = Vector3.WorldUp * 1.0F
                             AbortDistance = 0.5
                             StartLaunch(True)
@@ -194,7 +194,7 @@ Partial Public Class AnimationScript
 
             ' Pressing down with map ground within one unit below drops off the ledge and turns
             ' the ped to face away from the wall.
-            If ForceReset AndAlso CanJump Then
+            If ForceReset AndAlso IsBackHeld Then
                 hit = GTA.World.Raycast(Ped.Position, Ped.Position + GTA.Math.Vector3.WorldDown, IntersectOptions.Map, Ped)
                 If hit.DitHitAnything Then
                     StopHugging(True)
@@ -207,10 +207,10 @@ Partial Public Class AnimationScript
                 isHanging = True
                 ' Default speed factor is 2; crouching doubles it.
                 speedFactor = 2
-                If Not missedLedge AndAlso (CanRecover OrElse CanJump OrElse CanSprint OrElse CanAttack) Then
+                If Not missedLedge AndAlso (IsForwardHeld OrElse IsBackHeld OrElse IsLeftHeld OrElse IsRightHeld) Then
                     isHanging = False
 
-                    If CanCrouch Then speedFactor = 4
+                    If IsUpHeld Then speedFactor = 4
                     ' JumpHeight ramps by 0.05 per call after this line, so the first call only
                     ' pushes 2 into the wall and full speed arrives after 20 calls: 6 x 2 x 1 = 12
                     ' along moveDirection, or 24 when crouching.
@@ -225,22 +225,22 @@ Partial Public Class AnimationScript
                     Dim pitch As Integer = 65
                     Dim roll As Double = 0
                     Dim yaw As Double = 0
-                    If CanRecover Then
+                    If IsForwardHeld Then
                         yaw = 0.0
                         pitch = 65
-                    ElseIf CanJump Then
+                    ElseIf IsBackHeld Then
                         ' Moving down turns the target a half circle and tilts it the other way.
                         yaw = 180.0
                         pitch = -65
                     End If
-                    If CanAttack Then
+                    If IsRightHeld Then
                         roll = 90
-                    ElseIf CanSprint Then
+                    ElseIf IsLeftHeld Then
                         roll = -90
                     End If
                     ' Sideways roll is halved to 45 when combined with up or down, otherwise
                     ' capped at 75.
-                    If CanRecover OrElse CanJump Then
+                    If IsForwardHeld OrElse IsBackHeld Then
                         roll *= 0.5
                     Else
                         If roll = 90 Then

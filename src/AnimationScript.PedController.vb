@@ -98,12 +98,12 @@ Partial Public Class AnimationScript
         Private LastCameraPosition As Vector3
         Public SpawnPosition As Vector3
         Public LastRecoveryTime As Date
-        Public CanRecover As Boolean
-        Public CanJump As Boolean
-        Public CanSprint As Boolean
-        Public CanAttack As Boolean
-        Public CanCrouch As Boolean
-        Public CanAim As Boolean
+        Public IsForwardHeld As Boolean
+        Public IsBackHeld As Boolean
+        Public IsLeftHeld As Boolean
+        Public IsRightHeld As Boolean
+        Public IsUpHeld As Boolean
+        Public IsDownHeld As Boolean
         Private LastHealTime As Date
         Private IsHealing As Boolean
         Private LastWeaponTime As Date
