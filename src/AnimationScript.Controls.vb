@@ -136,24 +136,24 @@ Partial Public Class AnimationScript
 
         Dim camHeading As Double = THelper.directionToHeading(THelper.getPlayerCamDir())
         Dim targetOffset As Double = 0.0
-        ' A key counts only within 100 ms of its last press. Jump gives 90, jump plus stand 45,
-        ' land -90, land plus stand -45, land plus grab 225, grab alone 180.
-        If Now.Subtract(playerController.LastJumpTime).TotalMilliseconds < 100 Then
+        ' A key counts only within 100 ms of its last press. Left gives 90, left plus forward 45,
+        ' right -90, right plus forward -45, right plus back 225, back alone 180.
+        If Now.Subtract(playerController.LastLeftTime).TotalMilliseconds < 100 Then
             targetOffset += 90
-            If Now.Subtract(playerController.LastStandTime).TotalMilliseconds < 100 Then
+            If Now.Subtract(playerController.LastForwardTime).TotalMilliseconds < 100 Then
                 targetOffset += -45
-            ElseIf Now.Subtract(playerController.LastGrabTime).TotalMilliseconds < 100 Then
+            ElseIf Now.Subtract(playerController.LastBackTime).TotalMilliseconds < 100 Then
                 targetOffset += 45
             End If
-        ElseIf Now.Subtract(playerController.LastLandTime).TotalMilliseconds < 100 Then
+        ElseIf Now.Subtract(playerController.LastRightTime).TotalMilliseconds < 100 Then
             targetOffset += -90
-            If Now.Subtract(playerController.LastStandTime).TotalMilliseconds < 100 Then
+            If Now.Subtract(playerController.LastForwardTime).TotalMilliseconds < 100 Then
                 targetOffset += 45
-            ElseIf Now.Subtract(playerController.LastGrabTime).TotalMilliseconds < 100 Then
+            ElseIf Now.Subtract(playerController.LastBackTime).TotalMilliseconds < 100 Then
                 ' This assigns rather than adds, so the result is 225, not -90 + 225.
                 targetOffset = 225
             End If
-        ElseIf Now.Subtract(playerController.LastGrabTime).TotalMilliseconds < 100 Then
+        ElseIf Now.Subtract(playerController.LastBackTime).TotalMilliseconds < 100 Then
             targetOffset += 180
         End If
 
@@ -173,21 +173,21 @@ Partial Public Class AnimationScript
         End If
 
         If moveUpHotkey.isPressed() Then
-            playerController.LastStandTime = Now
+            playerController.LastForwardTime = Now
         ElseIf moveDownHotkey.isPressed() Then
-            playerController.LastGrabTime = Now
+            playerController.LastBackTime = Now
         End If
 
         If moveLeftHotkey.isPressed() Then
-            playerController.LastJumpTime = Now
+            playerController.LastLeftTime = Now
         ElseIf moveRightHotkey.isPressed() Then
-            playerController.LastLandTime = Now
+            playerController.LastRightTime = Now
         End If
 
         If sprintShoulderHotkey.isPressed() Then
-            playerController.LastThrowTime = Now
+            playerController.LastUpTime = Now
         ElseIf duckShoulderHotkey.isPressed() Then
-            playerController.LastDodgeTime = Now
+            playerController.LastDownTime = Now
         End If
 
         Dim aimJustPressed As Boolean = aimHotkey.justPressed()

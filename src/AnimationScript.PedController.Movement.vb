@@ -512,7 +512,7 @@ Partial Public Class AnimationScript
         End Sub
         Public Sub ResetState()
             ' Backdated one second so elapsed-time checks against it already see 1000 ms passed.
-            Me.LastStandTime = Microsoft.VisualBasic.DateAndTime.Now.Subtract(New TimeSpan(0, 0, 1))
+            Me.LastForwardTime = Microsoft.VisualBasic.DateAndTime.Now.Subtract(New TimeSpan(0, 0, 1))
             Ped.Velocity = Vector3.Zero
             TravelSpeed = 0
 

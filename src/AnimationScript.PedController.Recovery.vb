@@ -302,12 +302,12 @@ HandleDamage:   Ped.ClearBloodDamage()
         Private Sub UpdateHitTimers()
 
             ' Each flag is true for 200 ms after its timestamp and is recalculated on every call.
-            IsForwardHeld = (Now.Subtract(LastStandTime).TotalMilliseconds < 200)
-            IsBackHeld = (Now.Subtract(LastGrabTime).TotalMilliseconds < 200)
-            IsLeftHeld = Now.Subtract(LastJumpTime).TotalMilliseconds < 200
-            IsRightHeld = Now.Subtract(LastLandTime).TotalMilliseconds < 200
-            IsUpHeld = Now.Subtract(LastThrowTime).TotalMilliseconds < 200
-            IsDownHeld = Now.Subtract(LastDodgeTime).TotalMilliseconds < 200
+            IsForwardHeld = (Now.Subtract(LastForwardTime).TotalMilliseconds < 200)
+            IsBackHeld = (Now.Subtract(LastBackTime).TotalMilliseconds < 200)
+            IsLeftHeld = Now.Subtract(LastLeftTime).TotalMilliseconds < 200
+            IsRightHeld = Now.Subtract(LastRightTime).TotalMilliseconds < 200
+            IsUpHeld = Now.Subtract(LastUpTime).TotalMilliseconds < 200
+            IsDownHeld = Now.Subtract(LastDownTime).TotalMilliseconds < 200
 
             If NeedsReset Then
                 ' Reset handling waits until 200 ms after the last launch tick.

@@ -88,12 +88,12 @@ Partial Public Class AnimationScript
         Private LastHealth As Double
         Public SideSpeed As Double
         Public LiftSpeed As Double
-        Public LastStandTime As Date
-        Public LastGrabTime As Date
-        Public LastJumpTime As Date
-        Public LastLandTime As Date
-        Public LastThrowTime As Date
-        Public LastDodgeTime As Date
+        Public LastForwardTime As Date
+        Public LastBackTime As Date
+        Public LastLeftTime As Date
+        Public LastRightTime As Date
+        Public LastUpTime As Date
+        Public LastDownTime As Date
         Public CameraPosition As Vector3
         Private LastCameraPosition As Vector3
         Public SpawnPosition As Vector3
