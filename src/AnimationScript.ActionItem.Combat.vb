@@ -109,9 +109,9 @@ Partial Public Class AnimationScript
                 End If
             End If
 
-            ' A ped already held in Blocker or CandidatePed is never returned as the target.
-            If entityIs(result, Controller.Blocker) OrElse
-               entityIs(result, Controller.CandidatePed) Then
+            ' A ped already held in Captive or Hostage is never returned as the target.
+            If entityIs(result, Controller.Captive) OrElse
+               entityIs(result, Controller.Hostage) Then
                 result = Nothing
             End If
 
@@ -138,7 +138,7 @@ Partial Public Class AnimationScript
             Dim shouldRun As Boolean
             Dim clearRay As RaycastResult
 
-            If Controller.IsInterrupted > 0 Then Return
+            If Controller.CaptureStage > 0 Then Return
             If Controller.CheckRecoveryNeeded() Then Return
             If IsFleeing Then Return
 
@@ -373,8 +373,8 @@ Partial Public Class AnimationScript
                     If Attempts > 5 Then
                         ChooseNextAttack()
 
-                        If Exists(Controller.Blocker) Then Controller.ReleaseCaptive()
-                        If Exists(Controller.CandidatePed) Then Controller.ReleaseHostage()
+                        If Exists(Controller.Captive) Then Controller.ReleaseCaptive()
+                        If Exists(Controller.Hostage) Then Controller.ReleaseHostage()
 
                         IsFleeing = True
                         FleeStart = Now
@@ -396,10 +396,10 @@ Partial Public Class AnimationScript
 
                         ' The head bite goes for the held ped rather than the chosen target.
                         If CurrentAttack = AIAttacks.eatHead Then
-                            If Exists(Controller.Blocker) Then
-                                target = Controller.Blocker
-                            ElseIf Exists(Controller.CandidatePed) Then
-                                target = Controller.CandidatePed
+                            If Exists(Controller.Captive) Then
+                                target = Controller.Captive
+                            ElseIf Exists(Controller.Hostage) Then
+                                target = Controller.Hostage
                             End If
                         End If
 
@@ -455,8 +455,8 @@ Partial Public Class AnimationScript
 
                             ' While a ped is held, the range check below passes for anything
                             ' closer than 100.
-                            If Exists(Controller.Blocker) OrElse
-                                Exists(Controller.CandidatePed) Then
+                            If Exists(Controller.Captive) OrElse
+                                Exists(Controller.Hostage) Then
                                 Distance = 100.0
                             End If
 
@@ -494,8 +494,8 @@ Partial Public Class AnimationScript
                                 CurrentAttack = AIAttacks.grabNMelee Then
                                 ' Grab attacks act only with a ped already held; otherwise a
                                 ' capture is attempted when not interrupted.
-                                If Exists(Controller.Blocker) OrElse
-                                    Exists(Controller.CandidatePed) Then
+                                If Exists(Controller.Captive) OrElse
+                                    Exists(Controller.Hostage) Then
                                     Controller.BeginSpike()
                                     If inVehicle Then
                                         If isPed(target) Then
@@ -510,7 +510,7 @@ Partial Public Class AnimationScript
                                     ElseIf Controller.UpdateSpike() Then
                                         AdvanceAttack()
                                     End If
-                                ElseIf Controller.IsInterrupted = 0 Then
+                                ElseIf Controller.CaptureStage = 0 Then
                                     Controller.TryCapture(target, False)
                                 End If
                             Else

@@ -60,7 +60,7 @@ Partial Public Class AnimationScript
                     ' A failing entity is skipped without aborting the scan.
                     Try
                         If THelper.Exists(ent) AndAlso ent.Handle <> Controller.Ped.Handle AndAlso Not ent.IsAttachedTo(Controller.Ped) AndAlso ent.IsAlive Then
-                            If Not (THelper.entityIs(ent, Controller.Blocker) OrElse THelper.entityIs(ent, Controller.CandidatePed)) Then
+                            If Not (THelper.entityIs(ent, Controller.Captive) OrElse THelper.entityIs(ent, Controller.Hostage)) Then
                                 candidateEntities.Add(ent)
                             End If
                         End If
@@ -124,12 +124,12 @@ Partial Public Class AnimationScript
                     End If
                 End If
                 Dim target As Entity = CurrentTarget
-                ' The current target is kept only while CanRetarget is true and it exists. Blocker
-                ' and then CandidatePed are the fallbacks.
+                ' The current target is kept only while CanRetarget is true and it exists. Captive
+                ' and then Hostage are the fallbacks.
                 If Not (CanRetarget() AndAlso THelper.Exists(target)) Then target = FindTarget()
                 If Not THelper.Exists(target) Then
-                    target = Controller.Blocker
-                    If Not THelper.Exists(target) Then target = Controller.CandidatePed
+                    target = Controller.Captive
+                    If Not THelper.Exists(target) Then target = Controller.Hostage
                 End If
                 MoveTarget = Vector3.Zero
                 If Controller.IsCovering AndAlso Not THelper.Exists(target) Then

@@ -296,8 +296,8 @@ Partial Public Class AnimationScript
                 ' vehicle or the held vehicle's passengers. This keeps them from being picked as
                 ' the target.
                 Dim ignoredHandles As New List(Of Integer)
-                If THelper.Exists(playerController.Blocker) Then ignoredHandles.Add(playerController.Blocker.Handle)
-                If THelper.Exists(playerController.CandidatePed) Then ignoredHandles.Add(playerController.CandidatePed.Handle)
+                If THelper.Exists(playerController.Captive) Then ignoredHandles.Add(playerController.Captive.Handle)
+                If THelper.Exists(playerController.Hostage) Then ignoredHandles.Add(playerController.Hostage.Handle)
 
                 If THelper.Exists(playerController.Controller.TargetEntity) Then
                     ignoredHandles.Add(playerController.Controller.TargetEntity.Handle)

@@ -14,10 +14,10 @@ Partial Public Class AnimationScript
         ''' Capture step counter. 0 means idle and 1 is the approach or shove. 2 to 4 are the
         ''' pushing stages, and 101 waits for the closing clip before reset.
         ''' </summary>
-        Public IsInterrupted As Byte
+        Public CaptureStage As Byte
         Private LastKnownTarget As GTA.Entity
         Private IsRoping As Boolean
-        Public Blocker As GTA.Entity
+        Public Captive As GTA.Entity
         Private LastPartnerTime As Date
         Private CaptureRopes As List(Of GTA.Rope)
         Private IdleSince As Date
@@ -31,29 +31,29 @@ Partial Public Class AnimationScript
         Private ShootStage As Byte
         Private LastShootStageTime As Date
         Private ShootTarget As GTA.Entity
-        Public CandidatePed As GTA.Ped
+        Public Hostage As GTA.Ped
 
 #Region "Handle Cuffing"
 
         ''' <summary>
         ''' Checks run in a fixed order, and each one ends the call. A target held by Controller is
         ''' released first. Otherwise an existing captive is released. A new capture starts only
-        ''' when IsInterrupted is 0.
+        ''' when CaptureStage is 0.
         ''' </summary>
         Public Sub TryCapture(pEnt As GTA.Entity, Optional pForced As Boolean = False)
 
             If Not Controller.IsTargetFree() Then Controller.ReleaseTarget(False) : Exit Sub
 
-            If THelper.Exists(Blocker) Then ReleaseCaptive() : Exit Sub
+            If THelper.Exists(Captive) Then ReleaseCaptive() : Exit Sub
 
             ' Unless forced, a True from CanAct blocks the capture.
             If CanAct() AndAlso Not pForced Then Exit Sub
             ' A pending release swallows exactly one unforced call and clears itself.
             If IsReleasePending AndAlso Not pForced Then IsReleasePending = False : Exit Sub
 
-            If IsInterrupted = 0 Then
+            If CaptureStage = 0 Then
 
-                If THelper.Exists(CandidatePed) Then
+                If THelper.Exists(Hostage) Then
                     ReleaseHostage()
                     Exit Sub
                 End If
@@ -94,7 +94,7 @@ Partial Public Class AnimationScript
 
                         End If
 
-                        IsInterrupted = 1
+                        CaptureStage = 1
 
                         ' Both timestamps start here. They drive the 2000 ms limit in UpdateCaptureState
                         ' and the 500 ms idle limit in UpdateApproach.
@@ -110,7 +110,7 @@ Partial Public Class AnimationScript
         Private Sub UpdateCaptureState()
             Dim plyDist As Double
 
-            If IsInterrupted > 0 Then
+            If CaptureStage > 0 Then
 
                 ' Time since TryCapture set LastPartnerTime. Past 2000 ms the capture is reset,
                 ' whatever step it is in.
@@ -129,7 +129,7 @@ Partial Public Class AnimationScript
             End If
 
             ' The captive is updated every tick, apart from the capture steps.
-            If THelper.Exists(Blocker) Then
+            If THelper.Exists(Captive) Then
                 UpdateCaptive()
             End If
 
@@ -171,7 +171,7 @@ Partial Public Class AnimationScript
 
             If pVel.DistanceTo2D(DecoyVehicleB.Position) > 2 Then ApplyDirection(plyDir, False)
 
-            If IsInterrupted = 1 Then
+            If CaptureStage = 1 Then
 
                 ' The shove clip is held almost frozen at about 0.1564, at speed 1/100, as a pose.
                 ' Once the arm-against-wall clip also plays, the pull-out runs and the step moves
@@ -186,7 +186,7 @@ Partial Public Class AnimationScript
                     If Not THelper.anim_isPlayingPedAnim(Ped, eAnimDictionaries._mp_character.dom_arm_against_wall, eAnimClips._mp_character.dom_arm_against_wall, 1) Then
                         THelper.anim_playPedAnim(Ped, eAnimDictionaries._mp_character.dom_arm_against_wall, eAnimClips._mp_character.dom_arm_against_wall, 8, THelper.animFlags.unk5_cuffing, False, 1, 0.111148923635483, True)
                     Else
-                        IsInterrupted = 2
+                        CaptureStage = 2
 
                         iVeh = DirectCast(LastKnownTarget, GTA.Ped).CurrentVehicle
                         If THelper.Exists(iVeh) Then
@@ -246,7 +246,7 @@ Partial Public Class AnimationScript
                     End If
                 End If
 
-            ElseIf IsInterrupted = 2 Then
+            ElseIf CaptureStage = 2 Then
 
                 PushVictim(plyDir)
 
@@ -254,16 +254,16 @@ Partial Public Class AnimationScript
                 ' its time to fall below 0.126.
                 If Not THelper.anim_isPlayingPedAnim(Ped, eAnimDictionaries._ig.pb2_manacles, eAnimClips._ig.pb2_manacles_var_4, 0.175148814916611) Then
                     THelper.anim_setAnimSpeed(Ped, eAnimDictionaries._ig.pb2_manacles, eAnimClips._ig.pb2_manacles_var_4, -1 * 0.5)
-                    IsInterrupted = 3
+                    CaptureStage = 3
                 End If
 
-            ElseIf IsInterrupted = 3 Then
+            ElseIf CaptureStage = 3 Then
 
                 ' Playback runs backwards, so the time decreases toward 0.126. From there it is
                 ' frozen and looped by AnimPlayer.
                 If THelper.anim_getAnimTime(Ped, eAnimDictionaries._ig.pb2_manacles, eAnimClips._ig.pb2_manacles_var_4) < 0.126 Then
 
-                    IsInterrupted = 4
+                    CaptureStage = 4
                     THelper.anim_setAnimSpeed(Ped, eAnimDictionaries._ig.pb2_manacles, eAnimClips._ig.pb2_manacles_var_4, 1 / 100)
 
                     THelper.anim_setAnimTime(Ped, eAnimDictionaries._ig.pb2_manacles, eAnimClips._ig.pb2_manacles_var_4, 0.126)
@@ -273,14 +273,14 @@ Partial Public Class AnimationScript
 
                 PushVictim(plyDir)
 
-            ElseIf IsInterrupted = 4 Then
+            ElseIf CaptureStage = 4 Then
                 ' AnimPlayer is created just before the step becomes 4. It plays back and forth
                 ' between 0.126 and 0.14.
                 AnimPlayer.anim_playRange(Ped, 0.126, 0.14, 0.00025, 0.01)
 
                 PushVictim(plyDir)
 
-            ElseIf IsInterrupted = 101 Then
+            ElseIf CaptureStage = 101 Then
 
                 ' Step 101 ends the capture once the closing clip stops playing.
                 If Not THelper.anim_isPlayingPedAnim(Ped, eAnimDictionaries._ig.pb2_manacles, eAnimClips._ig.pb2_manacles_var_1, 0.251148670911789) Then
@@ -302,7 +302,7 @@ Partial Public Class AnimationScript
 
             If plyDist > 2 Then ApplyDirection(plyDir, False)
 
-            If IsInterrupted = 1 Then
+            If CaptureStage = 1 Then
                 ' Being within 1.5 m, or touching the target, counts as reached.
                 If Ped.Position.DistanceTo(LastKnownTarget.Position) > 1.5 AndAlso Not Ped.IsTouching(LastKnownTarget) Then
 
@@ -312,11 +312,11 @@ Partial Public Class AnimationScript
 
                 Else
                     ResetChase()
-                    IsInterrupted = 2
+                    CaptureStage = 2
 
                 End If
 
-            ElseIf IsInterrupted = 2 Then
+            ElseIf CaptureStage = 2 Then
 
                 ' Vehicle targets are handed to Controller, and the capture ends at once.
                 Controller.BeginRagdollOn(LastKnownTarget, False)
@@ -328,7 +328,7 @@ Partial Public Class AnimationScript
 
         ''' <summary>
         ''' direction points from DecoyVehicleB to the target, so -50 times it pulls the target back
-        ''' at speed 50. Within 1 m the target becomes Blocker and the step becomes 101.
+        ''' at speed 50. Within 1 m the target becomes Captive and the step becomes 101.
         ''' </summary>
         Private Sub PushVictim(direction As GTA.Math.Vector3)
 
@@ -339,21 +339,21 @@ Partial Public Class AnimationScript
             LastKnownTarget.Velocity = direction * -50
 
             If LastKnownTarget.Position.DistanceTo(DecoyVehicleB.Position) < 1 Then
-                IsInterrupted = 101
+                CaptureStage = 101
 
                 THelper.anim_setAnimSpeed(Ped, eAnimDictionaries._ig.pb2_manacles, eAnimClips._ig.pb2_manacles_var_1, 1)
 
                 ' Velocity is zeroed so the victim does not overshoot once caught.
                 LastKnownTarget.Velocity = GTA.Math.Vector3.Zero
 
-                Blocker = LastKnownTarget
+                Captive = LastKnownTarget
                 ' The kill comes before the IsAlive check, so a roped victim skips the task clear
                 ' and the pain sound.
                 If IsRoping AndAlso THelper.isPed(LastKnownTarget) Then DirectCast(LastKnownTarget, GTA.Ped).Kill()
 
-                If Blocker.IsAlive Then
-                    DirectCast(Blocker, GTA.Ped).Task.ClearAllImmediately()
-                    THelper.playPainSound(DirectCast(Blocker, GTA.Ped), THelper.TPainType.pain_long)
+                If Captive.IsAlive Then
+                    DirectCast(Captive, GTA.Ped).Task.ClearAllImmediately()
+                    THelper.playPainSound(DirectCast(Captive, GTA.Ped), THelper.TPainType.pain_long)
                 End If
 
                 ClearCaptureRopes()
@@ -377,54 +377,54 @@ Partial Public Class AnimationScript
         Private Sub UpdateCaptive()
             Dim anchor As GTA.Entity
 
-            If THelper.Exists(Blocker) Then
+            If THelper.Exists(Captive) Then
 
-                THelper.setEntityNoCollisionEntity(Blocker, Ped, False)
+                THelper.setEntityNoCollisionEntity(Captive, Ped, False)
 
-                If THelper.isPed(Blocker) Then
+                If THelper.isPed(Captive) Then
 
                     anchor = DecoyVehicleB
                     If AnimPhase > 0 AndAlso IsHidden Then anchor = AltVehicle
 
-                    If Not Blocker.IsAlive OrElse AnimPhase > 0 OrElse Blocker.MaxHealth > 300 Then
+                    If Not Captive.IsAlive OrElse AnimPhase > 0 OrElse Captive.MaxHealth > 300 Then
 
                         ' This spreads over several ticks: detach first, ragdoll on the next tick,
                         ' and attach once ragdolling.
-                        If Not DirectCast(Blocker, GTA.Ped).IsRagdoll Then
-                            If Blocker.IsAttached() Then
-                                Blocker.Detach()
+                        If Not DirectCast(Captive, GTA.Ped).IsRagdoll Then
+                            If Captive.IsAttached() Then
+                                Captive.Detach()
                             Else
-                                THelper.setPedToRagdoll(DirectCast(Blocker, GTA.Ped), 1000, 1000, 0, True, True, False)
+                                THelper.setPedToRagdoll(DirectCast(Captive, GTA.Ped), 1000, 1000, 0, True, True, False)
                             End If
 
                         Else
-                            If Not Blocker.IsAttachedTo(anchor) Then
+                            If Not Captive.IsAttachedTo(anchor) Then
 
                                 If AnimPhase > 0 Then
-                                    THelper.attachEntToEntPhysically(Blocker, anchor, THelper.getPedBoneIndex(DirectCast(Blocker, GTA.Ped), 24818), 0, New GTA.Math.Vector3(0.2F, 0, 0), GTA.Math.Vector3.Zero, GTA.Math.Vector3.Zero, True, 0, False, False, False, 0)
+                                    THelper.attachEntToEntPhysically(Captive, anchor, THelper.getPedBoneIndex(DirectCast(Captive, GTA.Ped), 24818), 0, New GTA.Math.Vector3(0.2F, 0, 0), GTA.Math.Vector3.Zero, GTA.Math.Vector3.Zero, True, 0, False, False, False, 0)
                                 Else
-                                    AttachVictim(DirectCast(Blocker, GTA.Ped))
+                                    AttachVictim(DirectCast(Captive, GTA.Ped))
                                 End If
 
                             End If
 
                         End If
 
-                    ElseIf DirectCast(Blocker, GTA.Ped).IsRagdoll Then
+                    ElseIf DirectCast(Captive, GTA.Ped).IsRagdoll Then
                         ' A living victim that should be carried is stood up first. The attach to
                         ' the hand follows on a later tick.
-                        DirectCast(Blocker, GTA.Ped).Task.ClearAllImmediately()
+                        DirectCast(Captive, GTA.Ped).Task.ClearAllImmediately()
 
                     Else
-                        If Not Blocker.IsAttachedTo(Ped) Then
+                        If Not Captive.IsAttachedTo(Ped) Then
 
-                            Blocker.Detach()
-                            THelper.attachEntToEnt(Blocker, Ped, 0, Ped.GetBoneIndex(GTA.Bone.IK_L_Hand), New GTA.Math.Vector3(-0.115F, -0.122F, 0.123F), New GTA.Math.Vector3(-90, 90, -15), False, False, False, True, True)
+                            Captive.Detach()
+                            THelper.attachEntToEnt(Captive, Ped, 0, Ped.GetBoneIndex(GTA.Bone.IK_L_Hand), New GTA.Math.Vector3(-0.115F, -0.122F, 0.123F), New GTA.Math.Vector3(-90, 90, -15), False, False, False, True, True)
 
                         End If
 
-                        If Not THelper.anim_isPlayingPedAnim(Blocker, eAnimDictionaries._mec_armoured, eAnimClips._mec_armoured_death, 1) Then
-                            THelper.anim_playPedAnim(DirectCast(Blocker, GTA.Ped), eAnimDictionaries._bfu, eAnimClips._mov_ped_bind.idle, 8, THelper.animFlags.unk2_walking, False, 1, 0, True)
+                        If Not THelper.anim_isPlayingPedAnim(Captive, eAnimDictionaries._mec_armoured, eAnimClips._mec_armoured_death, 1) Then
+                            THelper.anim_playPedAnim(DirectCast(Captive, GTA.Ped), eAnimDictionaries._bfu, eAnimClips._mov_ped_bind.idle, 8, THelper.animFlags.unk2_walking, False, 1, 0, True)
                         End If
 
                     End If
@@ -436,30 +436,30 @@ Partial Public Class AnimationScript
 
         Public Sub ReleaseCaptive()
 
-            ' Does nothing when there is no captive. Blocker is cleared last, so the checks above
+            ' Does nothing when there is no captive. Captive is cleared last, so the checks above
             ' still see the captive.
-            If THelper.Exists(Blocker) Then
-                THelper.anim_stopPedAnim(DirectCast(Blocker, GTA.Ped), eAnimDictionaries.mp_arresting, eAnimClips.mp_arresting.idle, 2)
+            If THelper.Exists(Captive) Then
+                THelper.anim_stopPedAnim(DirectCast(Captive, GTA.Ped), eAnimDictionaries.mp_arresting, eAnimClips.mp_arresting.idle, 2)
 
-                THelper.playPainSound(DirectCast(Blocker, GTA.Ped), THelper.TPainType.pain_punch_1)
+                THelper.playPainSound(DirectCast(Captive, GTA.Ped), THelper.TPainType.pain_punch_1)
 
-                Blocker.Detach()
+                Captive.Detach()
 
-                THelper.setPedToRagdoll(DirectCast(Blocker, GTA.Ped), 1000, 1000, 0, True, True, False)
+                THelper.setPedToRagdoll(DirectCast(Captive, GTA.Ped), 1000, 1000, 0, True, True, False)
                 ' Reverses the False call made on the target in TryCapture.
-                GTA.Native.Function.Call(CType(9201271453299690075UL, GTA.Native.Hash), Blocker, True)
+                GTA.Native.Function.Call(CType(9201271453299690075UL, GTA.Native.Hash), Captive, True)
 
-                THelper.setEntityNoCollisionEntity(Blocker, Ped, True)
+                THelper.setEntityNoCollisionEntity(Captive, Ped, True)
 
-                Blocker = Nothing
+                Captive = Nothing
             End If
         End Sub
 
         Private Sub ResetCapture()
 
-            ' Guarded by IsInterrupted, so repeated calls do nothing.
-            If IsInterrupted > 0 Then
-                IsInterrupted = 0
+            ' Guarded by CaptureStage, so repeated calls do nothing.
+            If CaptureStage > 0 Then
+                CaptureStage = 0
 
                 ClearCaptureRopes()
 

@@ -196,9 +196,9 @@ Partial Public Class AnimationScript
                 THelper.anim_stopPedAnim(Ped, AnimNames.StopAllDict1, AnimNames.StopAllAnim1, 2)
                 THelper.anim_stopPedAnim(Ped, AnimNames.StopAllDict2, AnimNames.StopAllAnim2, 2)
                 THelper.anim_stopPedAnim(Ped, AnimNames.StopAllDict3, AnimNames.StopAllAnim3, 2)
-                ' Blocker must be a Ped here; CType throws for any other entity.
-                If THelper.Exists(Blocker) Then THelper.anim_stopPedAnim(CType(Blocker, GTA.Ped), AnimNames.StopAllDict4, AnimNames.StopAllAnim4, 2)
-                If THelper.Exists(CandidatePed) Then THelper.anim_stopPedAnim(CandidatePed, AnimNames.StopAllDict5, AnimNames.StopAllAnim5, 2)
+                ' Captive must be a Ped here; CType throws for any other entity.
+                If THelper.Exists(Captive) Then THelper.anim_stopPedAnim(CType(Captive, GTA.Ped), AnimNames.StopAllDict4, AnimNames.StopAllAnim4, 2)
+                If THelper.Exists(Hostage) Then THelper.anim_stopPedAnim(Hostage, AnimNames.StopAllDict5, AnimNames.StopAllAnim5, 2)
                 ResetChase()
             End If
         End Sub
@@ -278,11 +278,11 @@ Partial Public Class AnimationScript
                         AttackStage = 5
                     End If
                 ElseIf AttackStage = 4 Then
-                    If IsInterrupted = 0 AndAlso Not THelper.Exists(Blocker) Then
+                    If CaptureStage = 0 AndAlso Not THelper.Exists(Captive) Then
                         StopChaseAnimations()
                         Exit Sub
                     End If
-                    If (THelper.Exists(LastKnownTarget) AndAlso LastKnownTarget.Position.DistanceTo(Ped.Position) < 5) OrElse THelper.Exists(Blocker) Then
+                    If (THelper.Exists(LastKnownTarget) AndAlso LastKnownTarget.Position.DistanceTo(Ped.Position) < 5) OrElse THelper.Exists(Captive) Then
                         AttackStage = 101
                         PlayPainSound(0.85)
                         ' Read before ResetCapture and ReleaseCaptive run, so the entity is still
@@ -290,8 +290,8 @@ Partial Public Class AnimationScript
                         Dim released As Entity = Nothing
                         If THelper.Exists(LastKnownTarget) Then
                             released = LastKnownTarget
-                        ElseIf THelper.Exists(Blocker) Then
-                            released = Blocker
+                        ElseIf THelper.Exists(Captive) Then
+                            released = Captive
                         End If
                         ResetCapture()
                         ReleaseCaptive()

@@ -250,13 +250,13 @@ Partial Public Class AnimationScript
         ''' </summary>
         Public Function TryHijack(bFromTrigger As Boolean) As Boolean
             If HijackStage = 0 Then
-                Dim grabTarget As Entity = CandidatePed
+                Dim grabTarget As Entity = Hostage
                 Dim isLookingForNewTargets As Boolean = True
 
-                ' Candidate order: CandidatePed, then Blocker, then Target. A ped Target is handed
+                ' Candidate order: Hostage, then Captive, then Target. A ped Target is handed
                 ' to TryCapture and the call returns False without grabbing.
                 If Not Exists(grabTarget) Then
-                    grabTarget = Blocker
+                    grabTarget = Captive
 
                     If Not Exists(grabTarget) AndAlso Exists(Target) AndAlso isPed(Target) Then
                         TryCapture(Target, True)
@@ -276,8 +276,8 @@ Partial Public Class AnimationScript
                     HijackStage = 1
 
                     ' Dati preliminari del bersaglio
-                    CandidatePed = CType(grabTarget, Ped)
-                    Dim bInfo As CaptureRecord = GetOrCreateRecord(CandidatePed)
+                    Hostage = CType(grabTarget, Ped)
+                    Dim bInfo As CaptureRecord = GetOrCreateRecord(Hostage)
                     ' HijackIntroStage becomes 1 only for a non-trigger grab of a ped whose IdlePose is
                     ' 0.
                     If Not bFromTrigger AndAlso bInfo.IdlePose = 0 Then HijackIntroStage = 1
@@ -286,19 +286,19 @@ Partial Public Class AnimationScript
                     ReleaseCaptive()
                     ResetCapture()
 
-                    If Not CandidatePed.IsAlive Then
+                    If Not Hostage.IsAlive Then
                     Else
                         ' Applied only to living peds.
-                        Native.Function.Call(CType(9201271453299690075L, Hash), CandidatePed, False)
+                        Native.Function.Call(CType(9201271453299690075L, Hash), Hostage, False)
                     End If
 
-                    play3DSound(modFilesFolder() & AnimNames.GrabSoundFile, CandidatePed, False, 0.01, 150, False, False)
+                    play3DSound(modFilesFolder() & AnimNames.GrabSoundFile, Hostage, False, 0.01, 150, False, False)
                     ' Collision between the victim and this ped is turned off before the victim is
                     ' attached.
-                    setEntityNoCollisionEntity(CandidatePed, Ped, False)
+                    setEntityNoCollisionEntity(Hostage, Ped, False)
 
-                    AttachVictim(CandidatePed)
-                    LastVictim = CandidatePed
+                    AttachVictim(Hostage)
+                    LastVictim = Hostage
                     If AlarmPlayer IsNot Nothing Then AlarmPlayer.stopPlay(True) : AlarmPlayer = Nothing
 
                     Return True

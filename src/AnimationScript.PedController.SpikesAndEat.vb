@@ -18,7 +18,7 @@ Partial Public Class AnimationScript
             ' Returns True while anything is in progress: a target chosen in the last 200 ms, any
             ' nonzero state byte, or push, stage or animation activity in the controller. Callers
             ' treat True as busy and bail out.
-            Return Now.Subtract(LastTargetTime).TotalMilliseconds < 200.0 OrElse ActionCode > 0 OrElse HijackStage > 0 OrElse IsInterrupted > 0 OrElse AttackStage > 0 OrElse AnimationMode > 0 OrElse VoiceLevel > 0 OrElse Controller.IsPushOrLaunchActive() OrElse Controller.HasValidStage() OrElse Controller.IsAnimating() OrElse ShootStage > 0 OrElse AttackStage > 0 OrElse AnimPhase > 0 OrElse AlertLevel > 0
+            Return Now.Subtract(LastTargetTime).TotalMilliseconds < 200.0 OrElse ActionCode > 0 OrElse HijackStage > 0 OrElse CaptureStage > 0 OrElse AttackStage > 0 OrElse AnimationMode > 0 OrElse VoiceLevel > 0 OrElse Controller.IsPushOrLaunchActive() OrElse Controller.HasValidStage() OrElse Controller.IsAnimating() OrElse ShootStage > 0 OrElse AttackStage > 0 OrElse AnimPhase > 0 OrElse AlertLevel > 0
         End Function
 
         Public Sub SetDirection(ByVal pDir As Vector3)
@@ -61,12 +61,12 @@ Partial Public Class AnimationScript
                     Controller.PushTarget(destination, 0.85 * System.Math.Max(0.65, FallDamageScale))
                     PlayPainSound(0.85)
                 Else
-                    If THelper.Exists(Blocker) OrElse THelper.Exists(CandidatePed) Then
+                    If THelper.Exists(Captive) OrElse THelper.Exists(Hostage) Then
                         ' A hold longer than 0.45 s captures. A shorter one strikes a grounded
                         ' target other than the one already held.
                         If TargetDistance > 0.45 Then
                             TryStartCapture()
-                        ElseIf THelper.Exists(Target) AndAlso Not THelper.entityIs(Target, Blocker) AndAlso Not THelper.entityIs(Target, CandidatePed) AndAlso Not THelper.isEntInAir(Target) Then
+                        ElseIf THelper.Exists(Target) AndAlso Not THelper.entityIs(Target, Captive) AndAlso Not THelper.entityIs(Target, Hostage) AndAlso Not THelper.isEntInAir(Target) Then
                             PickEatTarget()
                             RetryCount = 1
                         Else
@@ -306,8 +306,8 @@ Partial Public Class AnimationScript
                     Ped.Task.ClearAllImmediately()
                     Return
                 End If
-                ' Without a Blocker or CandidatePed victim, the whole sequence ends.
-                If Not THelper.Exists(Blocker) AndAlso Not THelper.Exists(CandidatePed) Then
+                ' Without a Captive or Hostage victim, the whole sequence ends.
+                If Not THelper.Exists(Captive) AndAlso Not THelper.Exists(Hostage) Then
                     StopAllAnimations()
                     Return
                 End If
@@ -387,7 +387,7 @@ Partial Public Class AnimationScript
             Else
                 If IsScared Then
                     IsScared = False
-                    If THelper.Exists(Blocker) OrElse THelper.Exists(CandidatePed) Then PickEatTarget()
+                    If THelper.Exists(Captive) OrElse THelper.Exists(Hostage) Then PickEatTarget()
                 End If
             End If
         End Sub
@@ -400,9 +400,9 @@ Partial Public Class AnimationScript
             Dim forceDir As Vector3 = direction
             direction.Z = 0.0F
             If CompanionState = 3 Then direction.Z = CSng(System.Math.Max(-0.1, direction.Z))
-            Dim victim As GTA.Ped = CType(Blocker, GTA.Ped)
-            ' Falls back to CandidatePed when Blocker does not exist.
-            If Not THelper.Exists(victim) Then victim = CandidatePed
+            Dim victim As GTA.Ped = CType(Captive, GTA.Ped)
+            ' Falls back to Hostage when Captive does not exist.
+            If Not THelper.Exists(victim) Then victim = Hostage
             ' Hits happen only while AnimLocked is above 0. Value 1 is the first hit tick: it
             ' damages the victim, adds a companion within 3 units and widens the reach to 2.
             If AnimLocked > 0 Then

@@ -30,14 +30,14 @@ Partial Public Class AnimationScript
             End If
 
             If HijackStage > 0 Then
-                If Not Exists(CandidatePed) Then
+                If Not Exists(Hostage) Then
                     AbortCapture()
 
                     Exit Sub
                 End If
 
-                setEntityNoCollisionEntity(CandidatePed, Ped, False)
-                If Not CandidatePed.IsAttached() Then AttachVictim(CandidatePed)
+                setEntityNoCollisionEntity(Hostage, Ped, False)
+                If Not Hostage.IsAttached() Then AttachVictim(Hostage)
 
                 'Mirim
                 If HijackStage = 1 Then
@@ -95,20 +95,20 @@ Partial Public Class AnimationScript
                     If elapsed.TotalMilliseconds > 250 Then
                         HijackStage = 3
 
-                        ApplyDamage(CandidatePed, 500)
+                        ApplyDamage(Hostage, 500)
 
-                        Dim record = GetOrCreateRecord(CandidatePed)
+                        Dim record = GetOrCreateRecord(Hostage)
 
                         Dim bonus As Short = 50
 
-                        ' IdlePose counts earlier hits on this captive: 0 gives the first effect
+                        ' IdlePose counts earlier hits on this hostage: 0 gives the first effect
                         ' and a 50 bonus, 1 gives the second and 200, and later hits give 150.
                         If record.IdlePose = 0 Then
-                            ptfx_triggerOnPedBone(CandidatePed, 39317, AnimNames.ᥗᙊ, AnimNames.ᥳᙊ, Vector3.Zero, New Vector3(0, 0, -90), 0.3, 1)
-                            addTempFX(ptfx_startOnPedBone(CandidatePed, 39317, AnimNames.ᥛᙊ, AnimNames.ᥝᙊ, Vector3.Zero, New Vector3(0, 0, -90), 1, 1), CandidatePed, 1500, -1, -1, True)
+                            ptfx_triggerOnPedBone(Hostage, 39317, AnimNames.ᥗᙊ, AnimNames.ᥳᙊ, Vector3.Zero, New Vector3(0, 0, -90), 0.3, 1)
+                            addTempFX(ptfx_startOnPedBone(Hostage, 39317, AnimNames.ᥛᙊ, AnimNames.ᥝᙊ, Vector3.Zero, New Vector3(0, 0, -90), 1, 1), Hostage, 1500, -1, -1, True)
                         ElseIf record.IdlePose = 1 Then
-                            ptfx_triggerOnPedBone(CandidatePed, 23553, AnimNames.ᥟᙊ, AnimNames.ᥡᙊ, Vector3.Zero, New Vector3(0, 0, -90), 0.3, 1)
-                            addTempFX(ptfx_startOnPedBone(CandidatePed, 23553, AnimNames.ᥣᙊ, AnimNames.ᥥᙊ, Vector3.Zero, New Vector3(0, 0, -90), 1, 1), CandidatePed, 1500, -1, -1, True)
+                            ptfx_triggerOnPedBone(Hostage, 23553, AnimNames.ᥟᙊ, AnimNames.ᥡᙊ, Vector3.Zero, New Vector3(0, 0, -90), 0.3, 1)
+                            addTempFX(ptfx_startOnPedBone(Hostage, 23553, AnimNames.ᥣᙊ, AnimNames.ᥥᙊ, Vector3.Zero, New Vector3(0, 0, -90), 1, 1), Hostage, 1500, -1, -1, True)
 
                             bonus = 200
                         Else
@@ -117,7 +117,7 @@ Partial Public Class AnimationScript
                             bonus = 150
                         End If
 
-                        play3DSound(modFilesFolder() & AnimNames.ᥫᙊ, CandidatePed, False, 1, 150, False, False)
+                        play3DSound(modFilesFolder() & AnimNames.ᥫᙊ, Hostage, False, 1, 150, False, False)
 
                         PlayPainSound(0.85)
 
@@ -138,10 +138,10 @@ Partial Public Class AnimationScript
                             If FallDamageScale > 2 Then FallDamageScale = 2
                         End If
 
-                        If Not CandidatePed.IsAlive Then
-                            CandidatePed.RemoveHelmet(True)
-                            clearPedProps(CandidatePed)
-                            AttachVictim(CandidatePed)
+                        If Not Hostage.IsAlive Then
+                            Hostage.RemoveHelmet(True)
+                            clearPedProps(Hostage)
+                            AttachVictim(Hostage)
 
                             record.IdlePose += 1
 
@@ -152,26 +152,26 @@ Partial Public Class AnimationScript
                                 If record.SprintLevel = 1 Then
                                     ' The player's own character is never deleted, only left
                                     ' attached.
-                                    If Not entityIs(CandidatePed, Game.Player.Character) Then
-                                        CandidatePed.Detach()
+                                    If Not entityIs(Hostage, Game.Player.Character) Then
+                                        Hostage.Detach()
                                         Wait(0)
-                                        CandidatePed.Delete()
+                                        Hostage.Delete()
                                     End If
                                 Else
                                     record.SprintLevel += 1
 
-                                    AttachVictim(CandidatePed)
+                                    AttachVictim(Hostage)
                                 End If
                             Else
-                                AttachVictim(CandidatePed)
+                                AttachVictim(Hostage)
                             End If
                         Else
-                            ' A surviving captive is released and the reference cleared. On the
-                            ' next tick, Exists(CandidatePed) fails and AbortCapture ends the
+                            ' A surviving hostage is released and the reference cleared. On the
+                            ' next tick, Exists(Hostage) fails and AbortCapture ends the
                             ' sequence.
-                            CandidatePed.Detach()
-                            setEntityNoCollisionEntity(CandidatePed, Ped, True)
-                            CandidatePed = Nothing
+                            Hostage.Detach()
+                            setEntityNoCollisionEntity(Hostage, Ped, True)
+                            Hostage = Nothing
                         End If
 
                         ' After 1000 ms, Tick clears this and calls UpdatePhrases once.
@@ -192,7 +192,7 @@ Partial Public Class AnimationScript
                     ' sequence loops back to state 1 rather than aborting.
                     Dim animTime = 0.43
 
-                    Dim record = GetOrCreateRecord(CandidatePed)
+                    Dim record = GetOrCreateRecord(Hostage)
 
                     If record.SprintLevel = 1 Then
                         animTime = 0.04
@@ -219,15 +219,15 @@ Partial Public Class AnimationScript
         End Sub
 
         Public Sub ReleaseHostage()
-            If Exists(CandidatePed) Then
-                CandidatePed.Detach()
-                setPedToRagdoll(CandidatePed, 1000, 1000, 0, True, True, False)
+            If Exists(Hostage) Then
+                Hostage.Detach()
+                setPedToRagdoll(Hostage, 1000, 1000, 0, True, True, False)
 
-                If CandidatePed.IsAlive Then
-                    CandidatePed.Kill()
+                If Hostage.IsAlive Then
+                    Hostage.Kill()
                 End If
 
-                CandidatePed = Nothing
+                Hostage = Nothing
             End If
         End Sub
 
@@ -244,24 +244,24 @@ Partial Public Class AnimationScript
                 anim_stopPedAnim(Ped, AnimNames.ᙟᙋ, AnimNames.ᙡᙋ, 2.0)
                 anim_stopPedAnim(Ped, AnimNames.ᙣᙋ, AnimNames.ᙥᙋ, 2.0)
 
-                If Exists(CandidatePed) Then
-                    Dim record = GetOrCreateRecord(CandidatePed)
+                If Exists(Hostage) Then
+                    Dim record = GetOrCreateRecord(Hostage)
 
-                    ' A captive hit more than twice is thrown toward the character's left.
-                    ' Otherwise the captive is released only when Failed is set.
+                    ' A hostage hit more than twice is thrown toward the character's left.
+                    ' Otherwise the hostage is released only when Failed is set.
                     If record.IdlePose > 2 Then
-                        CandidatePed.Detach()
-                        setPedToRagdoll(CandidatePed, 1000, 1000, 0, True, True, False)
+                        Hostage.Detach()
+                        setPedToRagdoll(Hostage, 1000, 1000, 0, True, True, False)
 
                         ' This is a unit vector toward the character's left in world space.
                         Dim direction = Vector3.Normalize(Ped.GetOffsetInWorldCoords(Vector3.RelativeLeft) - Ped.Position)
 
-                        CandidatePed.ApplyForce(direction * 3, Vector3.WorldEast)
+                        Hostage.ApplyForce(direction * 3, Vector3.WorldEast)
 
-                        Native.Function.Call(CType(&H7FB17BA2E7DECA5BUL, Hash), CandidatePed, True)
+                        Native.Function.Call(CType(&H7FB17BA2E7DECA5BUL, Hash), Hostage, True)
 
-                        setEntityNoCollisionEntity(CandidatePed, Ped, True)
-                        CandidatePed = Nothing
+                        setEntityNoCollisionEntity(Hostage, Ped, True)
+                        Hostage = Nothing
                     Else
                         If Failed Then
                             Failed = False
@@ -273,7 +273,7 @@ Partial Public Class AnimationScript
                         End If
                     End If
                 Else
-                    CandidatePed = Nothing
+                    Hostage = Nothing
                 End If
             End If
         End Sub
@@ -418,13 +418,13 @@ Partial Public Class AnimationScript
 
         Public Function TryStartCapture() As Boolean
             If VoiceLevel = 0 Then
-                ' Blocker is preferred over the current captive. The method returns True only when
+                ' Captive is preferred over Hostage. The method returns True only when
                 ' a throw was started.
-                If Exists(Blocker) OrElse Exists(CandidatePed) Then
-                    If Exists(Blocker) Then
-                        SecondPed = CType(Blocker, Ped)
+                If Exists(Captive) OrElse Exists(Hostage) Then
+                    If Exists(Captive) Then
+                        SecondPed = CType(Captive, Ped)
                     Else
-                        SecondPed = CandidatePed
+                        SecondPed = Hostage
                     End If
 
                     If Not Exists(SecondPed) Then Return False
@@ -494,7 +494,7 @@ Partial Public Class AnimationScript
                         VoiceLevel = 4
 
                         ReleaseCaptive()
-                        CandidatePed = Nothing
+                        Hostage = Nothing
 
                         SecondPed.Detach()
                         setPedToRagdoll(SecondPed, 1000, 1000, 0, True, True, False)

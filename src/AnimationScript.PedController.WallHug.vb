@@ -166,7 +166,7 @@ Partial Public Class AnimationScript
                     If ForceReset Then
                         StopHugging(False)
                         If IsForwardHeld Then
-                            If IsUpHeld OrElse THelper.Exists(Blocker) OrElse Not Controller.IsTargetFree() Then
+                            If IsUpHeld OrElse THelper.Exists(Captive) OrElse Not Controller.IsTargetFree() Then
                                 AbortOrigin = Vector3.WorldUp * 1.0F
                                 AbortDistance = 0.5
                                 StartLaunch(True)
@@ -181,7 +181,7 @@ Partial Public Class AnimationScript
                 If ForceReset Then
                     StopHugging(False)
                     If IsForwardHeld Then
-                        If IsUpHeld OrElse THelper.Exists(Blocker) OrElse Not Controller.IsTargetFree() Then
+                        If IsUpHeld OrElse THelper.Exists(Captive) OrElse Not Controller.IsTargetFree() Then
                             AbortOrigin = Vector3.WorldUp * 1.0F
                             AbortDistance = 0.5
                             StartLaunch(True)
@@ -285,7 +285,7 @@ Partial Public Class AnimationScript
 
                 poseOffset = GTA.Math.Vector3.Zero
                 If isHanging Then
-                    If THelper.Exists(Blocker) OrElse Not Controller.IsTargetFree() Then
+                    If THelper.Exists(Captive) OrElse Not Controller.IsTargetFree() Then
                         Controller.StopPendingAnim()
                         poseOffset = New Vector3(-21.3F, -45.0F, 22.55F)
                         ' Each pose is started once, then held at a fixed time on every call by

@@ -114,7 +114,7 @@ Public Class PowerTests
             ' The player's controller in the strike phase on the victim, begun three seconds ago.
             Dim c = Field(g.Host.Scripts(0), "playerController")
             Dim bitten As New GTA.Ped(Victim(g).Handle)
-            Dim values As New Dictionary(Of String, Object) From {{"Blocker", bitten}, {"Companion", bitten}, {"AnimPhase", CByte(101)}, {"CompanionState", CByte(1)}, {"LastGuardTime", Now.AddSeconds(-3)}}
+            Dim values As New Dictionary(Of String, Object) From {{"Captive", bitten}, {"Companion", bitten}, {"AnimPhase", CByte(101)}, {"CompanionState", CByte(1)}, {"LastGuardTime", Now.AddSeconds(-3)}}
             For Each v In values
                 c.GetType().GetField(v.Key, Any).SetValue(c, v.Value)
             Next
