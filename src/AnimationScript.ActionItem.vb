@@ -198,11 +198,11 @@ Partial Public Class AnimationScript
                         GetUpStart = Now
                     End If
                     ' While a ground target is set, each tick refreshes LastRecoveryTime, clears
-                    ' SpawnPosition and sets CameraPosition from ForceVector's rotation.
+                    ' RotationNudge and sets RotationOverride from ForceVector's rotation.
                     If GroundTarget <> Vector3.Zero Then
-                        Controller.CameraPosition = THelper.directionToRotation(Controller.ForceVector, 0)
-                        Controller.CameraPosition.X = 0
-                        Controller.SpawnPosition = Vector3.Zero
+                        Controller.RotationOverride = THelper.directionToRotation(Controller.ForceVector, 0)
+                        Controller.RotationOverride.X = 0
+                        Controller.RotationNudge = Vector3.Zero
                         Controller.LastRecoveryTime = Now
                         If Now.Subtract(GetUpStart).TotalMilliseconds > 1500 OrElse Controller.Ped.Position.DistanceTo(GroundTarget) < 1 Then
                             GroundTarget = Vector3.Zero

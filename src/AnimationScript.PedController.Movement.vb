@@ -361,7 +361,7 @@ Partial Public Class AnimationScript
 
             Dim dirr As Vector3 = ForceVector
             Dim dirdur As Double = TravelSpeed
-            ' PendingDirection and LastHealth are one-shot overrides for direction and speed. Zero
+            ' PendingDirection and PendingSpeed are one-shot overrides for direction and speed. Zero
             ' means none, and each is cleared as soon as it is read.
             If PendingDirection <> Vector3.Zero Then
                 dirr = PendingDirection
@@ -374,9 +374,9 @@ Partial Public Class AnimationScript
             Else
                 TravelDirection = dirr
             End If
-            If LastHealth <> 0 Then
-                dirdur = LastHealth
-                LastHealth = 0
+            If PendingSpeed <> 0 Then
+                dirdur = PendingSpeed
+                PendingSpeed = 0
             End If
 
             Dim groundProbe As RaycastResult = World.RaycastCapsule(Ped.Position, Ped.Position + Vector3.WorldDown, 0.2, IntersectOptions.Map)
@@ -416,15 +416,15 @@ Partial Public Class AnimationScript
                 IsOnSlope = False
             End If
 
-            If CameraPosition <> Vector3.Zero Then
-                TravelDirection = RotationToDirection(CameraPosition)
+            If RotationOverride <> Vector3.Zero Then
+                TravelDirection = RotationToDirection(RotationOverride)
 
                 Dim nwn As DateTime = Microsoft.VisualBasic.DateAndTime.Now
                 Dim ts As TimeSpan = nwn.Subtract(LastRecoveryTime)
-                ' The CameraPosition direction override holds for 100 ms after LastRecoveryTime
+                ' RotationOverride holds for 100 ms after LastRecoveryTime
                 ' and is then cleared.
                 If ts.TotalMilliseconds > 100 Then
-                    CameraPosition = Vector3.Zero
+                    RotationOverride = Vector3.Zero
                 End If
             End If
             ' StepOrigin moves halfway to the latest LastCameraPosition each call; with no new
@@ -448,9 +448,9 @@ Partial Public Class AnimationScript
 
             StepTarget = rs + StepOrigin
 
-            If SpawnPosition <> Vector3.Zero Then
-                StepTarget += SpawnPosition
-                SpawnPosition = Vector3.Zero
+            If RotationNudge <> Vector3.Zero Then
+                StepTarget += RotationNudge
+                RotationNudge = Vector3.Zero
             End If
 
 
@@ -502,7 +502,7 @@ Partial Public Class AnimationScript
                     End If
                     ' The speed override is 50 plus the target's speed, so it keeps pace. It is
                     ' never 0, so it is always taken as an override.
-                    LastHealth = 50 + entVel
+                    PendingSpeed = 50 + entVel
                 Else
                     ' Within 1 unit, the stored speed is zeroed to stop.
                     TravelSpeed = 0

@@ -85,7 +85,7 @@ Partial Public Class AnimationScript
         Private TravelDirection As Vector3
         Private IsGrounded As Boolean
         Public TravelSpeed As Double
-        Private LastHealth As Double
+        Private PendingSpeed As Double
         Public SideSpeed As Double
         Public LiftSpeed As Double
         Public LastForwardTime As Date
@@ -94,9 +94,9 @@ Partial Public Class AnimationScript
         Public LastRightTime As Date
         Public LastUpTime As Date
         Public LastDownTime As Date
-        Public CameraPosition As Vector3
+        Public RotationOverride As Vector3
         Private LastCameraPosition As Vector3
-        Public SpawnPosition As Vector3
+        Public RotationNudge As Vector3
         Public LastRecoveryTime As Date
         Public IsForwardHeld As Boolean
         Public IsBackHeld As Boolean
