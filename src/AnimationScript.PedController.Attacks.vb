@@ -107,7 +107,7 @@ Partial Public Class AnimationScript
                         THelper.setPedToRagdoll(AttackTarget, 1000, 1000, 0, True, True, False)
                         THelper.playPainSound(AttackTarget, THelper.TPainType.pain_long)
                         ApplyDamage(AttackTarget, 200)
-                        THelper.ptfx_triggerOnPedBone(AttackTarget, 39317, AnimNames.LungePtfxAsset1, AnimNames.LungePtfxName1, New Vector3(0.0, 0.0, 0.0), New Vector3(0.0, 90.0, 0.0), 1.5, 1.0)
+                        THelper.ptfx_triggerOnPedBone(AttackTarget, Bone.SKEL_Neck_1, AnimNames.LungePtfxAsset1, AnimNames.LungePtfxName1, New Vector3(0.0, 0.0, 0.0), New Vector3(0.0, 90.0, 0.0), 1.5, 1.0)
                         ' The knockback is 25 times the frozen LastDirection, with the scale
                         ' floored at 1. A FallDamageScale of 0.5 still gives 25, while 2 gives 50.
                         Dim keeper = New THelper.TKeepSpeed(AttackTarget, LastDirection * 25.0 * System.Math.Max(1.0, FallDamageScale), 300, Bone.SKEL_ROOT, "")
@@ -220,7 +220,7 @@ Partial Public Class AnimationScript
                         ' Ped knockback is mostly downward: 10 down plus 5 along the last aim,
                         ' whatever FallDamageScale is.
                         Dim keeper = New THelper.TKeepSpeed(AttackTarget, (LastDirection * 5.0 + Vector3.WorldDown * 10.0), 300, Bone.SKEL_ROOT, "")
-                        THelper.ptfx_triggerOnPedBone(AttackTarget, 39317, AnimNames.RamPtfxAsset1, AnimNames.RamPtfxName1, New Vector3(0.0, 0.0, 0.0), New Vector3(0.0, 90.0, 0.0), 1.5, 1.0)
+                        THelper.ptfx_triggerOnPedBone(AttackTarget, Bone.SKEL_Neck_1, AnimNames.RamPtfxAsset1, AnimNames.RamPtfxName1, New Vector3(0.0, 0.0, 0.0), New Vector3(0.0, 90.0, 0.0), 1.5, 1.0)
                     Else
                         THelper.damageVehicleVisual(AttackTarget, Ped.Position, 200, 200, 0, 1, 0.2)
                         Dim model = AttackTarget.Model
@@ -312,7 +312,7 @@ Partial Public Class AnimationScript
                         THelper.playPainSound(AttackTarget, THelper.TPainType.pain_long)
                         ApplyDamage(AttackTarget, 350)
                         Dim keeper = New THelper.TKeepSpeed(AttackTarget, (LastDirection * 5.0 + Vector3.WorldDown * 10.0), 300, Bone.SKEL_ROOT, "")
-                        THelper.ptfx_triggerOnPedBone(AttackTarget, 39317, AnimNames.SwipePtfxAsset1, AnimNames.SwipePtfxName1, New Vector3(0.0, 0.0, 0.0), New Vector3(0.0, 90.0, 0.0), 1.5, 1.0)
+                        THelper.ptfx_triggerOnPedBone(AttackTarget, Bone.SKEL_Neck_1, AnimNames.SwipePtfxAsset1, AnimNames.SwipePtfxName1, New Vector3(0.0, 0.0, 0.0), New Vector3(0.0, 90.0, 0.0), 1.5, 1.0)
                     Else
                         THelper.damageVehicleVisual(AttackTarget, Ped.Position, 200, 200, 0, 1, 0.2)
                         Dim model = AttackTarget.Model

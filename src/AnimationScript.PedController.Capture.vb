@@ -401,7 +401,7 @@ Partial Public Class AnimationScript
                             If Not Captive.IsAttachedTo(anchor) Then
 
                                 If AnimPhase > 0 Then
-                                    THelper.attachEntToEntPhysically(Captive, anchor, THelper.getPedBoneIndex(DirectCast(Captive, GTA.Ped), 24818), 0, New GTA.Math.Vector3(0.2F, 0, 0), GTA.Math.Vector3.Zero, GTA.Math.Vector3.Zero, True, 0, False, False, False, 0)
+                                    THelper.attachEntToEntPhysically(Captive, anchor, THelper.getPedBoneIndex(DirectCast(Captive, GTA.Ped), GTA.Bone.SKEL_Spine3), 0, New GTA.Math.Vector3(0.2F, 0, 0), GTA.Math.Vector3.Zero, GTA.Math.Vector3.Zero, True, 0, False, False, False, 0)
                                 Else
                                     AttachVictim(DirectCast(Captive, GTA.Ped))
                                 End If

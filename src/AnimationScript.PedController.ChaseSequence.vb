@@ -78,7 +78,7 @@ Partial Public Class AnimationScript
                         setPedToRagdoll(AttackTarget, 1000, 1000, 0, True, True, False)
                         THelper.playPainSound(AttackTarget, TPainType.pain_long)
                         ApplyDamage(AttackTarget, 200)
-                        ptfx_triggerOnPedBone(AttackTarget, 39317, AnimNames.នᙉ, AnimNames.ផᙉ, New Vector3(0, 0, 0), New Vector3(0, 90, 0), 1.5, 1)
+                        ptfx_triggerOnPedBone(AttackTarget, Bone.SKEL_Neck_1, AnimNames.នᙉ, AnimNames.ផᙉ, New Vector3(0, 0, 0), New Vector3(0, 90, 0), 1.5, 1)
                         Dim mTKeepSpeed As New TKeepSpeed(AttackTarget, LastDirection * 25 * knockbackScale * System.Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
                     Else
                         damageVehicleVisual(AttackTarget, Ped.Position, 200, 200, 0, 1, 0.2)
@@ -181,7 +181,7 @@ Partial Public Class AnimationScript
                         setPedToRagdoll(AttackTarget, 1000, 1000, 0, True, True, False)
                         THelper.playPainSound(AttackTarget, TPainType.pain_long)
                         ApplyDamage(AttackTarget, 200)
-                        ptfx_triggerOnPedBone(AttackTarget, 39317, AnimNames.ayb, AnimNames.ayd, New Vector3(0, 0, 0), New Vector3(0, 90, 0), 1.5, 1)
+                        ptfx_triggerOnPedBone(AttackTarget, Bone.SKEL_Neck_1, AnimNames.ayb, AnimNames.ayd, New Vector3(0, 0, 0), New Vector3(0, 90, 0), 1.5, 1)
                         Dim mTKeepSpeed As New TKeepSpeed(AttackTarget, LastDirection * 25 * knockbackScale * System.Math.Max(1, FallDamageScale), 300, Bone.SKEL_ROOT, "")
                     Else
                         damageVehicleVisual(AttackTarget, Ped.Position, 200, 200, 0, 1, 0.2)

@@ -322,22 +322,22 @@ Partial Public Class AnimationScript
                 ' Yields the script for 10 ms between detaching and attaching, so the detach is
                 ' applied before the new attachment.
                 Wait(10)
-                attachEntToEntPhysically(victim, DecoyVehicleB, getPedBoneIndex(victim, 24818), 0, New Vector3(0.2, 0, 0), Vector3.Zero, Vector3.Zero, True, 0, False, False, False, 0)
+                attachEntToEntPhysically(victim, DecoyVehicleB, getPedBoneIndex(victim, Bone.SKEL_Spine3), 0, New Vector3(0.2, 0, 0), Vector3.Zero, Vector3.Zero, True, 0, False, False, False, 0)
             ElseIf nc.IdlePose = 1 Then
                 _menuConfig.TryAddBoneDraw(victim.Handle, 39317, 20178)
                 victim.Detach()
                 Wait(10)
-                attachEntToEntPhysically(victim, DecoyVehicleB, getPedBoneIndex(victim, 23553), 0, New Vector3(0.1, -0.1, 0.1), Vector3.Zero, Vector3.Zero, True, 0, False, False, False, 0)
+                attachEntToEntPhysically(victim, DecoyVehicleB, getPedBoneIndex(victim, Bone.SKEL_Spine0), 0, New Vector3(0.1, -0.1, 0.1), Vector3.Zero, Vector3.Zero, True, 0, False, False, False, 0)
             ElseIf nc.IdlePose = 2 Then
                 _menuConfig.TryAddBoneDraw(victim.Handle, 24816, 20178)
                 victim.Detach()
                 Wait(10)
-                attachEntToEntPhysically(victim, DecoyVehicleB, getPedBoneIndex(victim, 11816), 0, New Vector3(0.15, 0.1, 0.1), Vector3.Zero, Vector3.Zero, True, 0, False, False, False, 0)
+                attachEntToEntPhysically(victim, DecoyVehicleB, getPedBoneIndex(victim, Bone.SKEL_Pelvis), 0, New Vector3(0.15, 0.1, 0.1), Vector3.Zero, Vector3.Zero, True, 0, False, False, False, 0)
             Else
                 _menuConfig.TryAddBoneDraw(victim.Handle, 36864, 20178)
                 victim.Detach()
                 Wait(10)
-                attachEntToEntPhysically(victim, DecoyVehicleB, getPedBoneIndex(victim, 51826), 0, New Vector3(0, 0, 0), Vector3.Zero, Vector3.Zero, True, 0, False, False, False, 0)
+                attachEntToEntPhysically(victim, DecoyVehicleB, getPedBoneIndex(victim, Bone.SKEL_R_Thigh), 0, New Vector3(0, 0, 0), Vector3.Zero, Vector3.Zero, True, 0, False, False, False, 0)
             End If
         End Sub
 

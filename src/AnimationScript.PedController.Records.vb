@@ -112,7 +112,7 @@ Partial Public Class AnimationScript
                         THelper.setPedToRagdoll(Target, 1000, 1000, 0, True, True, False)
                         Dim keepSpeed As New THelper.TKeepSpeed(Target, Direction * 15, 500, Bone.SKEL_ROOT, "")
                         targetBone = DirectCast(Target, Ped).GetBoneIndex(Bone.SKEL_Spine3)
-                        THelper.ptfx_startOnPedBone(Target, 12844, "cut_trev3_fbi", "ent_anim_bullet_wood", Nothing, Nothing, 5, 10)
+                        THelper.ptfx_startOnPedBone(Target, Bone.IK_Head, "cut_trev3_fbi", "ent_anim_bullet_wood", Nothing, Nothing, 5, 10)
                     Else
                         targetPos = Target.Position
                     End If

@@ -180,7 +180,7 @@ Partial Public Class AnimationScript
                         ' stateCounter.
                         If AnimationScript.stateCounter Mod 200 = 0 Then
 
-                            THelper.ptfx_triggerOnPedBone(Game.Player.Character, 23553, AnimNames.FlightFxAsset, AnimNames.FlightFxName, New Vector3(-0.15, -0.05, 0), New Vector3(90, 0, -45), 1.0, 1.0)
+                            THelper.ptfx_triggerOnPedBone(Game.Player.Character, Bone.SKEL_Spine0, AnimNames.FlightFxAsset, AnimNames.FlightFxName, New Vector3(-0.15, -0.05, 0), New Vector3(90, 0, -45), 1.0, 1.0)
 
                             THelper.playPainSound(Game.Player.Character, THelper.TPainType.pain_stomach)
 

@@ -104,15 +104,15 @@ Partial Public Class AnimationScript
                         ' IdlePose counts earlier hits on this hostage: 0 gives the first effect
                         ' and a 50 bonus, 1 gives the second and 200, and later hits give 150.
                         If record.IdlePose = 0 Then
-                            ptfx_triggerOnPedBone(Hostage, 39317, AnimNames.ᥗᙊ, AnimNames.ᥳᙊ, Vector3.Zero, New Vector3(0, 0, -90), 0.3, 1)
-                            addTempFX(ptfx_startOnPedBone(Hostage, 39317, AnimNames.ᥛᙊ, AnimNames.ᥝᙊ, Vector3.Zero, New Vector3(0, 0, -90), 1, 1), Hostage, 1500, -1, -1, True)
+                            ptfx_triggerOnPedBone(Hostage, Bone.SKEL_Neck_1, AnimNames.ᥗᙊ, AnimNames.ᥳᙊ, Vector3.Zero, New Vector3(0, 0, -90), 0.3, 1)
+                            addTempFX(ptfx_startOnPedBone(Hostage, Bone.SKEL_Neck_1, AnimNames.ᥛᙊ, AnimNames.ᥝᙊ, Vector3.Zero, New Vector3(0, 0, -90), 1, 1), Hostage, 1500, -1, -1, True)
                         ElseIf record.IdlePose = 1 Then
-                            ptfx_triggerOnPedBone(Hostage, 23553, AnimNames.ᥟᙊ, AnimNames.ᥡᙊ, Vector3.Zero, New Vector3(0, 0, -90), 0.3, 1)
-                            addTempFX(ptfx_startOnPedBone(Hostage, 23553, AnimNames.ᥣᙊ, AnimNames.ᥥᙊ, Vector3.Zero, New Vector3(0, 0, -90), 1, 1), Hostage, 1500, -1, -1, True)
+                            ptfx_triggerOnPedBone(Hostage, Bone.SKEL_Spine0, AnimNames.ᥟᙊ, AnimNames.ᥡᙊ, Vector3.Zero, New Vector3(0, 0, -90), 0.3, 1)
+                            addTempFX(ptfx_startOnPedBone(Hostage, Bone.SKEL_Spine0, AnimNames.ᥣᙊ, AnimNames.ᥥᙊ, Vector3.Zero, New Vector3(0, 0, -90), 1, 1), Hostage, 1500, -1, -1, True)
 
                             bonus = 200
                         Else
-                            ptfx_triggerOnPedBone(Ped, 31086, AnimNames.ᥧᙊ, AnimNames.ᥩᙊ, Vector3.Zero, New Vector3(0, 0, -90), 0.3, 1)
+                            ptfx_triggerOnPedBone(Ped, Bone.SKEL_Head, AnimNames.ᥧᙊ, AnimNames.ᥩᙊ, Vector3.Zero, New Vector3(0, 0, -90), 0.3, 1)
 
                             bonus = 150
                         End If

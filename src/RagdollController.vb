@@ -758,14 +758,14 @@ Public Class RagdollController
                         If THelper.isVehicle(TargetEntity) OrElse THelper.isObject(TargetEntity) Then
 
                             THelper.playSoundFromEntity(-1, AnimNames.cs, TargetEntity, "")
-                            THelper.ptfx_triggerOnPedBone(PlayerPed, 57005, AnimNames.cu, AnimNames.ៗ, Vector3.Zero, Vector3.Zero, 1.0#, 1.0#)
+                            THelper.ptfx_triggerOnPedBone(PlayerPed, Bone.SKEL_R_Hand, AnimNames.cu, AnimNames.ៗ, Vector3.Zero, Vector3.Zero, 1.0#, 1.0#)
 
                             If THelper.isVehicle(TargetEntity) Then
-                                THelper.ptfx_triggerOnPedBone(PlayerPed, 18905, AnimNames.cx, AnimNames.cz, Vector3.Zero, Vector3.Zero, 1.0#, 1.0#)
+                                THelper.ptfx_triggerOnPedBone(PlayerPed, Bone.SKEL_L_Hand, AnimNames.cx, AnimNames.cz, Vector3.Zero, Vector3.Zero, 1.0#, 1.0#)
                             End If
                         Else
                             THelper.playSoundFromEntity(-1, AnimNames.db, TargetEntity, AnimNames.dd)
-                            THelper.ptfx_triggerOnPedBone(TargetEntity, 39317, AnimNames.df, AnimNames.dh, Vector3.Zero, Vector3.Zero, 1.0#, 1.0#)
+                            THelper.ptfx_triggerOnPedBone(TargetEntity, Bone.SKEL_Neck_1, AnimNames.df, AnimNames.dh, Vector3.Zero, Vector3.Zero, 1.0#, 1.0#)
                         End If
 
                         ' Script.Wait(0) yields a frame per passenger, so this tick spans as many
@@ -1198,7 +1198,7 @@ Public Class RagdollController
 
                 ' Distance along the bone is AttachLiftOffset.Z plus half the target's height,
                 ' plus HoldOffset. Example: 1.8 m tall with no lift gives 0.9.
-                THelper.attachEntToEnt(TargetEntity, PlayerPed, 0, THelper.getPedBoneIndex(PlayerPed, 24818), New Vector3(CSng(AttachLiftOffset.Z + dimensions.Z * 0.5), 0!, 0!) + HoldOffset, New Vector3(0!, 90.0!, 0!), False, False, False, False, True)
+                THelper.attachEntToEnt(TargetEntity, PlayerPed, 0, THelper.getPedBoneIndex(PlayerPed, Bone.SKEL_Spine3), New Vector3(CSng(AttachLiftOffset.Z + dimensions.Z * 0.5), 0!, 0!) + HoldOffset, New Vector3(0!, 90.0!, 0!), False, False, False, False, True)
 
             Else
                 TargetEntity.Rotation = Vector3.Zero
@@ -1214,9 +1214,9 @@ Public Class RagdollController
 
                 ' Moving fast drops HoldOffset.
                 If IsMovingFast Then
-                    THelper.attachEntToEnt(TargetEntity, PlayerPed, 0, THelper.getPedBoneIndex(PlayerPed, 24818), New Vector3(CSng(0.95 + heightDiff), 0!, 0!) + SideAttachOffset, New Vector3(0!, 90.0!, 0!), False, False, False, False, True)
+                    THelper.attachEntToEnt(TargetEntity, PlayerPed, 0, THelper.getPedBoneIndex(PlayerPed, Bone.SKEL_Spine3), New Vector3(CSng(0.95 + heightDiff), 0!, 0!) + SideAttachOffset, New Vector3(0!, 90.0!, 0!), False, False, False, False, True)
                 Else
-                    THelper.attachEntToEnt(TargetEntity, PlayerPed, 0, THelper.getPedBoneIndex(PlayerPed, 24818), New Vector3(CSng(0.95 + heightDiff), 0!, 0!) + HoldOffset + SideAttachOffset, New Vector3(0!, 90.0!, 0!), False, False, False, False, True)
+                    THelper.attachEntToEnt(TargetEntity, PlayerPed, 0, THelper.getPedBoneIndex(PlayerPed, Bone.SKEL_Spine3), New Vector3(CSng(0.95 + heightDiff), 0!, 0!) + HoldOffset + SideAttachOffset, New Vector3(0!, 90.0!, 0!), False, False, False, False, True)
                 End If
 
             End If
@@ -1410,9 +1410,9 @@ Public Class RagdollController
         If THelper.Exists(HelperVehicle) Then
 
             If THelper.isPed(TargetEntity) Then
-                HelperVehicle.AttachTo(PlayerPed, THelper.getPedBoneIndex(PlayerPed, 57005), New Vector3(0.09!, 0!, 0.17!) + PedAttachOffset, Vector3.Zero)
+                HelperVehicle.AttachTo(PlayerPed, THelper.getPedBoneIndex(PlayerPed, Bone.SKEL_R_Hand), New Vector3(0.09!, 0!, 0.17!) + PedAttachOffset, Vector3.Zero)
             Else
-                HelperVehicle.AttachTo(PlayerPed, THelper.getPedBoneIndex(PlayerPed, 57005), New Vector3(0.09!, 0!, 0.17!) + VehicleAttachOffset, Vector3.Zero)
+                HelperVehicle.AttachTo(PlayerPed, THelper.getPedBoneIndex(PlayerPed, Bone.SKEL_R_Hand), New Vector3(0.09!, 0!, 0.17!) + VehicleAttachOffset, Vector3.Zero)
             End If
 
         End If
